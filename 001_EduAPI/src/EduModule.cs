@@ -20,9 +20,9 @@ namespace EduAPI
             get
             {
                 // Resolved lazily once from the executing assembly's folder and cached; the result
-                // is the EduAPI subfolder next to the DLL.
+                // is the EduAPI subfolder next to the DLL, ending with a separator.
                 if (_SysPath == null)
-                    _SysPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + @"\EduAPI";
+                    _SysPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + @"\EduAPI\";
                 return _SysPath;
             }
         }

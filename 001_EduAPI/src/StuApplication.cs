@@ -117,9 +117,7 @@ namespace EduAPI
             var vf = Activator.CreateInstance(verifyType) as Verify;
             if (vf == null)
                 return false;
-            // The bool returned by Excute is discarded; true here only means the check ran.
-            vf.Excute(context);
-            return true;
+            return vf.Excute(context);
         }
 
 

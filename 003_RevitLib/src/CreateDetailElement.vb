@@ -47,7 +47,7 @@ Public Class CreateDetailElement
             dir1 = -dir1
         End If
         Dim dir2 = gridLine2.Direction
-        If StartOrEnd1 = 1 Then
+        If StartOrEnd2 = 1 Then
             dir2 = -dir2
         End If
         Dim offsetLen1 = offsetLen

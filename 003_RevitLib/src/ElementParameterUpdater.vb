@@ -55,13 +55,13 @@ Public Class ElementParameterUpdater
                     ' Family names must match exactly. '集水井' and '土方工程' share one entity.
                     Select Case addedFamily.Name
                         Case "基础"
-                            RevitDBOClass.AddProperty(addedElem, RevitDBOClass.GetEntity(EntityClassNameEnum.窗台.ToString, doc, Nothing, ""))
+                            RevitDBOClass.AddProperty(addedElem, RevitDBOClass.GetEntity(EntityClassNameEnum.基础.ToString, doc, Nothing, ""))
                         Case "构造柱"
                             RevitDBOClass.AddProperty(addedElem, RevitDBOClass.GetEntity(EntityClassNameEnum.构造柱.ToString, doc, Nothing, ""))
                         Case "窗台"
-                            RevitDBOClass.AddProperty(addedElem, RevitDBOClass.GetEntity(EntityClassNameEnum.过梁.ToString, doc, Nothing, ""))
+                            RevitDBOClass.AddProperty(addedElem, RevitDBOClass.GetEntity(EntityClassNameEnum.窗台.ToString, doc, Nothing, ""))
                         Case "过梁"
-                            RevitDBOClass.AddProperty(addedElem, RevitDBOClass.GetEntity(EntityClassNameEnum.圈梁.ToString, doc, Nothing, ""))
+                            RevitDBOClass.AddProperty(addedElem, RevitDBOClass.GetEntity(EntityClassNameEnum.过梁.ToString, doc, Nothing, ""))
                         Case "集水井", "土方工程"
                             RevitDBOClass.AddProperty(addedElem, RevitDBOClass.GetEntity(EntityClassNameEnum.集水井.ToString, doc, Nothing, ""))
                     End Select

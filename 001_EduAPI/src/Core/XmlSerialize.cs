@@ -7,6 +7,7 @@ using EduAPI.Net;
 
 namespace EduAPI.Core
 {
+    using File = System.IO.File;
     /// <summary>
     /// XML文档基类
     /// </summary>

@@ -1,7 +1,6 @@
 using EduAPI.Core;
 using Microsoft.Win32;
 using Newtonsoft.Json.Linq;
-using NetExtension;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -18,6 +17,7 @@ using System.Windows.Forms;
 using System.IO.Packaging;
 namespace EduAPI.Net
 {
+  using File = System.IO.File;
   /// <summary>
   /// Static helpers for the add-in toolbox: manifest files, plugin copying, host version lookup,
   /// file associations and save-path bookkeeping.
@@ -157,7 +157,7 @@ namespace EduAPI.Net
           if (File.Exists(allFiles[i]))
           {
             // 获取文件名
-            string filename = allFiles[i].Substring(allFiles[i].LastIndexOf('\\') + 1);
+            string filename = Path.GetFileName(allFiles[i]);
             // 复制文件到目标目录
             File.Copy(allFiles[i], systemPath + filename, true);
           }
@@ -228,9 +228,8 @@ namespace EduAPI.Net
         OnlyLoadRaldaZa(dirpath);
         // roaming插件目录
         string Roaming = Environment.GetEnvironmentVariable("appdata");
-        string dirpath2 = @"C:\Users\" + Roaming + @"\Autodesk\Revit\Addins\" + revitbb.ToString();
-        // Both calls pass dirpath; dirpath2 is built but not used.
-        OnlyLoadRaldaZa(dirpath);
+        string dirpath2 = Roaming + @"\Autodesk\Revit\Addins\" + revitbb.ToString();
+        OnlyLoadRaldaZa(dirpath2);
       }
 
       string path = dirpath + "\\CxTools.addin";
@@ -332,9 +331,8 @@ namespace EduAPI.Net
       string folderPath;
       try
       {
-        // This path is relative to the executing assembly, while OpenSoft uses
-        // EduModule.SystemPath; the two resolve to the same file only when those folders match.
-        file = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location) + "\\config\\raldaZaWorkPlaceTimeFrame.txt";
+        // The same file that OpenSoft holds open in the system folder.
+        file = EduModule.SystemPath + "\\config\\raldaZaWorkPlaceTimeFrame.txt";
         if (!File.Exists(file))
         {
           folderPath = Path.GetDirectoryName(file);
@@ -373,7 +371,7 @@ namespace EduAPI.Net
     public static int GetRevitVersionByZip(string zipPath)
     {
       EduXmlHeaderInfo xmlHeaderInfo = CreateByZipPath(zipPath);
-      // 0 means the archive is missing or has no readme.xml entry.
+      // 0 means the archive is missing or has no Header.emthd entry.
       if (xmlHeaderInfo == null) return 0;
       return xmlHeaderInfo.RevitVersion;
     }
@@ -386,7 +384,7 @@ namespace EduAPI.Net
       // here.
       using (System.IO.Compression.ZipArchive archive = System.IO.Compression.ZipFile.Open(zipPath, System.IO.Compression.ZipArchiveMode.Update))
       {
-        var entry = archive.GetEntry("readme.xml");
+        var entry = archive.GetEntry("Header.emthd");
         if (entry != null)
         {
           var stream = entry.Open();
@@ -543,10 +541,8 @@ namespace EduAPI.Net
         // is used.
         if (keyname.Contains("Au"))
         {
-          // registryKey is reassigned to the subkey, so a skipped entry leaves the following
-          // subkeys being searched under it rather than under the version key.
-          registryKey = registryKey.OpenSubKey(keyname, false);
-          object regvalue = registryKey.GetValue("InstallationLocation");
+          RegistryKey subKey = registryKey.OpenSubKey(keyname, false);
+          object regvalue = subKey.GetValue("InstallationLocation");
           if (regvalue == null || string.IsNullOrEmpty(regvalue.ToString()))
           {
             continue;

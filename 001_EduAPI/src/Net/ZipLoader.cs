@@ -6,6 +6,7 @@ using System.Linq;
 
 namespace EduAPI.Net
 {
+    using File = System.IO.File;
     public class ZipLoader
     {
 

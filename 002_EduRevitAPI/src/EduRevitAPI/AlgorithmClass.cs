@@ -1,8 +1,6 @@
 using Autodesk.Revit.DB.Electrical;
 using Autodesk.Revit.DB.Structure;
 using CadLib;
-using EduAPI.EduModule.EduApp;
-using EduAPI.GeneralModule;
 using Graphics2DLib;
 using GraphicsMathLib;
 using System;
@@ -193,13 +191,12 @@ namespace EduRevitAPI
                     var studentLevel = (Autodesk.Revit.DB.Level)doc.GetElement(sId);
 
                     // Elevation difference below 0.01 in Revit internal units (feet) counts as the
-                    // same level. Every student level within tolerance adds to num, so duplicate
-                    // student levels at one elevation can push num past the teacher count and hide
-                    // a missing level.
+                    // same level. A teacher level counts once, at its first matching student level.
                     if (Math.Abs(teacherLevel.Elevation - studentLevel.Elevation) < 0.01)
                     {
                         num++;
                         isFind = true;
+                        break;
                     }
                 }
                 if (!isFind)
@@ -286,15 +283,14 @@ namespace EduRevitAPI
                     }
                 default:
                     {
-                        // KeyWordsCorrectNumber counts keyword passes across all keywords, so with
-                        // several keywords it can exceed the teacher count. The score factor can
-                        // then be above 1. Example: 2 teacher elements and 3 keywords all passing
-                        // gives 6, which skips this branch and keeps the full score.
-                        if (KeyWordsCorrectNumber < TeacherEleId.Count)//未查找到相似元素
+                        // KeyWordsCorrectNumber counts keyword passes across all keywords, so it is
+                        // measured against teachers × keywords. Example: 2 teacher elements and 3
+                        // keywords with 5 passing keeps 5/6 of the score.
+                        if (KeyWordsCorrectNumber < TeacherEleId.Count * keys.Count)//未查找到相似元素
                         {
                             // Unmatched teacher elements contribute no keyword passes, so they
                             // lower the score through the same ratio.
-                            GetScoreValue *= (double)KeyWordsCorrectNumber / (TeacherEleId.Count);
+                            GetScoreValue *= (double)KeyWordsCorrectNumber / (TeacherEleId.Count * keys.Count);
                             if (TeacherEleId.Count - ItemNumber > 0) GetError = "缺失；" + (TeacherEleId.Count - ItemNumber) + "个,";
                             if (DifferenceKeyWords.Count > 0)
                             {
@@ -377,9 +373,9 @@ namespace EduRevitAPI
                 default:
                     {
 
-                        if (KeyWordsCorrectNumber < TeacherEleId.Count)//未查找到相似元素
+                        if (KeyWordsCorrectNumber < TeacherEleId.Count * keys.Count)//未查找到相似元素
                         {
-                            GetScoreValue *= (double)KeyWordsCorrectNumber / (TeacherEleId.Count);
+                            GetScoreValue *= (double)KeyWordsCorrectNumber / (TeacherEleId.Count * keys.Count);
                             if (TeacherEleId.Count - ItemNumber > 0) GetError = "缺失；" + (TeacherEleId.Count - ItemNumber) + "个,";
                             if (DifferenceKeyWords.Count > 0)
                             {
@@ -480,9 +476,9 @@ namespace EduRevitAPI
             {
                 case 2://参数
                     {
-                        // Both parameter strings are read through mdoc, the student document; this
+                        // Each parameter string is read through its own element's document; this
                         // matters for the offset names that look up the element's owner view.
-                        string Telestr = GetElemParameterString(mdoc, Tele, paramName);
+                        string Telestr = GetElemParameterString(Tdoc, Tele, paramName);
                         string Seletestr = GetElemParameterString(mdoc, Sele, paramName);
                         if (Telestr == Seletestr)
                         {

@@ -262,15 +262,14 @@ namespace EduRevitAPI
                     // placed last. Because the input was already split on ',', that entry can
                     // never itself contain ','.
                     var str = strs.Last();
-                    var kwstrs = new List<string>();
+                    var kwstrs = new List<string> { str };
                     var isTOrF = false;
                     if (str.Contains(','))
                     {
                         kwstrs = str.Split(',').ToList();
                     }
                     // '|' is tested after ',', so if both appear the '|' split wins and matching
-                    // becomes any-keyword. With no separator kwstrs stays empty, and the
-                    // all-keyword branch then keeps every element.
+                    // becomes any-keyword. With no separator the whole text is the one keyword.
                     if (str.Contains('|'))
                     {
                         kwstrs = str.Split('|').ToList();
@@ -341,7 +340,7 @@ namespace EduRevitAPI
                     // Same keyword rules as the string overload: keywords are read from the last
                     // list entry, '|' means any-match, otherwise all must match.
                     var str = pstrs.Last();
-                    var kwstrs = new List<string>();
+                    var kwstrs = new List<string> { str };
                     var isTOrF = false;
                     if (str.Contains(','))
                     {

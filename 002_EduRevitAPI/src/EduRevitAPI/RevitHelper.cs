@@ -4,12 +4,10 @@ using System.Linq;
 using Autodesk.Revit.UI;
 using EduAPI;
 using EduAPI.File;
-using EduAPI.Logger;
 using EduAPI.Net;
 using System.Diagnostics;
 using Autodesk.Revit.DB;
 using Autodesk.Revit.ApplicationServices;
-using EduAPI.Schema;
 using System.Xml;
 using System.Runtime.CompilerServices;
 using EduAPI.External;
@@ -427,7 +425,7 @@ namespace EduRevitAPI
         {
             // Both saves must finish before Kill, because the process ends immediately and no
             // Revit shutdown or save prompt runs after it.
-            Document doc = (Document)context.doc;
+            Document doc = (Document)context.Document;
             doc.Save();
             context.eduApp.SaveProject();
             Process.GetCurrentProcess().Kill();

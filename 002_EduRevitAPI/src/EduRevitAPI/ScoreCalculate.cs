@@ -10,10 +10,8 @@ using Autodesk.Revit.DB.Architecture;
 using Autodesk.Revit.DB.Structure;
 using EduAPI.Core;
 using EduAPI.DB;
-using EduAPI.EduModule;
-using ModuleMainRevit;
+using static EduAPI.EduModule;
 using RevitLib;
-using VariousUtils;
 using Element = Autodesk.Revit.DB.Element;
 
 

@@ -116,8 +116,8 @@ namespace UIClass
             // This is an exact, case-sensitive string match. The same file reached through a
             // differently written path does not match.
             if (EduApp.ActivityDbToptip.RunRvtPath != path) return;
-            ActivityContext context = new ActivityContext(EduApp);
-            context.doc = doc;
+            context = new ActivityContext(EduApp);
+            context.Document = doc;
             context.uiapp = sender;
             EduApp.OpenToptip(context);
 

@@ -1,0 +1,20 @@
+using System.Linq;
+using Autodesk.Revit.DB;
+using EduAPI.External;
+
+namespace EduRevitAPI
+{
+    /// <summary>
+    /// The Verify the configuration names for the topics: grades the context's document with
+    /// ScoreCalculate and passes when every question got its full score.
+    /// </summary>
+    public class ScoreCalculateVerify : Verify
+    {
+        public override bool Excute(ActivityContext context)
+        {
+            var doc = (Document)context.Document;
+            var items = new ScoreCalculate(doc, doc.Application).ScoreCalculateFunc();
+            return items.All(x => x.Score >= x.FullScore);
+        }
+    }
+}

@@ -1,0 +1,54 @@
+// Teacher example: an exam package with one topic of one question, whose teacher model and run
+// model are a small model file of the Revit stand-in (stubs/RevitAPI), and one extra file.
+// Usage: NewExam <package path> [time limit HH:mm:ss]
+using System;
+using System.IO;
+using EduAPI;
+using EduAPI.Core;
+using EduAPI.DB;
+
+namespace NewExam
+{
+    static class Program
+    {
+        static int Main(string[] args)
+        {
+            if (args.Length == 0)
+            {
+                Console.WriteLine("usage: NewExam <package path> [time limit HH:mm:ss]");
+                return 1;
+            }
+            string package = Path.GetFullPath(args[0]);
+            string limit = args.Length > 1 ? args[1] : null;
+            string folder = Path.GetDirectoryName(package);
+            Directory.CreateDirectory(folder);
+            // The model: a blank project that the stand-in writes in its own file format.
+            string model = Path.Combine(folder, Path.GetFileNameWithoutExtension(package) + ".rvt");
+            var doc = new Autodesk.Revit.ApplicationServices.Application().NewProjectDocument("");
+            doc.SaveAs(model, new Autodesk.Revit.DB.SaveAsOptions { OverwriteExistingFile = true });
+            string extra = Path.Combine(folder, "readme.txt");
+            File.WriteAllText(extra, "Model the project in the exam model and save it.");
+
+            TeaApplication.NewProject(package, 2022, db =>
+            {
+                db.ExamInfo.IsLimitTime = limit != null;
+                db.ExamInfo.Timer = limit;
+            });
+            var tea = TeaApplication.CreateForRevit(package);
+            var topic = new DbToptip { TopicName = "Topic 1", MajorName = "BuildRebar", VerifyName = "ScoreCalculate", RunRvtPath = model };
+            topic.Zip.AddFile("All", model);
+            // The question: how many levels (algorithm 5, element count).
+            var question = new TopicQuestion { QuestionNumber = 1, CorrespondingAlgorithm = 5, ElementName = "Levels", ScoreValue = 10 };
+            question.InstanceTypeStr.Add("OST_Levels");
+            var group = new TopicGroup { QuestionNumber = 1 };
+            group.TopicDetails.Add(question);
+            topic.XmlDb.TopicInfos.TopicDetails.Add(group);
+            tea.AddTopicDb(topic);
+            tea.AddExtraFile(extra);
+            tea.SaveProject();
+            tea.Dispose();
+            Console.WriteLine(package);
+            return 0;
+        }
+    }
+}

@@ -1,0 +1,145 @@
+// Part of the stand-in for the Revit API (Revit is a CAD host that no package registry serves):
+// dynamic model updaters. A transaction's Commit hands what it added, changed and deleted to every
+// registered updater whose triggers match, in change-priority order, with the updater's add-in as
+// the application's ActiveAddInId while it runs. What an updater changes is handed on, in a further
+// round, to the other updaters.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+
+namespace Autodesk.Revit.DB
+{
+    public partial class AddInId
+    {
+        readonly Guid guid;
+        public AddInId(Guid val) { guid = val; }
+        public Guid GetGUID() => guid;
+        public override bool Equals(object obj) => obj is AddInId a && a.guid == guid;
+        public override int GetHashCode() => guid.GetHashCode();
+    }
+
+    public partial class UpdaterId
+    {
+        readonly AddInId addIn;
+        readonly Guid guid;
+        public UpdaterId(AddInId addInId, Guid updaterGuid) { addIn = addInId; guid = updaterGuid; }
+        public AddInId GetAddInId() => addIn;
+        public Guid GetGUID() => guid;
+        public override bool Equals(object obj) => obj is UpdaterId u && u.guid == guid && Equals(u.addIn, addIn);
+        public override int GetHashCode() => guid.GetHashCode();
+    }
+
+    public interface IUpdater
+    {
+        void Execute(UpdaterData data);
+        UpdaterId GetUpdaterId();
+        ChangePriority GetChangePriority();
+        string GetUpdaterName();
+        string GetAdditionalInformation();
+    }
+
+    public partial class ChangeType
+    {
+        internal enum Kind { Addition, Deletion, Any, Geometry, Parameter }
+        internal readonly Kind kind;
+        internal readonly object key;
+        internal ChangeType(Kind kind, object key = null) { this.kind = kind; this.key = key; }
+        internal static readonly ChangeType Addition = new ChangeType(Kind.Addition), Deletion = new ChangeType(Kind.Deletion),
+            Any = new ChangeType(Kind.Any), Geometry = new ChangeType(Kind.Geometry);
+        public static ChangeType ConcatenateChangeTypes(ChangeType type1, ChangeType type2) => new ChangeType(Kind.Any, new[] { type1, type2 });
+        internal bool Matches(Element e, Delta d)
+        {
+            switch (kind)
+            {
+                case Kind.Addition: return d.added.Contains(e);
+                case Kind.Deletion: return d.deleted.Contains(e);
+                case Kind.Parameter: return d.modified.Contains(e) && d.keys.TryGetValue(e, out var k) && k.Contains(key);
+                default: return key is ChangeType[] both ? both.Any(c => c.Matches(e, d)) : d.modified.Contains(e);
+            }
+        }
+    }
+
+    public partial class UpdaterData
+    {
+        readonly Document doc;
+        readonly Delta delta;
+        readonly List<(ElementFilter filter, ChangeType change)> triggers;
+        internal UpdaterData(Document doc, Delta delta, List<(ElementFilter, ChangeType)> triggers) { this.doc = doc; this.delta = delta; this.triggers = triggers; }
+        ICollection<ElementId> Matching(List<Element> from) =>
+            from.Where(e => triggers.Any(t => t.filter.Passes(e) && t.change.Matches(e, delta))).Select(e => e.Id).ToList();
+        public Document GetDocument() => doc;
+        public ICollection<ElementId> GetAddedElementIds() => Matching(delta.added);
+        public ICollection<ElementId> GetModifiedElementIds() => Matching(delta.modified);
+        public ICollection<ElementId> GetDeletedElementIds() => Matching(delta.deleted);
+        public bool IsChangeTriggered(ElementId id, ChangeType changeType)
+        {
+            var e = delta.added.Concat(delta.modified).Concat(delta.deleted).FirstOrDefault(x => x.Id == id);
+            return e != null && changeType.Matches(e, delta) && triggers.Any(t => t.filter.Passes(e));
+        }
+    }
+
+    public static partial class UpdaterRegistry
+    {
+        class Registration
+        {
+            internal IUpdater updater;
+            internal Document doc;
+            internal readonly List<(Document doc, ElementFilter filter, ChangeType change)> triggers = new List<(Document, ElementFilter, ChangeType)>();
+        }
+        static readonly List<Registration> registered = new List<Registration>();
+
+        static Registration Find(UpdaterId id) => registered.FirstOrDefault(r => r.updater.GetUpdaterId().Equals(id))
+            ?? throw new Autodesk.Revit.Exceptions.ArgumentException("The updater is not registered.");
+
+        public static void RegisterUpdater(IUpdater updater) => RegisterUpdater(updater, null, false);
+        public static void RegisterUpdater(IUpdater updater, bool isOptional) => RegisterUpdater(updater, null, isOptional);
+        public static void RegisterUpdater(IUpdater updater, Document document) => RegisterUpdater(updater, document, false);
+        public static void RegisterUpdater(IUpdater updater, Document document, bool isOptional)
+        {
+            if (IsUpdaterRegistered(updater.GetUpdaterId())) throw new Autodesk.Revit.Exceptions.ArgumentException("The updater is already registered.");
+            registered.Add(new Registration { updater = updater, doc = document });
+        }
+        public static bool IsUpdaterRegistered(UpdaterId id) => registered.Any(r => r.updater.GetUpdaterId().Equals(id));
+        public static bool IsUpdaterRegistered(UpdaterId id, Document document) => registered.Any(r => r.updater.GetUpdaterId().Equals(id) && (r.doc == null || r.doc == document));
+        public static void UnregisterUpdater(UpdaterId id) => registered.Remove(Find(id));
+        public static void UnregisterUpdater(UpdaterId id, Document document) => registered.Remove(Find(id));
+
+        public static void AddTrigger(UpdaterId id, ElementFilter filter, ChangeType change) => Find(id).triggers.Add((null, filter, change));
+        public static void AddTrigger(UpdaterId id, Document document, ElementFilter filter, ChangeType change) => Find(id).triggers.Add((document, filter, change));
+        public static void AddTrigger(UpdaterId id, Document document, ICollection<ElementId> elements, ChangeType change)
+        {
+            var ids = new HashSet<ElementId>(elements);
+            Find(id).triggers.Add((document, new PredicateFilter(e => ids.Contains(e.Id)), change));
+        }
+        public static void RemoveAllTriggers(UpdaterId id) => Find(id).triggers.Clear();
+        public static void RemoveDocumentTriggers(UpdaterId id, Document document) => Find(id).triggers.RemoveAll(t => t.doc == document);
+
+        // Called by Transaction.Commit with everything the transaction changed.
+        internal static void Run(Document doc, Delta changes)
+        {
+            var rounds = new List<(Delta delta, Registration from)> { (changes, null) };
+            for (int round = 0; round < 10 && rounds.Count > 0; round++)
+            {
+                var next = new List<(Delta, Registration)>();
+                foreach (var (delta, from) in rounds)
+                    foreach (var r in registered.OrderBy(r => r.updater.GetChangePriority()).ToList())
+                    {
+                        if (r == from || r.doc != null && r.doc != doc) continue;
+                        var triggers = r.triggers.Where(t => t.doc == null || t.doc == doc).Select(t => (t.filter, t.change)).ToList();
+                        var all = delta.added.Concat(delta.modified).Concat(delta.deleted);
+                        if (!all.Any(e => triggers.Any(t => t.filter.Passes(e) && t.change.Matches(e, delta)))) continue;
+                        var made = new Delta();
+                        var outer = doc.delta;
+                        var addIn = doc.app.ActiveAddInId;
+                        doc.delta = made;
+                        doc.app.ActiveAddInId = r.updater.GetUpdaterId().GetAddInId();
+                        try { r.updater.Execute(new UpdaterData(doc, delta, triggers)); }
+                        catch (Exception ex) { System.Diagnostics.Trace.WriteLine("Updater " + r.updater.GetUpdaterName() + " failed: " + ex); }
+                        finally { doc.delta = outer; doc.app.ActiveAddInId = addIn; }
+                        if (!made.Empty) next.Add((made, r));
+                    }
+                rounds = next;
+            }
+        }
+    }
+}
