@@ -11,7 +11,7 @@ Public Class RevitClass
     Public Shared RevitFloorList As New List(Of FloorDefinition)
 
     ''' <summary>
-    ''' Set while the library itself opens a document, so the add-in's open handler leaves it alone.
+    ''' While True, the exam add-in's document-opened handler leaves the opened model alone.
     ''' </summary>
     Public Shared IsOpenDoc As Boolean = False
 
@@ -45,4 +45,22 @@ Public Class RevitClass
             If e.Id.IntegerValue <> element.Id.IntegerValue Then ents.Add(e)
         Next
     End Sub
+
+    ''' <summary>
+    ''' Enables or disables the ribbon tabs whose title is in tabNames.
+    ''' </summary>
+    Public Shared Sub IsEnabledRibbonItem(enable As Boolean, tabNames As List(Of String))
+        For Each rt In Autodesk.Windows.ComponentManager.Ribbon.Tabs
+            If tabNames.Contains(rt.Title) Then rt.IsEnabled = enable
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The title of the active ribbon tab, or "" when none is active.
+    ''' </summary>
+    Public Shared Function GetRibbonTabName() As String
+        Dim rt = Autodesk.Windows.ComponentManager.Ribbon.ActiveTab
+        If rt Is Nothing Then Return ""
+        Return rt.Title
+    End Function
 End Class

@@ -37,7 +37,7 @@ Public Class LayerObjectClass
         ' An inward offset wider than the outline turns its sides round: nothing is left of it.
         For i = 0 To n - 1
             Dim a = pts(i), b = pts((i + 1) Mod n), c = result.Points(i), e = result.Points((i + 1) Mod n)
-            If (b.X - a.X) * (e.X - c.X) + (b.Y - a.Y) * (e.Y - c.Y) <= 0 Then
+            If inside AndAlso (b.X - a.X) * (e.X - c.X) + (b.Y - a.Y) * (e.Y - c.Y) <= 0 Then
                 result.Points.Clear()
                 Exit For
             End If

@@ -17,19 +17,14 @@ namespace Autodesk.Revit.ApplicationServices
         internal Document active;
         internal EventHandler<DocumentOpeningEventArgs> documentOpening;
         internal EventHandler<DocumentOpenedEventArgs> documentOpened;
-        internal EventHandler<DocumentSavingEventArgs> documentSaving;
         internal EventHandler<DocumentSavedEventArgs> documentSaved;
         internal EventHandler<DocumentSavingAsEventArgs> documentSavingAs;
-        internal EventHandler<DocumentSavedAsEventArgs> documentSavedAs;
-        internal EventHandler<DocumentClosingEventArgs> documentClosing;
         internal EventHandler<DocumentClosedEventArgs> documentClosed;
         internal EventHandler<FileImportingEventArgs> fileImporting;
         internal EventHandler<ApplicationInitializedEventArgs> applicationInitialized;
 
         public Application() { }
         public string VersionNumber => "2022";
-        public string VersionName => "Autodesk Revit 2022 (stand-in)";
-        public string VersionBuild => "stand-in";
         public AddInId ActiveAddInId { get; set; }
         public Creation.Application Create => new Creation.Application();
         public DocumentSet Documents
@@ -39,11 +34,8 @@ namespace Autodesk.Revit.ApplicationServices
 
         public event EventHandler<DocumentOpeningEventArgs> DocumentOpening { add => documentOpening += value; remove => documentOpening -= value; }
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened { add => documentOpened += value; remove => documentOpened -= value; }
-        public event EventHandler<DocumentSavingEventArgs> DocumentSaving { add => documentSaving += value; remove => documentSaving -= value; }
         public event EventHandler<DocumentSavedEventArgs> DocumentSaved { add => documentSaved += value; remove => documentSaved -= value; }
         public event EventHandler<DocumentSavingAsEventArgs> DocumentSavingAs { add => documentSavingAs += value; remove => documentSavingAs -= value; }
-        public event EventHandler<DocumentSavedAsEventArgs> DocumentSavedAs { add => documentSavedAs += value; remove => documentSavedAs -= value; }
-        public event EventHandler<DocumentClosingEventArgs> DocumentClosing { add => documentClosing += value; remove => documentClosing -= value; }
         public event EventHandler<DocumentClosedEventArgs> DocumentClosed { add => documentClosed += value; remove => documentClosed -= value; }
         public event EventHandler<FileImportingEventArgs> FileImporting { add => fileImporting += value; remove => fileImporting -= value; }
         public event EventHandler<ApplicationInitializedEventArgs> ApplicationInitialized { add => applicationInitialized += value; remove => applicationInitialized -= value; }
@@ -62,13 +54,11 @@ namespace Autodesk.Revit.ApplicationServices
         public bool RaiseFileImporting(Document document, string path, string format) =>
             !Raise(fileImporting, new FileImportingEventArgs(document, path, format));
 
-        public Document OpenDocumentFile(ModelPath modelPath, OpenOptions openOptions) => OpenDocumentFile(ModelPathUtils.ConvertModelPathToUserVisiblePath(modelPath));
         public Document OpenDocumentFile(string fileName)
         {
             var already = documents.FirstOrDefault(d => !d.linked && d.PathName == fileName);
             if (already != null) return active = already;
-            var type = fileName.EndsWith(".rfa", StringComparison.OrdinalIgnoreCase) ? DocumentType.Family : DocumentType.Project;
-            if (Raise(documentOpening, new DocumentOpeningEventArgs(fileName, type))) throw new Autodesk.Revit.Exceptions.OperationCanceledException("Opening was cancelled: " + fileName);
+            if (Raise(documentOpening, new DocumentOpeningEventArgs(fileName))) throw new Autodesk.Revit.Exceptions.OperationCanceledException("Opening was cancelled: " + fileName);
             if (!File.Exists(fileName)) throw new Autodesk.Revit.Exceptions.FileNotFoundException("The file does not exist: " + fileName);
             var doc = ModelFile.Read(this, fileName);
             Add(doc);
@@ -77,7 +67,6 @@ namespace Autodesk.Revit.ApplicationServices
         }
 
         // A new project: from a model file used as template, or empty when the name is empty.
-        public Document NewProjectDocument(UnitSystem unitSystem) => NewProjectDocument("");
         public Document NewProjectDocument(string templateFileName)
         {
             var doc = string.IsNullOrEmpty(templateFileName) ? ModelFile.Blank(this, false) : ModelFile.Read(this, templateFileName);
@@ -92,21 +81,21 @@ namespace Autodesk.Revit.ApplicationServices
             var doc = ModelFile.Read(this, templateFileName);
             doc.PathName = "";
             doc.Title = "Family" + (documents.Count + 1);
-            Add(doc);
+            Add(doc, false);
             return doc;
         }
 
-        internal void Add(Document doc)
+        internal void Add(Document doc, bool activate = true)
         {
             documents.Add(doc);
             lock (Document.open) Document.open.Add(doc);
-            if (!doc.linked) active = doc;
+            if (activate && !doc.linked) active = doc;
         }
         internal void Remove(Document doc)
         {
             documents.Remove(doc);
             lock (Document.open) Document.open.Remove(doc);
-            if (active == doc) active = documents.LastOrDefault(d => !d.linked);
+            if (active == doc) active = documents.LastOrDefault(d => !d.linked && !d.IsFamilyDocument);
         }
 
         // Linked models open read-only, once per path, while a link type uses them.
@@ -117,7 +106,7 @@ namespace Autodesk.Revit.ApplicationServices
             {
                 doc = ModelFile.Read(this, path);
                 doc.linked = true;
-                Add(doc);
+                Add(doc, false);
             }
             else if (doc != null && !load) Remove(doc);
             return doc;
@@ -129,14 +118,10 @@ namespace Autodesk.Revit.ApplicationServices
         readonly Application app;
         internal ControlledApplication(Application app) { this.app = app; }
         public string VersionNumber => app.VersionNumber;
-        public string VersionName => app.VersionName;
         public event EventHandler<DocumentOpeningEventArgs> DocumentOpening { add => app.DocumentOpening += value; remove => app.DocumentOpening -= value; }
         public event EventHandler<DocumentOpenedEventArgs> DocumentOpened { add => app.DocumentOpened += value; remove => app.DocumentOpened -= value; }
-        public event EventHandler<DocumentSavingEventArgs> DocumentSaving { add => app.DocumentSaving += value; remove => app.DocumentSaving -= value; }
         public event EventHandler<DocumentSavedEventArgs> DocumentSaved { add => app.DocumentSaved += value; remove => app.DocumentSaved -= value; }
         public event EventHandler<DocumentSavingAsEventArgs> DocumentSavingAs { add => app.DocumentSavingAs += value; remove => app.DocumentSavingAs -= value; }
-        public event EventHandler<DocumentSavedAsEventArgs> DocumentSavedAs { add => app.DocumentSavedAs += value; remove => app.DocumentSavedAs -= value; }
-        public event EventHandler<DocumentClosingEventArgs> DocumentClosing { add => app.DocumentClosing += value; remove => app.DocumentClosing -= value; }
         public event EventHandler<DocumentClosedEventArgs> DocumentClosed { add => app.DocumentClosed += value; remove => app.DocumentClosed -= value; }
         public event EventHandler<FileImportingEventArgs> FileImporting { add => app.FileImporting += value; remove => app.FileImporting -= value; }
         public event EventHandler<ApplicationInitializedEventArgs> ApplicationInitialized { add => app.ApplicationInitialized += value; remove => app.ApplicationInitialized -= value; }
@@ -145,7 +130,6 @@ namespace Autodesk.Revit.ApplicationServices
 
 namespace Autodesk.Revit.DB
 {
-    public enum DocumentType { Project, Family, Template, Other }
     public partial class OpenOptions
     {
         public bool Audit { get; set; }
@@ -163,7 +147,6 @@ namespace Autodesk.Revit.Creation
 
 namespace Autodesk.Revit.DB.Events
 {
-    public enum RevitAPIEventStatus { Succeeded, Failed, Cancelled }
 
     public abstract partial class RevitAPIEventArgs : EventArgs
     {
@@ -177,22 +160,16 @@ namespace Autodesk.Revit.DB.Events
         }
     }
     public abstract partial class RevitAPIPreEventArgs : RevitAPIEventArgs { public override bool Cancellable => true; }
-    public abstract partial class RevitAPIPostEventArgs : RevitAPIEventArgs { public RevitAPIEventStatus Status => RevitAPIEventStatus.Succeeded; }
+    public abstract partial class RevitAPIPostEventArgs : RevitAPIEventArgs { }
 
     public partial class DocumentOpeningEventArgs : RevitAPIPreEventArgs
     {
-        internal DocumentOpeningEventArgs(string path, DocumentType type) { PathName = path; DocumentType = type; }
+        internal DocumentOpeningEventArgs(string path) { PathName = path; }
         public string PathName { get; }
-        public DocumentType DocumentType { get; }
     }
     public partial class DocumentOpenedEventArgs : RevitAPIPostEventArgs
     {
         internal DocumentOpenedEventArgs(Document document) { Document = document; }
-        public Document Document { get; }
-    }
-    public partial class DocumentSavingEventArgs : RevitAPIPreEventArgs
-    {
-        internal DocumentSavingEventArgs(Document document) { Document = document; }
         public Document Document { get; }
     }
     public partial class DocumentSavedEventArgs : RevitAPIPostEventArgs
@@ -205,17 +182,6 @@ namespace Autodesk.Revit.DB.Events
         internal DocumentSavingAsEventArgs(Document document, string path) { Document = document; PathName = path; }
         public Document Document { get; }
         public string PathName { get; }
-    }
-    public partial class DocumentSavedAsEventArgs : RevitAPIPostEventArgs
-    {
-        internal DocumentSavedAsEventArgs(Document document, string original) { Document = document; OriginalPath = original; }
-        public Document Document { get; }
-        public string OriginalPath { get; }
-    }
-    public partial class DocumentClosingEventArgs : RevitAPIPreEventArgs
-    {
-        internal DocumentClosingEventArgs(Document document) { Document = document; }
-        public Document Document { get; }
     }
     public partial class DocumentClosedEventArgs : RevitAPIPostEventArgs
     {

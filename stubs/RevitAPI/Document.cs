@@ -29,9 +29,6 @@ namespace Autodesk.Revit.DB
 
         public Application Application => app;
         public bool IsFamilyDocument { get; }
-        public bool IsLinked => linked;
-        public bool IsReadOnly => linked;
-        public bool IsModifiable => openTx != null;
         public bool IsModified { get; internal set; }
         public string PathName { get; internal set; } = "";
         public string Title { get; internal set; } = "";
@@ -63,12 +60,12 @@ namespace Autodesk.Revit.DB
             return element;
         }
 
-        internal void Modified(Element element, object key)
+        internal void Modified(Element element)
         {
             if (loading) return;
             Require();
-            openTx.journal.Changed(element, key);
-            delta?.Changed(element, key);
+            openTx.journal.Changed(element);
+            delta?.Changed(element);
         }
 
         void Require()
@@ -142,12 +139,10 @@ namespace Autodesk.Revit.DB
             lock (Schema.registry) Schema.registry.Remove(schema.GUID);
         }
 
-        public void Save() => Save(new SaveOptions());
-        public void Save(SaveOptions options)
+        public void Save()
         {
             if (string.IsNullOrEmpty(PathName)) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document has never been saved.");
             NoTransaction();
-            if (app.Raise(app.documentSaving, new Events.DocumentSavingEventArgs(this))) throw new Autodesk.Revit.Exceptions.OperationCanceledException("Save was cancelled.");
             ModelFile.Write(this, PathName);
             IsModified = false;
             app.Raise(app.documentSaved, new Events.DocumentSavedEventArgs(this));
@@ -158,19 +153,16 @@ namespace Autodesk.Revit.DB
             NoTransaction();
             if (app.Raise(app.documentSavingAs, new Events.DocumentSavingAsEventArgs(this, filepath))) throw new Autodesk.Revit.Exceptions.OperationCanceledException("Save As was cancelled.");
             if (File.Exists(filepath) && !options.OverwriteExistingFile) throw new Autodesk.Revit.Exceptions.FileArgumentAlreadyExistsException("The file already exists: " + filepath);
-            var original = PathName;
             ModelFile.Write(this, filepath);
             PathName = filepath;
-            Title = Path.GetFileNameWithoutExtension(filepath);
+            Title = ModelFile.NameOf(filepath);
             IsModified = false;
-            app.Raise(app.documentSavedAs, new Events.DocumentSavedAsEventArgs(this, original));
         }
         public bool Close() => Close(true);
         public bool Close(bool saveModified)
         {
             NoTransaction();
             if (saveModified && IsModified && PathName != "") Save();
-            if (app.Raise(app.documentClosing, new Events.DocumentClosingEventArgs(this))) return false;
             app.Remove(this);
             app.Raise(app.documentClosed, new Events.DocumentClosedEventArgs(GetHashCode()));
             return true;
@@ -181,22 +173,16 @@ namespace Autodesk.Revit.DB
         }
     }
 
-    public partial class SaveOptions { }
     public partial class SaveAsOptions
     {
         public bool OverwriteExistingFile { get; set; }
-        public int MaximumBackups { get; set; }
-        public bool Compact { get; set; }
     }
 
     public partial class DocumentSet : IEnumerable<Document>
     {
         readonly List<Document> items = new List<Document>();
         public int Size => items.Count;
-        public bool IsEmpty => items.Count == 0;
-        public bool Contains(Document document) => items.Contains(document);
-        public bool Insert(Document document) { if (items.Contains(document)) return false; items.Add(document); return true; }
-        public void Erase(Document document) => items.Remove(document);
+        internal void Insert(Document document) => items.Add(document);
         public IEnumerator<Document> GetEnumerator() => items.GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => items.GetEnumerator();
     }
@@ -207,14 +193,11 @@ namespace Autodesk.Revit.DB
         internal readonly List<Element> added = new List<Element>();
         internal readonly List<Element> modified = new List<Element>();
         internal readonly List<Element> deleted = new List<Element>();
-        internal readonly Dictionary<Element, HashSet<object>> keys = new Dictionary<Element, HashSet<object>>();
         internal bool Empty => added.Count + modified.Count + deleted.Count == 0;
         internal virtual void Added(Element e) => added.Add(e);
-        internal virtual void Changed(Element e, object key)
+        internal virtual void Changed(Element e)
         {
             if (!added.Contains(e) && !modified.Contains(e)) modified.Add(e);
-            if (!keys.TryGetValue(e, out var set)) keys[e] = set = new HashSet<object>();
-            if (key != null) set.Add(key);
         }
         internal virtual void Deleted(Element e)
         {
@@ -226,10 +209,10 @@ namespace Autodesk.Revit.DB
     internal class Journal : Delta
     {
         internal readonly Dictionary<Element, Element> before = new Dictionary<Element, Element>();
-        internal override void Changed(Element e, object key)
+        internal override void Changed(Element e)
         {
             if (!added.Contains(e) && !before.ContainsKey(e)) before[e] = e.Snapshot();
-            base.Changed(e, key);
+            base.Changed(e);
         }
         internal override void Deleted(Element e)
         {
@@ -268,7 +251,7 @@ namespace Autodesk.Revit.DB
         public TransactionStatus Start(string name) { this.name = name; return Start(); }
         public TransactionStatus Start()
         {
-            if (HasStarted()) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The transaction has already been started.");
+            if (status == TransactionStatus.Started) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The transaction has already been started.");
             if (doc.openTx != null) throw new Autodesk.Revit.Exceptions.InvalidOperationException("Starting a new transaction is not permitted: another transaction is open in the document.");
             if (doc.linked) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document is read-only.");
             journal = new Journal();
@@ -283,7 +266,7 @@ namespace Autodesk.Revit.DB
             var failures = FailureCheck.Find(doc, journal);
             if (failures.Count > 0)
             {
-                var accessor = new FailuresAccessor(doc, this, failures);
+                var accessor = new FailuresAccessor(doc, failures);
                 var result = options.preprocessor?.PreprocessFailures(accessor) ?? FailureProcessingResult.Continue;
                 if (result == FailureProcessingResult.ProceedWithRollBack || accessor.UnresolvedErrors) return RollBack();
             }
@@ -310,10 +293,6 @@ namespace Autodesk.Revit.DB
     {
         internal IFailuresPreprocessor preprocessor;
         public FailureHandlingOptions SetFailuresPreprocessor(IFailuresPreprocessor preprocessor) { this.preprocessor = preprocessor; return this; }
-        public IFailuresPreprocessor GetFailuresPreprocessor() => preprocessor;
-        public FailureHandlingOptions SetClearAfterRollback(bool clear) => this;
-        public FailureHandlingOptions SetForcedModalHandling(bool forced) => this;
-        public FailureHandlingOptions SetDelayedMiniWarnings(bool delayed) => this;
     }
 
     public interface IFailuresPreprocessor
@@ -340,25 +319,19 @@ namespace Autodesk.Revit.DB
         public string GetDescriptionText() => text;
         public FailureSeverity GetSeverity() => severity;
         public ICollection<ElementId> GetFailingElementIds() => failing.ToList();
-        public bool HasResolutions() => false;
     }
 
     public partial class FailuresAccessor
     {
         readonly Document doc;
-        readonly Transaction transaction;
         readonly List<FailureMessageAccessor> messages;
-        internal FailuresAccessor(Document doc, Transaction transaction, List<FailureMessageAccessor> messages) { this.doc = doc; this.transaction = transaction; this.messages = messages; }
-        public Document GetDocument() => doc;
-        public string GetTransactionName() => transaction.GetName();
+        internal FailuresAccessor(Document doc, List<FailureMessageAccessor> messages) { this.doc = doc; this.messages = messages; }
         public IList<FailureMessageAccessor> GetFailureMessages() => messages.ToList();
-        public FailureSeverity GetSeverity() => messages.Count == 0 ? FailureSeverity.None : messages.Max(m => m.GetSeverity());
         public void DeleteWarning(FailureMessageAccessor failure)
         {
             if (failure.GetSeverity() != FailureSeverity.Warning) throw new Autodesk.Revit.Exceptions.ArgumentException("The failure is not a warning.");
             messages.Remove(failure);
         }
-        public void DeleteAllWarnings() => messages.RemoveAll(m => m.GetSeverity() == FailureSeverity.Warning);
         // Deleting the failing elements resolves the failures they caused.
         public void DeleteElements(IList<ElementId> idsToDelete)
         {

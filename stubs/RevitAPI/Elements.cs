@@ -32,10 +32,6 @@ namespace Autodesk.Revit.DB
         static readonly Dictionary<int, Category> all = new Dictionary<int, Category>();
         Category(int id) { Id = new ElementId(id); }
         public ElementId Id { get; }
-        public string Name => Enum.IsDefined(typeof(BuiltInCategory), Id.IntegerValue)
-            ? ((BuiltInCategory)Id.IntegerValue).ToString().Replace("OST_", "") : "Category " + Id.IntegerValue;
-        public static Category GetCategory(Document doc, BuiltInCategory category) => Get(new ElementId(category));
-        public static Category GetCategory(Document doc, ElementId categoryId) => Get(categoryId);
         internal static Category Get(ElementId id)
         {
             lock (all)
@@ -60,27 +56,23 @@ namespace Autodesk.Revit.DB
         internal XYZ point;
         internal double rotation;
         internal Curve curve;
-        internal ElementId[] materialIds = new ElementId[0];
         internal Dictionary<object, object> pars = new Dictionary<object, object>();
         internal List<Entity> entities = new List<Entity>();
         internal bool deleted;
 
         public ElementId Id => id;
         public Document Document => doc;
-        public virtual string Name { get => name; set { Touch(); name = value; } }
+        public string Name { get => name; set { Touch(); name = value; } }
         public Category Category => categoryId == null ? null : Category.Get(categoryId);
         public string UniqueId => uniqueId ?? doc.guid + "-" + id.IntegerValue.ToString("x8");
         public bool IsValidObject => !deleted;
-        public ElementId LevelId => levelId;
         public ElementId OwnerViewId => ownerViewId;
-        public ElementId GroupId => doc.elements.Values.OfType<Group>().FirstOrDefault(g => g.members.Contains(id))?.Id ?? ElementId.InvalidElementId;
         public virtual ElementId GetTypeId() => typeId;
         public void ChangeTypeId(ElementId typeId) { Touch(); this.typeId = typeId; }
-        public Location Location => point != null ? new LocationPoint(this) : curve != null ? (Location)new LocationCurve(this) : null;
-        public ICollection<ElementId> GetMaterialIds(bool returnPaintMaterials) => returnPaintMaterials ? new List<ElementId>() : materialIds.ToList();
+        public Location Location => point != null ? new LocationPoint(this) : null;
 
         // Marks the element changed in the open transaction (and throws outside one).
-        internal void Touch(object paramKey = null) => doc?.Modified(this, paramKey);
+        internal void Touch() => doc?.Modified(this);
 
         internal Element Snapshot()
         {
@@ -100,21 +92,9 @@ namespace Autodesk.Revit.DB
 
         // Parameters: built-in ones are keyed by their number, the others by name.
         public Parameter get_Parameter(BuiltInParameter parameterId) => FindParameter((int)parameterId);
-        public Parameter get_Parameter(string name) => FindParameter(name);
         public Parameter Parameter(BuiltInParameter parameterId) => FindParameter((int)parameterId);
         public Parameter Parameter(int parameterId) => FindParameter(parameterId);
-        public Parameter Parameter(string name) => FindParameter(name);
         public Parameter LookupParameter(string name) => FindParameter(name);
-        public IList<Parameter> GetParameters(string name) => FindParameter(name) is Parameter p ? new List<Parameter> { p } : new List<Parameter>();
-        public ParameterSet Parameters
-        {
-            get
-            {
-                var set = new ParameterSet();
-                foreach (var key in pars.Keys.Union(ParameterTable.Keys(GetType()).Cast<object>()).ToList()) set.Insert(FindParameter(key));
-                return set;
-            }
-        }
 
         internal Parameter FindParameter(object key)
         {
@@ -129,11 +109,6 @@ namespace Autodesk.Revit.DB
             {
                 case BuiltInParameter.ALL_MODEL_FAMILY_NAME:
                     return () => (this as ElementType ?? doc.GetElement(typeId) as ElementType)?.FamilyName ?? "";
-                case BuiltInParameter.ALL_MODEL_TYPE_NAME:
-                case BuiltInParameter.SYMBOL_NAME_PARAM:
-                    return () => this is ElementType ? Name : doc.GetElement(typeId)?.Name ?? "";
-                case BuiltInParameter.ELEM_TYPE_PARAM:
-                    return () => typeId;
             }
             return null;
         }
@@ -171,7 +146,6 @@ namespace Autodesk.Revit.DB
             return true;
         }
         public BoundingBoxXYZ get_BoundingBox(View view) => GetBox(out var a, out var b) ? new BoundingBoxXYZ { Min = a, Max = b } : null;
-        public BoundingBoxXYZ BoundingBox(View view) => get_BoundingBox(view);
         public GeometryElement get_Geometry(Options options)
         {
             if (this is ElementType || this is CurveElement || this is Grid || this is Dimension || !GetBox(out var a, out var b)) return null;
@@ -179,7 +153,7 @@ namespace Autodesk.Revit.DB
         }
         public GeometryElement Geometry(Options options) => get_Geometry(options);
 
-        // Moves and turns the element's own geometry (used by locations and ElementTransformUtils).
+        // Moves and turns the element's own geometry.
         internal void Apply(Transform t, double turn)
         {
             Touch();
@@ -197,16 +171,12 @@ namespace Autodesk.Revit.DB
         public static ChangeType GetChangeTypeElementAddition() => ChangeType.Addition;
         public static ChangeType GetChangeTypeElementDeletion() => ChangeType.Deletion;
         public static ChangeType GetChangeTypeAny() => ChangeType.Any;
-        public static ChangeType GetChangeTypeGeometry() => ChangeType.Geometry;
-        public static ChangeType GetChangeTypeParameter(ElementId parameterId) => new ChangeType(ChangeType.Kind.Parameter, parameterId.IntegerValue);
-        public static ChangeType GetChangeTypeParameter(Parameter parameter) => new ChangeType(ChangeType.Kind.Parameter, parameter.Key);
     }
 
     public partial class ElementType : Element
     {
         internal string familyName = "";
         public virtual string FamilyName => familyName;
-        public virtual bool CanBeDeleted => true;
         public ElementType Duplicate(string name)
         {
             if (doc.elements.Values.OfType<ElementType>().Any(t => t.GetType() == GetType() && t.FamilyName == FamilyName && t.Name == name))
@@ -219,8 +189,9 @@ namespace Autodesk.Revit.DB
     }
 
     // Built-in parameters an element class always carries, with their storage.
-    internal static class ParameterTable
+    internal static partial class ParameterTable
     {
+        static partial void AddMore();
         static readonly Dictionary<Type, Dictionary<int, StorageType>> table = new Dictionary<Type, Dictionary<int, StorageType>>();
         static void Add(Type t, params (BuiltInParameter, StorageType)[] items) => table[t] = items.ToDictionary(i => (int)i.Item1, i => i.Item2);
         static ParameterTable()
@@ -234,6 +205,7 @@ namespace Autodesk.Revit.DB
             Add(typeof(GenericForm), (BuiltInParameter.EXTRUSION_START_PARAM, StorageType.Double), (BuiltInParameter.EXTRUSION_END_PARAM, StorageType.Double));
             Add(typeof(FamilyInstance), (BuiltInParameter.FAMILY_LEVEL_PARAM, StorageType.ElementId), (BuiltInParameter.INSTANCE_SCHEDULE_ONLY_LEVEL_PARAM, StorageType.ElementId));
             Add(typeof(ProjectInfo), (BuiltInParameter.PROJECT_ISSUE_DATE, StorageType.String));
+            AddMore();
         }
         internal static StorageType? Find(Type t, int bip)
         {
@@ -241,17 +213,6 @@ namespace Autodesk.Revit.DB
                 if (table.TryGetValue(t, out var d) && d.TryGetValue(bip, out var st)) return st;
             return null;
         }
-        internal static IEnumerable<int> Keys(Type t)
-        {
-            for (; t != null; t = t.BaseType)
-                if (table.TryGetValue(t, out var d)) foreach (var k in d.Keys) yield return k;
-        }
-    }
-
-    public partial class Definition
-    {
-        internal Definition(string name) { Name = name; }
-        public string Name { get; }
     }
 
     public partial class Parameter
@@ -263,12 +224,8 @@ namespace Autodesk.Revit.DB
         internal Parameter(Element element, object key, StorageType storage) { this.element = element; Key = key; this.storage = storage; }
         internal Parameter(Element element, object key, Func<object> derived) : this(element, key, StorageOf(derived())) { this.derived = derived; }
 
-        public Definition Definition => new Definition(Key is int n ? (Enum.IsDefined(typeof(BuiltInParameter), n) ? ((BuiltInParameter)n).ToString() : n.ToString()) : (string)Key);
         public ElementId Id => Key is int n ? new ElementId(n) : ElementId.InvalidElementId;
-        public StorageType StorageType => storage;
         public bool IsReadOnly => derived != null;
-        public bool HasValue => derived != null || element.pars.ContainsKey(Key);
-        public Element Element => element;
         object Value => derived != null ? derived() : element.ParamValue(Key, Default(storage));
 
         public double AsDouble() => Value is double d ? d : Value is int i ? i : 0;
@@ -303,7 +260,7 @@ namespace Autodesk.Revit.DB
             if (storage == StorageType.Double && value is int i) value = (double)i;
             else if (storage == StorageType.Integer && value is double d) value = (int)Math.Round(d);
             else if (StorageOf(value) != storage) return false;
-            element.Touch(Key);
+            element.Touch();
             element.pars[Key] = value;
             return true;
         }
@@ -315,39 +272,16 @@ namespace Autodesk.Revit.DB
             st == StorageType.Double ? 0.0 : st == StorageType.Integer ? 0 : st == StorageType.String ? "" : (object)ElementId.InvalidElementId;
     }
 
-    public partial class ParameterSet : IEnumerable<Parameter>
-    {
-        readonly List<Parameter> items = new List<Parameter>();
-        public int Size => items.Count;
-        public bool IsEmpty => items.Count == 0;
-        public bool Insert(Parameter p) { items.Add(p); return true; }
-        public IEnumerator<Parameter> GetEnumerator() => items.GetEnumerator();
-        IEnumerator IEnumerable.GetEnumerator() => items.GetEnumerator();
-    }
-
     public partial class Location
     {
         internal readonly Element element;
         internal Location(Element element) { this.element = element; }
-        public bool Move(XYZ translation) { element.Apply(Transform.CreateTranslation(translation), 0); return true; }
-        public bool Rotate(Line axis, double angle)
-        {
-            element.Apply(Transform.CreateRotationAtPoint(axis.Direction, angle, axis.Origin), axis.Direction.Z < 0 ? -angle : angle);
-            return true;
-        }
     }
-
     public partial class LocationPoint : Location
     {
         internal LocationPoint(Element element) : base(element) { }
-        public XYZ Point { get => element.point; set { element.Touch(); element.point = value; } }
+        public XYZ Point => element.point;
         public double Rotation => element.rotation;
-    }
-
-    public partial class LocationCurve : Location
-    {
-        internal LocationCurve(Element element) : base(element) { }
-        public Curve Curve { get => element.curve; set { element.Touch(); element.curve = value; } }
     }
 
     public partial class Reference
@@ -360,13 +294,12 @@ namespace Autodesk.Revit.DB
 
     public static partial class ElementTransformUtils
     {
-        public static void MoveElement(Document document, ElementId elementId, XYZ translation) =>
-            document.GetElement(elementId).Apply(Transform.CreateTranslation(translation), 0);
         public static void MoveElements(Document document, ICollection<ElementId> elementIds, XYZ translation)
         {
-            foreach (var id in elementIds) MoveElement(document, id, translation);
+            foreach (var id in elementIds) document.GetElement(id).Apply(Transform.CreateTranslation(translation), 0);
         }
+        // Turns the element about the axis; the angle counts about the axis direction.
         public static void RotateElement(Document document, ElementId elementId, Line axis, double angle) =>
-            new Location(document.GetElement(elementId)).Rotate(axis, angle);
+            document.GetElement(elementId).Apply(Transform.CreateRotationAtPoint(axis.Direction, angle, axis.Origin), axis.Direction.Z < 0 ? -angle : angle);
     }
 }

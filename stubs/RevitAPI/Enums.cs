@@ -5,25 +5,22 @@ namespace Autodesk.Revit.DB
     public enum BuiltInCategory
     {
         INVALID = -1,
-        OST_Walls = -2000001, OST_Floors, OST_Roofs, OST_Ceilings, OST_Doors, OST_Windows, OST_Columns,
-        OST_StructuralColumns, OST_StructuralFraming, OST_StructuralFoundation, OST_Stairs, OST_Railings,
-        OST_Levels, OST_Grids, OST_Dimensions, OST_TextNotes, OST_Rooms, OST_RoomTags, OST_Furniture,
-        OST_GenericModel, OST_Lines, OST_ProfileFamilies, OST_EdgeSlab, OST_FloorOpening, OST_ShaftOpening,
-        OST_ArcWallRectOpening, OST_SWallRectOpening, OST_Schedules, OST_Views, OST_Materials,
-        OST_ProjectInformation, OST_RvtLinks, OST_IOSModelGroups, OST_DetailComponents, OST_FillPatterns,
-        OST_SketchLines, OST_Cameras, OST_Sections, OST_ReferencePlanes,
+        OST_Walls = -2000001, OST_Floors, OST_Roofs, OST_Doors, OST_Windows, OST_Columns, OST_StructuralColumns,
+        OST_StructuralFraming, OST_StructuralFoundation, OST_Stairs, OST_Levels, OST_Grids, OST_Dimensions,
+        OST_TextNotes, OST_Rooms, OST_RoomTags, OST_Furniture, OST_GenericModel, OST_Lines, OST_ProfileFamilies, OST_EdgeSlab,
+        OST_FloorOpening, OST_ShaftOpening, OST_ArcWallRectOpening, OST_SWallRectOpening, OST_Schedules,
+        OST_Views, OST_Materials, OST_ProjectInformation, OST_RvtLinks,
     }
 
     public enum BuiltInParameter
     {
         INVALID = -1,
-        ALL_MODEL_FAMILY_NAME = -1000001, ALL_MODEL_TYPE_NAME, SYMBOL_NAME_PARAM, ELEM_TYPE_PARAM,
-        LEVEL_ELEV, LEVEL_IS_STRUCTURAL, FAMILY_LEVEL_PARAM, FAMILY_BASE_LEVEL_PARAM, FAMILY_TOP_LEVEL_PARAM,
-        FAMILY_BASE_LEVEL_OFFSET_PARAM, FAMILY_TOP_LEVEL_OFFSET_PARAM, INSTANCE_SCHEDULE_ONLY_LEVEL_PARAM,
-        INSTANCE_REFERENCE_LEVEL_PARAM, YZ_JUSTIFICATION, Y_JUSTIFICATION, Y_OFFSET_VALUE, Z_JUSTIFICATION,
-        Z_OFFSET_VALUE, FLOOR_HAS_SLOPE_ARROW, FLOOR_HEIGHTABOVELEVEL_PARAM, FAMILY_NAME_PREFIX,
-        EXTRUSION_START_PARAM, EXTRUSION_END_PARAM, TEXT_SIZE, TEXT_FONT, TEXT_WIDTH_SCALE, TEXT_STYLE_ITALIC,
-        LINE_COLOR, SKETCH_LINE_STYLE, PROJECT_ISSUE_DATE, ALL_MODEL_MARK,
+        ALL_MODEL_FAMILY_NAME = -1000001, LEVEL_ELEV, LEVEL_IS_STRUCTURAL, FAMILY_LEVEL_PARAM, FAMILY_BASE_LEVEL_PARAM,
+        FAMILY_TOP_LEVEL_PARAM, FAMILY_BASE_LEVEL_OFFSET_PARAM, FAMILY_TOP_LEVEL_OFFSET_PARAM,
+        INSTANCE_SCHEDULE_ONLY_LEVEL_PARAM, INSTANCE_REFERENCE_LEVEL_PARAM, YZ_JUSTIFICATION, Y_JUSTIFICATION,
+        Y_OFFSET_VALUE, Z_JUSTIFICATION, Z_OFFSET_VALUE, FLOOR_HAS_SLOPE_ARROW, FLOOR_HEIGHTABOVELEVEL_PARAM,
+        FAMILY_NAME_PREFIX, EXTRUSION_START_PARAM, EXTRUSION_END_PARAM, TEXT_SIZE, TEXT_FONT, TEXT_WIDTH_SCALE,
+        TEXT_STYLE_ITALIC, LINE_COLOR, SKETCH_LINE_STYLE, PROJECT_ISSUE_DATE,
     }
 
     public enum StorageType { None, Integer, Double, String, ElementId }
@@ -36,9 +33,7 @@ namespace Autodesk.Revit.DB
     public enum TransactionStatus { Uninitialized, Started, RolledBack, Committed, Pending, Error, Proceed }
     public enum FailureSeverity { None, Warning, Error, DocumentCorruption }
     public enum FailureProcessingResult { Continue, ProceedWithCommit, ProceedWithRollBack, WaitForUserInput }
-    public enum ViewType { Undefined, FloorPlan, CeilingPlan, Elevation, ThreeD, Schedule, DrawingSheet, Legend, Section, Detail, DraftingView }
     public enum ViewFamily { Invalid, ThreeDimensional, FloorPlan, CeilingPlan, Section, Elevation, Drafting, Legend, Schedule, Sheet }
-    public enum ViewDetailLevel { Undefined, Coarse, Medium, Fine }
     public enum MaterialFunctionAssignment { None, Structure, Substrate, Insulation, Finish1, Finish2, Membrane, StructuralDeck }
     public enum FillPatternTarget { Drafting, Model }
     public enum FillPatternHostOrientation { ToView, ToHost, AsInHost }
@@ -48,14 +43,11 @@ namespace Autodesk.Revit.DB
         TEF_ALIGN_TOP = 8, TEF_ALIGN_BOTTOM = 16, TEF_ALIGN_MIDDLE = 32,
     }
     public enum HorizontalTextAlignment { Left, Center, Right }
-    public enum VerticalTextAlignment { Top, Middle, Bottom }
     public enum AnalyticalCurveSelector { WholeCurve, StartPoint, EndPoint }
     public enum BooleanOperationsType { Union, Difference, Intersect }
     public enum SetComparisonResult { Disjoint, Overlap, Subset, Superset, Equal, Adjacent }
     public enum BuiltInParameterGroup { INVALID = -1, PG_GEOMETRY, PG_CONSTRAINTS, PG_DATA, PG_TEXT, PG_MATERIALS }
     public enum FamilySource { Family, Project }
-    public enum UnitSystem { Metric, Imperial }
-    public enum LinkedFileStatus { Loaded, NotFound, Unloaded, Invalid }
 }
 
 namespace Autodesk.Revit.DB.Structure

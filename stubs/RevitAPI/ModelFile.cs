@@ -23,8 +23,8 @@
 // FamilySymbol), family-name (of a system type such as WallType), active="false" (a FamilySymbol not
 // yet activated), uid, point="x y z", rotation (radians), line="x0 y0 z0 x1 y1 z1",
 // arc="x0 y0 z0 x1 y1 z1 xm ym zm" (ends and a point on the arc), box="minx miny minz maxx maxy maxz",
-// size (a FamilySymbol's box around its insertion point, same form), materials="ids", members="ids"
-// (Group), joined="ids", refs="ids" (Dimension), view-type (View: FloorPlan, ThreeD, Section...),
+// size (a FamilySymbol's box around its insertion point, same form), members="ids"
+// (Group), joined="ids", refs="ids" (Dimension), template="true" (View),
 // view-family (ViewFamilyType: ThreeDimensional, FloorPlan...), text and width (TextNote), height
 // (Wall), structural (FamilyInstance: Column, Beam...), path (RevitLinkType), color="r g b"
 // (Material), elevation (Level, same as the LEVEL_ELEV parameter).
@@ -32,9 +32,10 @@
 // value="..."/>; <entity schema="GUID"> with <field name value/>, a map field holding <item key value/>,
 // a list field holding <item value/>; <layer width function material/> (compound structure of a wall,
 // floor or roof type); a nested <model family="true"> (the family document a Family was loaded from).
-// A family file (.rfa, family="true") names its family in the root's name and category attributes
-// (else the file name) and lists <familyparam name storage instance/> and <familytype name> holding
-// <param name storage value/>; its extrusions give the size of the family's instances.
+// A family file (.rfa, family="true") gives its family's category in the root's category attribute
+// and lists <familyparam name storage instance/> and <familytype name> holding <param name storage
+// value/> (the types' values); its Extrusion elements give the size of the family's instances. A
+// family loaded from a file takes the file's name.
 // Lengths are in feet, angles in radians, numbers in invariant culture.
 using System;
 using System.Collections.Generic;
@@ -48,8 +49,12 @@ using Autodesk.Revit.DB.Structure;
 
 namespace Autodesk.Revit.DB
 {
-    internal static class ModelFile
+    internal static partial class ModelFile
     {
+        // Hooks for other parts of the stand-in that keep more state in the model file.
+        static partial void ReadMore(Element e, XElement x);
+        static partial void WriteMore(Element e, XElement x);
+
         static readonly CultureInfo Inv = CultureInfo.InvariantCulture;
         static readonly Dictionary<string, Type> classes = typeof(Element).Assembly.GetTypes()
             .Where(t => typeof(Element).IsAssignableFrom(t)).ToDictionary(t => t.Name);
@@ -59,11 +64,14 @@ namespace Autodesk.Revit.DB
             XElement root;
             try { root = XDocument.Load(path).Root; }
             catch (Exception ex) { throw new Autodesk.Revit.Exceptions.InvalidOperationException("Not a model file of the stand-in: " + path + " (" + ex.Message + ")"); }
-            var doc = Load(app, root, null, Path.GetFileNameWithoutExtension(path), null);
+            var doc = Load(app, root, null, NameOf(path), null);
             doc.PathName = path;
-            doc.Title = Path.GetFileNameWithoutExtension(path);
+            doc.Title = NameOf(path);
             return doc;
         }
+
+        // The file name without folder and extension; the code writes paths with '\\'.
+        internal static string NameOf(string path) => Path.GetFileNameWithoutExtension(path.Substring(path.LastIndexOfAny(new[] { '/', '\\' }) + 1));
 
         internal static Document Blank(Application app, bool family) => Load(app, new XElement("model", new XAttribute("family", family)), family, "Family", null);
 
@@ -75,9 +83,8 @@ namespace Autodesk.Revit.DB
             foreach (var x in root.Elements("element")) doc.Add(ReadElement(x));
             if (doc.IsFamilyDocument)
             {
-                var owner = doc.OwnerFamily ?? doc.Add(new Family { name = (string)root.Attribute("name") ?? name });
+                var owner = doc.OwnerFamily ?? doc.Add(new Family { name = name });
                 owner.categoryId = owner.categoryId ?? category ?? Cat((string)root.Attribute("category"));
-                if (name != null && root.Attribute("name") == null) owner.name = name;
                 owner.fparams = root.Elements("familyparam").Select(p => new FamilyParameter((string)p.Attribute("name"),
                     Storage(p), (string)p.Attribute("instance") == "true")).ToList();
                 owner.types = root.Elements("familytype").Select(t =>
@@ -135,7 +142,6 @@ namespace Autodesk.Revit.DB
             if (A("line") != null) { var p = Points(A("line")); e.curve = Line.CreateBound(p[0], p[1]); }
             if (A("arc") != null) { var p = Points(A("arc")); e.curve = Arc.Create(p[0], p[1], p[2]); }
             if (A("box") != null) { var p = Points(A("box")); e.boxMin = p[0]; e.boxMax = p[1]; }
-            e.materialIds = Ids(A("materials"));
             e.joined = Ids(A("joined"));
             foreach (var p in x.Elements("param")) e.pars[Key(p)] = Value(p);
             foreach (var en in x.Elements("entity")) e.entities.Add(ReadEntity(en));
@@ -158,10 +164,7 @@ namespace Autodesk.Revit.DB
                     if (t is RevitLinkType link) link.path = A("path");
                     break;
                 case Level l when A("elevation") != null: l.pars[(int)BuiltInParameter.LEVEL_ELEV] = double.Parse(A("elevation"), Inv); break;
-                case View view:
-                    view.viewType = (ViewType)Enum.Parse(typeof(ViewType), A("view-type") ?? (view is View3D ? "ThreeD" : view is ViewSection ? "Section" : view is ViewPlan ? "FloorPlan" : "Undefined"));
-                    view.template = A("template") == "true";
-                    break;
+                case View view: view.template = A("template") == "true"; break;
                 case TextElement t: t.text = A("text") ?? ""; t.width = A("width") == null ? 0 : double.Parse(A("width"), Inv); break;
                 case Wall w: if (A("height") != null) w.height = double.Parse(A("height"), Inv); break;
                 case FamilyInstance i when A("structural") != null: i.structuralType = (StructuralType)Enum.Parse(typeof(StructuralType), A("structural")); break;
@@ -170,6 +173,7 @@ namespace Autodesk.Revit.DB
                 case Material m when A("color") != null: var c = A("color").Split(' ').Select(byte.Parse).ToArray(); m.color = new Color(c[0], c[1], c[2]); break;
                 case Dimension d: d.references = Ids(A("refs")).Select(i => new Reference(i, null)).ToArray(); break;
             }
+            ReadMore(e, x);
             return e;
         }
 
@@ -198,10 +202,8 @@ namespace Autodesk.Revit.DB
             var owner = doc.OwnerFamily;
             if (owner != null)
             {
-                root.Add(new XAttribute("name", owner.Name));
-                if (owner.categoryId != null) root.Add(new XAttribute("category", CatName(owner.categoryId)));
                 foreach (var p in owner.fparams)
-                    root.Add(new XElement("familyparam", new XAttribute("name", p.Definition.Name), new XAttribute("storage", p.StorageType), new XAttribute("instance", p.IsInstance ? "true" : "false")));
+                    root.Add(new XElement("familyparam", new XAttribute("name", p.name), new XAttribute("storage", p.storage), new XAttribute("instance", p.instance ? "true" : "false")));
                 foreach (var t in owner.types)
                     root.Add(new XElement("familytype", new XAttribute("name", t.Name), t.values.Select(kv => Param("name", kv.Key, kv.Value))));
             }
@@ -230,7 +232,6 @@ namespace Autodesk.Revit.DB
             if (e.curve is Line) A("line", Text(e.curve.GetEndPoint(0), e.curve.GetEndPoint(1)));
             if (e.curve is Arc arc) A("arc", Text(arc.GetEndPoint(0), arc.GetEndPoint(1), arc.Center + (((arc.GetEndPoint(0) + arc.GetEndPoint(1)) / 2 - arc.Center).IsZeroLength() ? arc.YDirection : ((arc.GetEndPoint(0) + arc.GetEndPoint(1)) / 2 - arc.Center).Normalize()) * arc.Radius));
             A("box", e.boxMin == null ? null : Text(e.boxMin, e.boxMax));
-            A("materials", IdsText(e.materialIds));
             A("joined", IdsText(e.joined));
             switch (e)
             {
@@ -247,7 +248,7 @@ namespace Autodesk.Revit.DB
                     if (t is ViewFamilyType v) A("view-family", v.viewFamily);
                     if (t is RevitLinkType link) A("path", link.path);
                     break;
-                case View view: A("view-type", view.viewType); A("template", view.template ? "true" : null); break;
+                case View view: A("template", view.template ? "true" : null); break;
                 case TextElement t: A("text", t.text); A("width", t.width == 0 ? (object)null : t.width); break;
                 case Wall w: A("height", w.height); break;
                 case FamilyInstance i: A("structural", i.structuralType); break;
@@ -256,6 +257,7 @@ namespace Autodesk.Revit.DB
                 case Material m: A("color", m.color.Red + " " + m.color.Green + " " + m.color.Blue); break;
                 case Dimension d: A("refs", IdsText(d.references.Select(r => r.ElementId))); break;
             }
+            WriteMore(e, x);
             foreach (var kv in e.pars) x.Add(kv.Key is int n ? Param("bip", Enum.IsDefined(typeof(BuiltInParameter), n) ? ((BuiltInParameter)n).ToString() : n.ToString(), kv.Value) : Param("name", (string)kv.Key, kv.Value));
             foreach (var en in e.entities)
                 x.Add(new XElement("entity", new XAttribute("schema", en.SchemaGUID), en.values.Select(kv => new XElement("field", new XAttribute("name", kv.Key),

@@ -10,14 +10,7 @@ namespace Autodesk.Revit.DB
     public partial class Level : Element
     {
         public double Elevation { get => ParamDouble(BuiltInParameter.LEVEL_ELEV); set => get_Parameter(BuiltInParameter.LEVEL_ELEV).Set(value); }
-        public double ProjectElevation => Elevation;
         public Reference GetPlaneReference() => new Reference(id, new Plane(new XYZ(0, 0, Elevation), XYZ.BasisZ));
-        public static Level Create(Document document, double elevation)
-        {
-            var level = document.Add(new Level { name = "Level " + (document.elements.Values.OfType<Level>().Count() + 1), categoryId = new ElementId(BuiltInCategory.OST_Levels) });
-            level.pars[(int)BuiltInParameter.LEVEL_ELEV] = elevation;
-            return level;
-        }
     }
 
     public partial class Grid : Element
@@ -30,7 +23,7 @@ namespace Autodesk.Revit.DB
     public partial class CompoundStructureLayer
     {
         public CompoundStructureLayer() { }
-        public CompoundStructureLayer(double width, MaterialFunctionAssignment function, ElementId materialId) { Width = width; Function = function; MaterialId = materialId; }
+        internal CompoundStructureLayer(double width, MaterialFunctionAssignment function, ElementId materialId) { Width = width; Function = function; MaterialId = materialId; }
         public double Width { get; set; }
         public MaterialFunctionAssignment Function { get; set; }
         public ElementId MaterialId { get; set; } = ElementId.InvalidElementId;
@@ -40,7 +33,7 @@ namespace Autodesk.Revit.DB
     public partial class CompoundStructure
     {
         List<CompoundStructureLayer> layers = new List<CompoundStructureLayer>();
-        public static CompoundStructure CreateSimpleCompoundStructure(IList<CompoundStructureLayer> layers)
+        internal static CompoundStructure CreateSimpleCompoundStructure(IList<CompoundStructureLayer> layers)
         {
             var cs = new CompoundStructure();
             cs.SetLayers(layers);
@@ -48,10 +41,8 @@ namespace Autodesk.Revit.DB
         }
         public IList<CompoundStructureLayer> GetLayers() => layers.Select(l => l.Copy()).ToList();
         public void SetLayers(IList<CompoundStructureLayer> layers) => this.layers = layers.Select(l => l.Copy()).ToList();
-        public int LayerCount => layers.Count;
         public int StructuralMaterialIndex { get; set; } = -1;
-        public double GetWidth() => layers.Sum(l => l.Width);
-        public double GetLayerWidth(int layerIdx) => layers[layerIdx].Width;
+        internal double GetWidth() => layers.Sum(l => l.Width);
         internal CompoundStructure Copy() => new CompoundStructure { layers = GetLayers().ToList(), StructuralMaterialIndex = StructuralMaterialIndex };
     }
 
@@ -77,13 +68,12 @@ namespace Autodesk.Revit.DB
         internal bool joinAllowed0 = true, joinAllowed1 = true;
         public WallType WallType => doc.GetElement(typeId) as WallType;
         public double Width => WallType?.Width ?? 0;
+        // A wall of the document's first wall type, 10 ft high on the level.
         public static Wall Create(Document document, Curve curve, ElementId levelId, bool structural)
         {
-            var type = document.elements.Values.OfType<WallType>().FirstOrDefault() ?? throw new Autodesk.Revit.Exceptions.InvalidOperationException("No wall type.");
-            return Create(document, curve, type.Id, levelId, 10, 0, false, structural);
+            var type = document.elements.Values.OfType<WallType>().FirstOrDefault() ?? throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document has no wall type.");
+            return document.Add(new Wall { curve = curve, typeId = type.Id, levelId = levelId, categoryId = new ElementId(BuiltInCategory.OST_Walls) });
         }
-        public static Wall Create(Document document, Curve curve, ElementId wallTypeId, ElementId levelId, double height, double offset, bool flip, bool structural) =>
-            document.Add(new Wall { curve = curve, typeId = wallTypeId, levelId = levelId, height = height, categoryId = new ElementId(BuiltInCategory.OST_Walls) });
         internal override bool GetBox(out XYZ min, out XYZ max)
         {
             if (boxMin != null || curve == null) return base.GetBox(out min, out max);
@@ -101,7 +91,6 @@ namespace Autodesk.Revit.DB
     {
         public static bool IsWallJoinAllowedAtEnd(Wall wall, int end) => end == 0 ? wall.joinAllowed0 : wall.joinAllowed1;
         public static void DisallowWallJoinAtEnd(Wall wall, int end) => SetJoin(wall, end, false);
-        public static void AllowWallJoinAtEnd(Wall wall, int end) => SetJoin(wall, end, true);
         static void SetJoin(Wall wall, int end, bool allowed)
         {
             wall.Touch();
@@ -124,7 +113,7 @@ namespace Autodesk.Revit.DB
         }
         public static void UnjoinGeometry(Document document, Element first, Element second)
         {
-            if (!AreElementsJoined(document, first, second)) throw new Autodesk.Revit.Exceptions.ArgumentException("The elements are not joined.");
+            if (!first.joined.Contains(second.Id)) throw new Autodesk.Revit.Exceptions.ArgumentException("The elements are not joined.");
             first.Touch(); second.Touch();
             first.joined = first.joined.Where(i => i != second.Id).ToArray();
             second.joined = second.joined.Where(i => i != first.Id).ToArray();
@@ -137,7 +126,6 @@ namespace Autodesk.Revit.DB
         public byte Red { get; set; }
         public byte Green { get; set; }
         public byte Blue { get; set; }
-        public bool IsValid => true;
         public override bool Equals(object obj) => obj is Color c && c.Red == Red && c.Green == Green && c.Blue == Blue;
         public override int GetHashCode() => Red << 16 | Green << 8 | Blue;
     }
@@ -148,34 +136,29 @@ namespace Autodesk.Revit.DB
         {
             Name = name; Target = target; HostOrientation = hostOrientation; Angle = angle; Spacing1 = spacing1; Spacing2 = spacing2;
         }
-        public string Name { get; set; }
-        public FillPatternTarget Target { get; set; }
-        public FillPatternHostOrientation HostOrientation { get; set; }
-        public double Angle { get; }
-        public double Spacing1 { get; }
-        public double Spacing2 { get; }
+        internal string Name { get; }
+        internal FillPatternTarget Target { get; }
+        internal FillPatternHostOrientation HostOrientation { get; }
+        internal double Angle { get; }
+        internal double Spacing1 { get; }
+        internal double Spacing2 { get; }
     }
 
     public partial class FillPatternElement : Element
     {
         internal FillPattern pattern;
-        public FillPattern GetFillPattern() => pattern;
         public static FillPatternElement Create(Document document, FillPattern fillPattern) =>
             document.Add(new FillPatternElement { name = fillPattern.Name, pattern = fillPattern });
-        public static FillPatternElement GetFillPatternElementByName(Document document, FillPatternTarget target, string name) =>
-            document.elements.Values.OfType<FillPatternElement>().FirstOrDefault(f => f.Name == name && f.pattern?.Target == target);
     }
 
     public partial class FilledRegionType : ElementType
     {
-        internal ElementId foregroundPattern = ElementId.InvalidElementId, backgroundPattern = ElementId.InvalidElementId;
-        internal Color foregroundColor = new Color(0, 0, 0), backgroundColor = new Color(0, 0, 0);
+        internal ElementId foregroundPattern = ElementId.InvalidElementId;
+        internal Color foregroundColor = new Color(0, 0, 0);
         internal bool masking;
         internal int lineWeight = 1;
         public ElementId ForegroundPatternId { get => foregroundPattern; set { Touch(); foregroundPattern = value; } }
-        public ElementId BackgroundPatternId { get => backgroundPattern; set { Touch(); backgroundPattern = value; } }
         public Color ForegroundPatternColor { get => Clone(foregroundColor); set { Touch(); foregroundColor = Clone(value); } }
-        public Color BackgroundPatternColor { get => Clone(backgroundColor); set { Touch(); backgroundColor = Clone(value); } }
         public bool IsMasking { get => masking; set { Touch(); masking = value; } }
         public int LineWeight { get => lineWeight; set { Touch(); lineWeight = value; } }
         static Color Clone(Color c) => new Color(c.Red, c.Green, c.Blue);
@@ -187,7 +170,6 @@ namespace Autodesk.Revit.DB
         internal string text = "";
         internal double width;
         public string Text { get => text; set { Touch(); text = value; } }
-        public XYZ Coord => point;
         public double Width { get => width; set { Touch(); width = value; } }
     }
 
@@ -197,15 +179,12 @@ namespace Autodesk.Revit.DB
         public TextNoteOptions(ElementId typeId) { TypeId = typeId; }
         public ElementId TypeId { get; set; } = ElementId.InvalidElementId;
         public HorizontalTextAlignment HorizontalAlignment { get; set; }
-        public VerticalTextAlignment VerticalAlignment { get; set; }
         public double Rotation { get; set; }
     }
 
     public partial class TextNote : TextElement
     {
         internal HorizontalTextAlignment alignment;
-        public TextNoteType TextNoteType => doc.GetElement(typeId) as TextNoteType;
-        public HorizontalTextAlignment HorizontalAlignment => alignment;
         public static TextNote Create(Document document, ElementId viewId, XYZ position, string text, ElementId typeId) =>
             Create(document, viewId, position, 0, text, new TextNoteOptions(typeId));
         public static TextNote Create(Document document, ElementId viewId, XYZ position, double width, string text, TextNoteOptions options)
@@ -223,70 +202,42 @@ namespace Autodesk.Revit.DB
     {
         internal Reference[] references = new Reference[0];
         internal FamilyParameter label;
-        public View View => doc.GetElement(ownerViewId) as View;
-        public Curve Curve => curve;
-        public ReferenceArray References { get { var a = new ReferenceArray(); foreach (var r in references) a.Append(r); return a; } }
-        public int NumberOfSegments => Math.Max(references.Length - 1, 0);
         public FamilyParameter FamilyLabel { get => label; set { Touch(); label = value; } }
-        // The distance between the two references measured along the dimension line.
-        public double? Value
-        {
-            get
-            {
-                if (references.Length != 2 || !(curve is Line line)) return null;
-                return Math.Abs((doc.ReferencePoint(references[1]) - doc.ReferencePoint(references[0])).DotProduct(line.Direction));
-            }
-        }
-        public string ValueString => Value?.ToString(System.Globalization.CultureInfo.InvariantCulture) ?? "";
+        public Curve Curve => curve;
     }
 
     public partial class CurveElement : Element
     {
         internal ElementId sketchPlane = ElementId.InvalidElementId;
         public Curve GeometryCurve => curve;
-        public SketchPlane SketchPlane => doc.GetElement(sketchPlane) as SketchPlane;
     }
     public partial class ModelCurve : CurveElement { }
     public partial class ModelLine : ModelCurve { }
     public partial class ModelArc : ModelCurve { }
-    public partial class DetailCurve : CurveElement { }
-    public partial class DetailLine : DetailCurve { }
 
     public partial class GroupType : ElementType { }
     public partial class Group : Element
     {
         internal ElementId[] members = new ElementId[0];
-        public GroupType GroupType => doc.GetElement(typeId) as GroupType;
         public IList<ElementId> GetMemberIds() => members.ToList();
     }
 
     public partial class View : Element
     {
-        internal ViewType viewType;
         internal bool template;
-        public ViewType ViewType => viewType;
         public bool IsTemplate => template;
-        public Level GenLevel => doc.GetElement(levelId) as Level;
-        internal static T Create<T>(Document document, ElementId viewFamilyTypeId, ViewFamily family, ViewType viewType) where T : View, new()
+        internal static T Create<T>(Document document, ElementId viewFamilyTypeId, ViewFamily family) where T : View, new()
         {
             if (!(document.GetElement(viewFamilyTypeId) is ViewFamilyType vft) || vft.ViewFamily != family)
                 throw new Autodesk.Revit.Exceptions.ArgumentException("viewFamilyTypeId is not a " + family + " view type.");
-            return document.Add(new T { name = viewType + " " + (document.elements.Values.OfType<T>().Count() + 1), typeId = viewFamilyTypeId, viewType = viewType, categoryId = new ElementId(BuiltInCategory.OST_Views) });
+            return document.Add(new T { name = family + " " + (document.elements.Values.OfType<T>().Count() + 1), typeId = viewFamilyTypeId, categoryId = new ElementId(BuiltInCategory.OST_Views) });
         }
     }
     public partial class View3D : View
     {
-        public static View3D CreateIsometric(Document document, ElementId viewFamilyTypeId) => Create<View3D>(document, viewFamilyTypeId, ViewFamily.ThreeDimensional, ViewType.ThreeD);
+        public static View3D CreateIsometric(Document document, ElementId viewFamilyTypeId) => Create<View3D>(document, viewFamilyTypeId, ViewFamily.ThreeDimensional);
     }
-    public partial class ViewPlan : View
-    {
-        public static ViewPlan Create(Document document, ElementId viewFamilyTypeId, ElementId levelId)
-        {
-            var view = Create<ViewPlan>(document, viewFamilyTypeId, ViewFamily.FloorPlan, ViewType.FloorPlan);
-            view.levelId = levelId;
-            return view;
-        }
-    }
+    public partial class ViewPlan : View { }
     public partial class ViewSection : View { }
     public partial class ViewFamilyType : ElementType
     {
@@ -299,13 +250,12 @@ namespace Autodesk.Revit.DB
         public Plane(XYZ origin, XYZ normal) { Origin = origin; Normal = normal; }
         public XYZ Origin { get; }
         public XYZ Normal { get; }
-        public static Plane CreateByNormalAndOrigin(XYZ normal, XYZ origin) => new Plane(origin, normal);
     }
 
     public partial class SketchPlane : Element
     {
-        public Plane GetPlane() => new Plane(point ?? XYZ.Zero, XYZ.BasisZ);
-        public static SketchPlane Create(Document document, Plane plane) => document.Add(new SketchPlane { point = plane.Origin });
+        internal Plane GetPlane() => new Plane(point ?? XYZ.Zero, XYZ.BasisZ);
+        static SketchPlane Create(Document document, Plane plane) => document.Add(new SketchPlane { point = plane.Origin });
         public static SketchPlane Create(Document document, ElementId levelId) =>
             document.Add(new SketchPlane { point = new XYZ(0, 0, ((Level)document.GetElement(levelId)).Elevation), levelId = levelId });
         public static SketchPlane Create(Document document, Reference reference) =>
@@ -319,34 +269,26 @@ namespace Autodesk.Revit.DB
     {
         internal Color color = new Color(127, 127, 127);
         public Color Color { get => new Color(color.Red, color.Green, color.Blue); set { Touch(); color = new Color(value.Red, value.Green, value.Blue); } }
-        public static ElementId Create(Document document, string name) =>
-            document.Add(new Material { name = name, categoryId = new ElementId(BuiltInCategory.OST_Materials) }).Id;
     }
 
     public partial class GenericForm : Element
     {
-        // The profile's plan box; the height runs from EXTRUSION_START_PARAM to EXTRUSION_END_PARAM above the sketch plane.
+        // A made extrusion keeps its profile's plan box at the sketch plane's height; its solid runs
+        // from EXTRUSION_START_PARAM to EXTRUSION_END_PARAM above that. Without those, the box as given.
         internal override bool GetBox(out XYZ min, out XYZ max)
         {
-            min = max = null;
-            if (boxMin == null) return false;
+            if (boxMin == null || !pars.ContainsKey((int)BuiltInParameter.EXTRUSION_END_PARAM)) return base.GetBox(out min, out max);
             double z0 = boxMin.Z, a = z0 + ParamDouble(BuiltInParameter.EXTRUSION_START_PARAM), b = z0 + ParamDouble(BuiltInParameter.EXTRUSION_END_PARAM);
             min = new XYZ(boxMin.X, boxMin.Y, Math.Min(a, b));
             max = new XYZ(boxMax.X, boxMax.Y, Math.Max(a, b));
             return true;
         }
     }
-    public partial class Extrusion : GenericForm
-    {
-        public bool IsSolid => true;
-        public double StartOffset => ParamDouble(BuiltInParameter.EXTRUSION_START_PARAM);
-        public double EndOffset => ParamDouble(BuiltInParameter.EXTRUSION_END_PARAM);
-    }
+    public partial class Extrusion : GenericForm { }
 
     public abstract partial class ModelPath
     {
         internal string path;
-        public bool Empty => string.IsNullOrEmpty(path);
     }
     public partial class FilePath : ModelPath { public FilePath(string path) { this.path = path; } }
     public static partial class ModelPathUtils
@@ -357,16 +299,13 @@ namespace Autodesk.Revit.DB
 
     public partial class RevitLinkOptions
     {
-        public RevitLinkOptions(bool relative) { IsRelative = relative; }
-        public bool IsRelative { get; }
+        public RevitLinkOptions(bool relative) { }
     }
     public partial class LinkLoadResult
     {
-        internal LinkLoadResult(ElementId id, LinkLoadResultType type) { ElementId = id; LoadResult = type; }
+        internal LinkLoadResult(ElementId id) { ElementId = id; }
         public ElementId ElementId { get; }
-        public LinkLoadResultType LoadResult { get; }
     }
-    public enum LinkLoadResultType { LinkLoaded, LinkNotFound, LinkOpenFailed }
 
     // A link type keeps the path of the linked model; the linked document opens read-only beside the host.
     public partial class RevitLinkType : ElementType
@@ -376,10 +315,9 @@ namespace Autodesk.Revit.DB
         {
             var file = ModelPathUtils.ConvertModelPathToUserVisiblePath(path);
             if (!System.IO.File.Exists(file)) throw new Autodesk.Revit.Exceptions.FileNotFoundException("The linked file does not exist: " + file);
-            var type = document.Add(new RevitLinkType { path = file, name = System.IO.Path.GetFileName(file), familyName = "Revit Link", categoryId = new ElementId(BuiltInCategory.OST_RvtLinks) });
-            return new LinkLoadResult(type.Id, LinkLoadResultType.LinkLoaded);
+            var type = document.Add(new RevitLinkType { path = file, name = ModelFile.NameOf(file) + System.IO.Path.GetExtension(file), familyName = "Revit Link", categoryId = new ElementId(BuiltInCategory.OST_RvtLinks) });
+            return new LinkLoadResult(type.Id);
         }
-        public string PathName => path;
         internal Document LinkDocument => doc.Application.LinkDocument(path);
     }
     public partial class RevitLinkInstance : Element

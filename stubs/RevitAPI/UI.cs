@@ -35,8 +35,6 @@ namespace Autodesk.Revit.UI
     {
         public ExternalCommandData(UIApplication application) { Application = application; }
         public UIApplication Application { get; }
-        public IDictionary<string, string> JournalData { get; set; } = new Dictionary<string, string>();
-        public View View => Application.ActiveUIDocument?.Document.ActiveView;
     }
 
     public partial class UIApplication
@@ -45,9 +43,8 @@ namespace Autodesk.Revit.UI
         public Autodesk.Revit.ApplicationServices.Application Application { get; }
         public AddInId ActiveAddInId => Application.ActiveAddInId;
         public UIDocument ActiveUIDocument => Application.active == null ? null : new UIDocument(Application.active);
-        public UIDocument OpenAndActivateDocument(string fileName) => new UIDocument(Application.active = Application.OpenDocumentFile(fileName));
         public UIDocument OpenAndActivateDocument(ModelPath modelPath, OpenOptions openOptions, bool detachAndPrompt) =>
-            OpenAndActivateDocument(ModelPathUtils.ConvertModelPathToUserVisiblePath(modelPath));
+            new UIDocument(Application.active = Application.OpenDocumentFile(ModelPathUtils.ConvertModelPathToUserVisiblePath(modelPath)));
         public event EventHandler<DialogBoxShowingEventArgs> DialogBoxShowing { add => TaskDialog.showing += value; remove => TaskDialog.showing -= value; }
     }
 
@@ -55,21 +52,16 @@ namespace Autodesk.Revit.UI
     {
         public UIDocument(Document document) { Document = document; }
         public Document Document { get; }
-        public Selection.Selection Selection => new Selection.Selection(Document);
-        public View ActiveView { get => Document.ActiveView; set => Document.ActiveView = value; }
-        public void RefreshActiveView() { }
     }
 
     public partial class UIControlledApplication
     {
         public UIControlledApplication(Autodesk.Revit.ApplicationServices.Application application, AddInId addInId = null)
         {
-            Application = application;
             ActiveAddInId = addInId ?? new AddInId(Guid.NewGuid());
             if (application.ActiveAddInId == null) application.ActiveAddInId = ActiveAddInId;
             ControlledApplication = new Autodesk.Revit.ApplicationServices.ControlledApplication(application);
         }
-        internal Autodesk.Revit.ApplicationServices.Application Application { get; }
         public Autodesk.Revit.ApplicationServices.ControlledApplication ControlledApplication { get; }
         public AddInId ActiveAddInId { get; }
         public event EventHandler<DialogBoxShowingEventArgs> DialogBoxShowing { add => TaskDialog.showing += value; remove => TaskDialog.showing -= value; }
@@ -80,11 +72,6 @@ namespace Autodesk.Revit.UI
             if (string.IsNullOrEmpty(tabName) || Ribbon.FindTab(tabName) != null) throw new Autodesk.Revit.Exceptions.ArgumentException("Tab " + tabName + " already exists or has no name.");
             Ribbon.Tabs.Add(new Autodesk.Windows.RibbonTab { Id = tabName, Title = tabName });
         }
-        public RibbonPanel CreateRibbonPanel(string panelName)
-        {
-            if (Ribbon.FindTab("Add-Ins") == null) CreateRibbonTab("Add-Ins");
-            return CreateRibbonPanel("Add-Ins", panelName);
-        }
         public RibbonPanel CreateRibbonPanel(string tabName, string panelName)
         {
             var tab = Ribbon.FindTab(tabName) ?? throw new Autodesk.Revit.Exceptions.ArgumentException("No tab " + tabName + ".");
@@ -93,13 +80,12 @@ namespace Autodesk.Revit.UI
             tab.Panels.Add(panel);
             return panel;
         }
-        public List<RibbonPanel> GetRibbonPanels() => GetRibbonPanels("Add-Ins");
         public List<RibbonPanel> GetRibbonPanels(string tabName) => Ribbon.FindTab(tabName)?.Panels.ToList() ?? new List<RibbonPanel>();
 
         readonly Dictionary<Guid, DockablePane> panes = new Dictionary<Guid, DockablePane>();
         public DockablePane GetDockablePane(DockablePaneId id)
         {
-            if (!panes.TryGetValue(id.Guid, out var pane)) panes[id.Guid] = pane = new DockablePane(id);
+            if (!panes.TryGetValue(id.Guid, out var pane)) panes[id.Guid] = pane = new DockablePane();
             return pane;
         }
     }
@@ -112,19 +98,16 @@ namespace Autodesk.Revit.UI
     public partial class DockablePane
     {
         bool shown;
-        internal DockablePane(DockablePaneId id) { Id = id; }
-        public DockablePaneId Id { get; }
         public bool IsShown() => shown;
-        public void Show() => shown = true;
         public void Hide() => shown = false;
     }
 
     public enum ContextualHelpType { None, Url, ChmFile, ContextId }
     public partial class ContextualHelp
     {
-        public ContextualHelp(ContextualHelpType helpType, string helpPath) { HelpType = helpType; HelpPath = helpPath; }
-        public ContextualHelpType HelpType { get; }
-        public string HelpPath { get; }
+        readonly ContextualHelpType type;
+        readonly string path;
+        public ContextualHelp(ContextualHelpType helpType, string helpPath) { type = helpType; path = helpPath; }
     }
 
     public abstract partial class RibbonItemData
@@ -150,7 +133,6 @@ namespace Autodesk.Revit.UI
         public PushButtonData(string name, string text, string assemblyName, string className) : base(name, text) { AssemblyName = assemblyName; ClassName = className; }
         public string AssemblyName { get; set; }
         public string ClassName { get; set; }
-        public string AvailabilityClassName { get; set; }
         internal override RibbonItem Make() => new PushButton(this);
     }
 
@@ -158,18 +140,14 @@ namespace Autodesk.Revit.UI
     {
         internal RibbonItem(RibbonItemData data)
         {
-            Name = data.Name; ItemText = data.Text; ToolTip = data.ToolTip; LongDescription = data.LongDescription; ToolTipImage = data.ToolTipImage; help = data.help;
+            Name = data.Name; ToolTip = data.ToolTip; LongDescription = data.LongDescription; ToolTipImage = data.ToolTipImage; help = data.help;
         }
         internal ContextualHelp help;
         public string Name { get; }
-        public string ItemText { get; set; }
         public string ToolTip { get; set; }
         public string LongDescription { get; set; }
         public Image ToolTipImage { get; set; }
-        public bool Enabled { get; set; } = true;
-        public bool Visible { get; set; } = true;
         public void SetContextualHelp(ContextualHelp contextualHelp) => help = contextualHelp;
-        public ContextualHelp GetContextualHelp() => help;
     }
     public abstract partial class RibbonButton : RibbonItem
     {
@@ -179,20 +157,16 @@ namespace Autodesk.Revit.UI
     }
     public partial class PushButton : RibbonButton
     {
-        internal PushButton(PushButtonData data) : base(data) { AssemblyName = data.AssemblyName; ClassName = data.ClassName; AvailabilityClassName = data.AvailabilityClassName; }
-        public string AssemblyName { get; set; }
-        public string ClassName { get; set; }
-        public string AvailabilityClassName { get; set; }
+        internal PushButton(PushButtonData data) : base(data) { AssemblyName = data.AssemblyName; ClassName = data.ClassName; }
+        public string AssemblyName { get; }
+        public string ClassName { get; }
     }
 
     public partial class RibbonPanel
     {
         internal readonly List<RibbonItem> items = new List<RibbonItem>();
-        internal RibbonPanel(string name) { Name = name; Title = name; }
+        internal RibbonPanel(string name) { Name = name; }
         public string Name { get; }
-        public string Title { get; set; }
-        public bool Enabled { get; set; } = true;
-        public bool Visible { get; set; } = true;
         public RibbonItem AddItem(RibbonItemData itemData)
         {
             if (items.Any(i => i.Name == itemData.Name)) throw new Autodesk.Revit.Exceptions.ArgumentException("Item " + itemData.Name + " already exists in the panel.");
@@ -200,7 +174,6 @@ namespace Autodesk.Revit.UI
             items.Add(item);
             return item;
         }
-        public IList<RibbonItem> GetItems() => items.ToList();
     }
 
     public enum TaskDialogResult { None = 0, Ok = 1, Cancel = 2, Retry = 4, Yes = 6, No = 7, Close = 8 }
@@ -210,14 +183,6 @@ namespace Autodesk.Revit.UI
     public partial class TaskDialog
     {
         internal static EventHandler<DialogBoxShowingEventArgs> showing;
-
-        public TaskDialog(string title) { Title = title; }
-        public string Title { get; }
-        public string MainInstruction { get; set; }
-        public string MainContent { get; set; }
-        public TaskDialogCommonButtons CommonButtons { get; set; }
-        public TaskDialogResult DefaultButton { get; set; }
-        public TaskDialogResult Show() => Show(Title, string.Join(Environment.NewLine, new[] { MainInstruction, MainContent }.Where(s => !string.IsNullOrEmpty(s))), CommonButtons);
 
         public static TaskDialogResult Show(string title, string mainInstruction) => Show(title, mainInstruction, TaskDialogCommonButtons.Close);
         public static TaskDialogResult Show(string title, string mainInstruction, TaskDialogCommonButtons buttons)
@@ -247,7 +212,6 @@ namespace Autodesk.Revit.UI
         readonly IExternalEventHandler handler;
         ExternalEvent(IExternalEventHandler handler) { this.handler = handler; }
         public static ExternalEvent Create(IExternalEventHandler handler) => new ExternalEvent(handler);
-        public bool IsPending { get { lock (raised) return raised.Contains(this); } }
         public ExternalEventRequest Raise()
         {
             lock (raised)
@@ -270,20 +234,8 @@ namespace Autodesk.Revit.UI
     }
 }
 
-namespace Autodesk.Revit.UI.Selection
-{
-    public partial class Selection
-    {
-        readonly Document doc;
-        internal Selection(Document doc) { this.doc = doc; }
-        public ICollection<ElementId> GetElementIds() => doc.selection.ToList();
-        public void SetElementIds(ICollection<ElementId> elementIds) => doc.selection = elementIds.ToList();
-    }
-}
-
 namespace Autodesk.Revit.DB
 {
-    public partial class Document { internal List<ElementId> selection = new List<ElementId>(); }
     public partial class ElementSet : System.Collections.Generic.IEnumerable<Element>
     {
         readonly List<Element> items = new List<Element>();

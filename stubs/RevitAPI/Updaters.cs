@@ -40,23 +40,12 @@ namespace Autodesk.Revit.DB
 
     public partial class ChangeType
     {
-        internal enum Kind { Addition, Deletion, Any, Geometry, Parameter }
-        internal readonly Kind kind;
-        internal readonly object key;
-        internal ChangeType(Kind kind, object key = null) { this.kind = kind; this.key = key; }
-        internal static readonly ChangeType Addition = new ChangeType(Kind.Addition), Deletion = new ChangeType(Kind.Deletion),
-            Any = new ChangeType(Kind.Any), Geometry = new ChangeType(Kind.Geometry);
-        public static ChangeType ConcatenateChangeTypes(ChangeType type1, ChangeType type2) => new ChangeType(Kind.Any, new[] { type1, type2 });
-        internal bool Matches(Element e, Delta d)
-        {
-            switch (kind)
-            {
-                case Kind.Addition: return d.added.Contains(e);
-                case Kind.Deletion: return d.deleted.Contains(e);
-                case Kind.Parameter: return d.modified.Contains(e) && d.keys.TryGetValue(e, out var k) && k.Contains(key);
-                default: return key is ChangeType[] both ? both.Any(c => c.Matches(e, d)) : d.modified.Contains(e);
-            }
-        }
+        internal enum Kind { Addition, Deletion, Any }
+        readonly Kind kind;
+        ChangeType(Kind kind) { this.kind = kind; }
+        internal static readonly ChangeType Addition = new ChangeType(Kind.Addition), Deletion = new ChangeType(Kind.Deletion), Any = new ChangeType(Kind.Any);
+        internal bool Matches(Element e, Delta d) =>
+            kind == Kind.Addition ? d.added.Contains(e) : kind == Kind.Deletion ? d.deleted.Contains(e) : d.modified.Contains(e);
     }
 
     public partial class UpdaterData
@@ -71,11 +60,6 @@ namespace Autodesk.Revit.DB
         public ICollection<ElementId> GetAddedElementIds() => Matching(delta.added);
         public ICollection<ElementId> GetModifiedElementIds() => Matching(delta.modified);
         public ICollection<ElementId> GetDeletedElementIds() => Matching(delta.deleted);
-        public bool IsChangeTriggered(ElementId id, ChangeType changeType)
-        {
-            var e = delta.added.Concat(delta.modified).Concat(delta.deleted).FirstOrDefault(x => x.Id == id);
-            return e != null && changeType.Matches(e, delta) && triggers.Any(t => t.filter.Passes(e));
-        }
     }
 
     public static partial class UpdaterRegistry
@@ -100,19 +84,10 @@ namespace Autodesk.Revit.DB
             registered.Add(new Registration { updater = updater, doc = document });
         }
         public static bool IsUpdaterRegistered(UpdaterId id) => registered.Any(r => r.updater.GetUpdaterId().Equals(id));
-        public static bool IsUpdaterRegistered(UpdaterId id, Document document) => registered.Any(r => r.updater.GetUpdaterId().Equals(id) && (r.doc == null || r.doc == document));
         public static void UnregisterUpdater(UpdaterId id) => registered.Remove(Find(id));
-        public static void UnregisterUpdater(UpdaterId id, Document document) => registered.Remove(Find(id));
 
         public static void AddTrigger(UpdaterId id, ElementFilter filter, ChangeType change) => Find(id).triggers.Add((null, filter, change));
         public static void AddTrigger(UpdaterId id, Document document, ElementFilter filter, ChangeType change) => Find(id).triggers.Add((document, filter, change));
-        public static void AddTrigger(UpdaterId id, Document document, ICollection<ElementId> elements, ChangeType change)
-        {
-            var ids = new HashSet<ElementId>(elements);
-            Find(id).triggers.Add((document, new PredicateFilter(e => ids.Contains(e.Id)), change));
-        }
-        public static void RemoveAllTriggers(UpdaterId id) => Find(id).triggers.Clear();
-        public static void RemoveDocumentTriggers(UpdaterId id, Document document) => Find(id).triggers.RemoveAll(t => t.doc == document);
 
         // Called by Transaction.Commit with everything the transaction changed.
         internal static void Run(Document doc, Delta changes)

@@ -1,4 +1,3 @@
-using Autodesk.Revit.DB.Electrical;
 using Autodesk.Revit.DB.Structure;
 using CadLib;
 using Graphics2DLib;

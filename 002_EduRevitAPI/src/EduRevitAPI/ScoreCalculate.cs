@@ -87,10 +87,10 @@ namespace EduRevitAPI
         {
             // Tdoc must already be set by LoadLink before this runs.
             List<ElementId> TelementIds =
-                GetElementClass.GetAllElementIdByEnum(Tdoc, "OST_Grids"); //老师
+                GetElementClass.GetAllElementIdByEnum(Tdoc, "20"); //老师（20：轴网）
             List<XYZ> Ms = GetIntersections(Tdoc, TelementIds);
             List<ElementId> MelementIds =
-                GetElementClass.GetAllElementIdByEnum(mdoc, "OST_Grids"); //学生
+                GetElementClass.GetAllElementIdByEnum(mdoc, "20"); //学生
             List<XYZ> Mss = GetIntersections(mdoc, MelementIds);
             // If either model has no crossing grids, MovePt is left unchanged and false tells the
             // caller not to move.
