@@ -22,10 +22,9 @@ namespace NewExam
             string limit = args.Length > 1 ? args[1] : null;
             string folder = Path.GetDirectoryName(package);
             Directory.CreateDirectory(folder);
-            // The model: a blank project that the stand-in writes in its own file format.
+            // The model, in the Revit stand-in's file format (stubs/RevitAPI/ModelFile.cs): one level.
             string model = Path.Combine(folder, Path.GetFileNameWithoutExtension(package) + ".rvt");
-            var doc = new Autodesk.Revit.ApplicationServices.Application().NewProjectDocument("");
-            doc.SaveAs(model, new Autodesk.Revit.DB.SaveAsOptions { OverwriteExistingFile = true });
+            File.WriteAllText(model, "<model version=\"2022\"><element id=\"1\" class=\"Level\" name=\"Level 1\" category=\"OST_Levels\" elevation=\"0\"/></model>");
             string extra = Path.Combine(folder, "readme.txt");
             File.WriteAllText(extra, "Model the project in the exam model and save it.");
 

@@ -164,7 +164,7 @@ Public Class RevitLibTests
         Assert.Equal("构造柱", Prop(sym, "ZGCODE"))
         Assert.Equal(10.0, E(doc, ids(0).IntegerValue).get_BoundingBox(Nothing).Max.Z)
         Assert.Null(ids(1))
-        Assert.Equal(2, New FilteredElementCollector(doc).OfClass(GetType(FamilyInstance)).GetElementCount())
+        Assert.Equal(2, New FilteredElementCollector(doc).OfClass(GetType(FamilyInstance)).ToElements().Count)
         Assert.Equal({"KL矩形截面250*500mm", "0.82021"}, {beam.Name, beam.LookupParameter("b").AsDouble().ToString("f5")})
         Dim square As New CurveArray
         For Each pts In {({0, 0, 1, 0}), ({1, 0, 1, 1}), ({1, 1, 0, 1}), ({0, 1, 0, 0})}

@@ -26,13 +26,13 @@ namespace UIClass.Tests
 
         static StuApplication Edu => (StuApplication)EduModule.EduApp;
 
-        // A package of one topic whose run model is a blank stand-in model; a timer makes it time-limited.
+        // A package of one topic whose run model is an empty stand-in model; a timer makes it time-limited.
         static string Package(string timer = null)
         {
             string dir = Path.Combine(Path.GetTempPath(), "uiclass-" + Guid.NewGuid().ToString("N"));
             string package = Path.Combine(dir, "exam.zip"), model = Path.Combine(dir, "exam.rvt");
             Directory.CreateDirectory(dir);
-            new Application().NewProjectDocument("").SaveAs(model);
+            File.WriteAllText(model, "<model version=\"2022\"/>");
             TeaApplication.NewProject(package, 2022, db => { db.ExamInfo.IsLimitTime = timer != null; db.ExamInfo.Timer = timer; });
             var tea = TeaApplication.CreateForRevit(package);
             tea.AddTopicDb(new DbToptip { TopicName = "Topic", MajorName = "BuildRebar", RunRvtPath = model });
@@ -133,7 +133,7 @@ namespace UIClass.Tests
             var doc = Open(out _);
             Edu.ProjectDb.ExamInfo.Timer = "00:10:00";
             doc.Close(false);
-            Edu.Dispose();
+            Edu.Dispose(); // the add-in holds the package open
             Assert.Equal("00:10:00", Saved(Edu.SrcPathInfo.FullName).ExamInfo.Timer);
         }
 
