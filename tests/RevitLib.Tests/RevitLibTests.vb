@@ -114,6 +114,19 @@ Public Class RevitLibTests
     End Sub
 
     <Fact>
+    Public Sub ListPropertyData_TakesTheEntityOfTheTypeCode()
+        Dim doc = Open("<element id='8' class='FamilyInstance' type='7' level='1' category='OST_StructuralColumns' point='0 0 0'/>")
+        Dim lx As List(Of PropertyData) = Nothing
+        Tx(doc, Sub()
+                    RevitDBOClass.AddProperty(E(doc, 7), RevitDBOClass.GetEntity("窗台", doc))
+                    RevitDBOClass.AddProperty(E(doc, 8), RevitDBOClass.GetEntity("基础", doc))
+                    lx = RevitDBOClass.GetListPropeyData(E(doc, 8), doc)
+                End Sub)
+        Assert.Equal("窗台", lx.First(Function(p) p.propertyName = "ZGCODE").propertyValue)
+        Assert.Equal("窗台", Prop(E(doc, 8), "ZGCODE"))
+    End Sub
+
+    <Fact>
     Public Sub Job19_FloorsAreNumberedFromElevations()
         Dim doc = Open("<element id='8' class='Level' name='B1' category='OST_Levels' elevation='-10'/>" &
                        "<element id='9' class='Level' name='L3' category='OST_Levels' elevation='20'/>")
@@ -173,6 +186,10 @@ Public Class RevitLibTests
         Dim yx = CreateDetailElement.NewColumnType_YX(doc, app, square, "300X300")
         Assert.Equal("楼板超高-300_300", yx.Family.Name)
         Assert.Same(yx, CreateDetailElement.NewColumnType_YX(doc, app, square, "300X300"))
+        Dim dl = CreateDetailElement.NewDLJCType_YX(doc, app, square, "J1")
+        Dim footing As ElementId = Nothing
+        Tx(doc, Sub() footing = CreateDetailElement.NewDLJC(doc, dl, XYZ.Zero, 0, l1))
+        Assert.Equal({"叠落基础-J1", "-1.476"}, {dl.Family.Name, E(doc, footing.IntegerValue).get_BoundingBox(Nothing).Min.Z.ToString("f3")})
     End Sub
 
     <Fact>
