@@ -1417,7 +1417,7 @@ Public Class CreateDetailElement
             noType.Parameter(BuiltInParameter.TEXT_FONT).Set("宋体")
             noType.Parameter(BuiltInParameter.TEXT_WIDTH_SCALE).Set(1)
             If textColor <> -1 Then
-                noType.Parameter(BuiltInParameter.LINE_COLOR).Set(0.0)
+                noType.Parameter(BuiltInParameter.LINE_COLOR).Set(textColor)
             End If
             noType.Parameter(BuiltInParameter.TEXT_STYLE_ITALIC).Set(isItalic)
             noType.Parameter(BuiltInParameter.SKETCH_LINE_STYLE).Set(0.0)

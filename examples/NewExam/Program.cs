@@ -36,9 +36,11 @@ namespace NewExam
             var tea = TeaApplication.CreateForRevit(package);
             var topic = new DbToptip { TopicName = "Topic 1", MajorName = "BuildRebar", VerifyName = "ScoreCalculate", RunRvtPath = model };
             topic.Zip.AddFile("All", model);
-            // The question: how many levels (algorithm 5, element count).
+            // The question: how many levels (algorithm 5, element count; type code 25 is levels,
+            // element 1 the teacher's level).
             var question = new TopicQuestion { QuestionNumber = 1, CorrespondingAlgorithm = 5, ElementName = "Levels", ScoreValue = 10 };
-            question.InstanceTypeStr.Add("OST_Levels");
+            question.InstanceTypeStr.Add("25");
+            question.ElementId.Add(1);
             var group = new TopicGroup { QuestionNumber = 1 };
             group.TopicDetails.Add(question);
             topic.XmlDb.TopicInfos.TopicDetails.Add(group);

@@ -52,7 +52,7 @@ namespace Autodesk.Revit.ApplicationServices
 
         // For the host: an import of a file was asked for; false when a handler cancelled it.
         public bool RaiseFileImporting(Document document, string path, string format) =>
-            !Raise(fileImporting, new FileImportingEventArgs(document, path, format));
+            !Raise(fileImporting, new FileImportingEventArgs(path));
 
         public Document OpenDocumentFile(string fileName)
         {
@@ -66,15 +66,6 @@ namespace Autodesk.Revit.ApplicationServices
             return doc;
         }
 
-        // A new project: from a model file used as template, or empty when the name is empty.
-        public Document NewProjectDocument(string templateFileName)
-        {
-            var doc = string.IsNullOrEmpty(templateFileName) ? ModelFile.Blank(this, false) : ModelFile.Read(this, templateFileName);
-            doc.PathName = "";
-            doc.Title = "Project" + (documents.Count + 1);
-            Add(doc);
-            return doc;
-        }
         public Document NewFamilyDocument(string templateFileName)
         {
             if (!File.Exists(templateFileName)) throw new Autodesk.Revit.Exceptions.FileNotFoundException("The template does not exist: " + templateFileName);
@@ -88,13 +79,11 @@ namespace Autodesk.Revit.ApplicationServices
         internal void Add(Document doc, bool activate = true)
         {
             documents.Add(doc);
-            lock (Document.open) Document.open.Add(doc);
             if (activate && !doc.linked) active = doc;
         }
         internal void Remove(Document doc)
         {
             documents.Remove(doc);
-            lock (Document.open) Document.open.Remove(doc);
             if (active == doc) active = documents.LastOrDefault(d => !d.linked && !d.IsFamilyDocument);
         }
 
@@ -160,42 +149,30 @@ namespace Autodesk.Revit.DB.Events
         }
     }
     public abstract partial class RevitAPIPreEventArgs : RevitAPIEventArgs { public override bool Cancellable => true; }
-    public abstract partial class RevitAPIPostEventArgs : RevitAPIEventArgs { }
 
     public partial class DocumentOpeningEventArgs : RevitAPIPreEventArgs
     {
         internal DocumentOpeningEventArgs(string path) { PathName = path; }
         public string PathName { get; }
     }
-    public partial class DocumentOpenedEventArgs : RevitAPIPostEventArgs
+    public partial class DocumentOpenedEventArgs : RevitAPIEventArgs
     {
         internal DocumentOpenedEventArgs(Document document) { Document = document; }
         public Document Document { get; }
     }
-    public partial class DocumentSavedEventArgs : RevitAPIPostEventArgs
+    public partial class DocumentSavedEventArgs : RevitAPIEventArgs
     {
         internal DocumentSavedEventArgs(Document document) { Document = document; }
         public Document Document { get; }
     }
-    public partial class DocumentSavingAsEventArgs : RevitAPIPreEventArgs
-    {
-        internal DocumentSavingAsEventArgs(Document document, string path) { Document = document; PathName = path; }
-        public Document Document { get; }
-        public string PathName { get; }
-    }
-    public partial class DocumentClosedEventArgs : RevitAPIPostEventArgs
-    {
-        internal DocumentClosedEventArgs(int id) { DocumentId = id; }
-        public int DocumentId { get; }
-    }
+    public partial class DocumentSavingAsEventArgs : RevitAPIPreEventArgs { }
+    public partial class DocumentClosedEventArgs : RevitAPIEventArgs { }
     public partial class FileImportingEventArgs : RevitAPIPreEventArgs
     {
-        internal FileImportingEventArgs(Document document, string path, string format) { Document = document; Path = path; Format = format; }
-        public Document Document { get; }
+        internal FileImportingEventArgs(string path) { Path = path; }
         public string Path { get; }
-        public string Format { get; }
     }
-    public partial class ApplicationInitializedEventArgs : RevitAPIPostEventArgs { }
+    public partial class ApplicationInitializedEventArgs : RevitAPIEventArgs { }
 }
 
 namespace Autodesk.Revit.Exceptions

@@ -71,12 +71,6 @@ namespace Autodesk.Revit.DB
         readonly List<ElementFilter> filters = new List<ElementFilter>();
 
         public FilteredElementCollector(Document document) { doc = document; scope = e => true; }
-        public FilteredElementCollector(Document document, ICollection<ElementId> elementIds)
-        {
-            doc = document;
-            var ids = new HashSet<ElementId>(elementIds);
-            scope = e => ids.Contains(e.Id);
-        }
         // The model elements a view shows: no types, views or non-graphic elements, and of the
         // view-specific ones only those owned by this view.
         public FilteredElementCollector(Document document, ElementId viewId)
@@ -98,8 +92,6 @@ namespace Autodesk.Revit.DB
         IEnumerable<Element> Items() => doc.elements.Values.ToList().Where(e => scope(e) && filters.All(f => f.Passes(e)));
         public IList<Element> ToElements() => Items().ToList();
         public ICollection<ElementId> ToElementIds() => Items().Select(e => e.Id).ToList();
-        public Element FirstElement() => Items().FirstOrDefault();
-        public int GetElementCount() => Items().Count();
         public IEnumerator<Element> GetEnumerator() => Items().GetEnumerator();
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }

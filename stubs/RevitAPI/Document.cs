@@ -14,7 +14,6 @@ namespace Autodesk.Revit.DB
 {
     public partial class Document
     {
-        internal static readonly List<Document> open = new List<Document>();
         internal readonly SortedDictionary<int, Element> elements = new SortedDictionary<int, Element>();
         internal readonly Application app;
         internal string guid = Guid.NewGuid().ToString();
@@ -34,19 +33,13 @@ namespace Autodesk.Revit.DB
         public string Title { get; internal set; } = "";
         public ProjectInfo ProjectInformation => elements.Values.OfType<ProjectInfo>().FirstOrDefault();
         public ProjectLocation ActiveProjectLocation => elements.Values.OfType<ProjectLocation>().FirstOrDefault();
-        public View ActiveView
-        {
-            get => GetElement(activeViewId) as View ?? elements.Values.OfType<View>().FirstOrDefault(v => !v.IsTemplate);
-            set => activeViewId = value?.Id;
-        }
+        public View ActiveView => GetElement(activeViewId) as View ?? elements.Values.OfType<View>().FirstOrDefault(v => !v.IsTemplate);
         public Creation.Document Create => new Creation.Document(this);
         public Creation.FamilyItemFactory FamilyCreate => IsFamilyDocument ? new Creation.FamilyItemFactory(this) : null;
         public Family OwnerFamily => IsFamilyDocument ? elements.Values.OfType<Family>().FirstOrDefault() : null;
         public FamilyManager FamilyManager => IsFamilyDocument ? new FamilyManager(OwnerFamily) : null;
 
         public Element GetElement(ElementId id) => id != null && elements.TryGetValue(id.IntegerValue, out var e) ? e : null;
-        public Element GetElement(string uniqueId) => elements.Values.FirstOrDefault(e => e.UniqueId == uniqueId);
-        public Element GetElement(Reference reference) => GetElement(reference?.ElementId);
 
         internal T Add<T>(T element) where T : Element
         {
@@ -151,7 +144,7 @@ namespace Autodesk.Revit.DB
         public void SaveAs(string filepath, SaveAsOptions options)
         {
             NoTransaction();
-            if (app.Raise(app.documentSavingAs, new Events.DocumentSavingAsEventArgs(this, filepath))) throw new Autodesk.Revit.Exceptions.OperationCanceledException("Save As was cancelled.");
+            if (app.Raise(app.documentSavingAs, new Events.DocumentSavingAsEventArgs())) throw new Autodesk.Revit.Exceptions.OperationCanceledException("Save As was cancelled.");
             if (File.Exists(filepath) && !options.OverwriteExistingFile) throw new Autodesk.Revit.Exceptions.FileArgumentAlreadyExistsException("The file already exists: " + filepath);
             ModelFile.Write(this, filepath);
             PathName = filepath;
@@ -164,7 +157,7 @@ namespace Autodesk.Revit.DB
             NoTransaction();
             if (saveModified && IsModified && PathName != "") Save();
             app.Remove(this);
-            app.Raise(app.documentClosed, new Events.DocumentClosedEventArgs(GetHashCode()));
+            app.Raise(app.documentClosed, new Events.DocumentClosedEventArgs());
             return true;
         }
         void NoTransaction()
@@ -178,13 +171,11 @@ namespace Autodesk.Revit.DB
         public bool OverwriteExistingFile { get; set; }
     }
 
-    public partial class DocumentSet : IEnumerable<Document>
+    public partial class DocumentSet
     {
         readonly List<Document> items = new List<Document>();
         public int Size => items.Count;
         internal void Insert(Document document) => items.Add(document);
-        public IEnumerator<Document> GetEnumerator() => items.GetEnumerator();
-        IEnumerator IEnumerable.GetEnumerator() => items.GetEnumerator();
     }
 
     // What one transaction (or one updater run) added, changed and deleted.
@@ -240,9 +231,6 @@ namespace Autodesk.Revit.DB
 
         public Transaction(Document document) : this(document, "") { }
         public Transaction(Document document, string name) { doc = document; this.name = name; }
-        public string GetName() => name;
-        public void SetName(string name) => this.name = name;
-        public TransactionStatus GetStatus() => status;
         public bool HasStarted() => status != TransactionStatus.Uninitialized;
         public bool HasEnded() => status == TransactionStatus.Committed || status == TransactionStatus.RolledBack;
         public FailureHandlingOptions GetFailureHandlingOptions() => options;
@@ -300,13 +288,7 @@ namespace Autodesk.Revit.DB
         FailureProcessingResult PreprocessFailures(FailuresAccessor failuresAccessor);
     }
 
-    public partial class FailureDefinitionId
-    {
-        public FailureDefinitionId(Guid guid) { Guid = guid; }
-        public Guid Guid { get; }
-        public override bool Equals(object obj) => obj is FailureDefinitionId f && f.Guid == Guid;
-        public override int GetHashCode() => Guid.GetHashCode();
-    }
+    public partial class FailureDefinitionId { }
 
     public partial class FailureMessageAccessor
     {
@@ -345,8 +327,7 @@ namespace Autodesk.Revit.DB
     // one type in one place give a warning; an instance whose top is not above its base is an error.
     internal static class FailureCheck
     {
-        internal static readonly FailureDefinitionId Identical = new FailureDefinitionId(new Guid("6d1e0f43-6b83-4c5f-9a51-1a7d7f0c2b01"));
-        internal static readonly FailureDefinitionId NoHeight = new FailureDefinitionId(new Guid("6d1e0f43-6b83-4c5f-9a51-1a7d7f0c2b02"));
+        internal static readonly FailureDefinitionId Identical = new FailureDefinitionId(), NoHeight = new FailureDefinitionId();
         internal static List<FailureMessageAccessor> Find(Document doc, Delta changes)
         {
             var found = new List<FailureMessageAccessor>();

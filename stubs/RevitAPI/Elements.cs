@@ -11,20 +11,17 @@ using Autodesk.Revit.DB.ExtensibleStorage;
 
 namespace Autodesk.Revit.DB
 {
-    public partial class ElementId : IEquatable<ElementId>, IComparable<ElementId>
+    public partial class ElementId : IEquatable<ElementId>
     {
         public ElementId(int id) { IntegerValue = id; }
         public ElementId(BuiltInCategory category) : this((int)category) { }
-        public ElementId(BuiltInParameter parameter) : this((int)parameter) { }
         public int IntegerValue { get; }
         public static ElementId InvalidElementId => new ElementId(-1);
         public bool Equals(ElementId other) => !(other is null) && other.IntegerValue == IntegerValue;
         public override bool Equals(object obj) => Equals(obj as ElementId);
         public override int GetHashCode() => IntegerValue;
-        public int CompareTo(ElementId other) => IntegerValue.CompareTo(other.IntegerValue);
         public static bool operator ==(ElementId a, ElementId b) => a is null ? b is null : a.Equals(b);
         public static bool operator !=(ElementId a, ElementId b) => !(a == b);
-        public override string ToString() => IntegerValue.ToString();
     }
 
     public partial class Category
@@ -224,7 +221,6 @@ namespace Autodesk.Revit.DB
         internal Parameter(Element element, object key, StorageType storage) { this.element = element; Key = key; this.storage = storage; }
         internal Parameter(Element element, object key, Func<object> derived) : this(element, key, StorageOf(derived())) { this.derived = derived; }
 
-        public ElementId Id => Key is int n ? new ElementId(n) : ElementId.InvalidElementId;
         public bool IsReadOnly => derived != null;
         object Value => derived != null ? derived() : element.ParamValue(Key, Default(storage));
 
@@ -280,7 +276,6 @@ namespace Autodesk.Revit.DB
     public partial class LocationPoint : Location
     {
         internal LocationPoint(Element element) : base(element) { }
-        public XYZ Point => element.point;
         public double Rotation => element.rotation;
     }
 

@@ -4,7 +4,6 @@ namespace Autodesk.Revit.DB
 {
     public enum BuiltInCategory
     {
-        INVALID = -1,
         OST_Walls = -2000001, OST_Floors, OST_Roofs, OST_Doors, OST_Windows, OST_Columns, OST_StructuralColumns,
         OST_StructuralFraming, OST_StructuralFoundation, OST_Stairs, OST_Levels, OST_Grids, OST_Dimensions,
         OST_TextNotes, OST_Rooms, OST_RoomTags, OST_Furniture, OST_GenericModel, OST_Lines, OST_ProfileFamilies, OST_EdgeSlab,
@@ -14,7 +13,6 @@ namespace Autodesk.Revit.DB
 
     public enum BuiltInParameter
     {
-        INVALID = -1,
         ALL_MODEL_FAMILY_NAME = -1000001, LEVEL_ELEV, LEVEL_IS_STRUCTURAL, FAMILY_LEVEL_PARAM, FAMILY_BASE_LEVEL_PARAM,
         FAMILY_TOP_LEVEL_PARAM, FAMILY_BASE_LEVEL_OFFSET_PARAM, FAMILY_TOP_LEVEL_OFFSET_PARAM,
         INSTANCE_SCHEDULE_ONLY_LEVEL_PARAM, INSTANCE_REFERENCE_LEVEL_PARAM, YZ_JUSTIFICATION, Y_JUSTIFICATION,
@@ -24,39 +22,30 @@ namespace Autodesk.Revit.DB
     }
 
     public enum StorageType { None, Integer, Double, String, ElementId }
-    public enum ChangePriority
-    {
-        Annotations, DoorsOpeningsWindows, FamilySymbolsNamesPatternsLinks, FloorsRoofsStructuralWalls,
-        GridsLevelsReferencePlanes, MEPAccessoriesFittingsSegmentsWires, MEPCalculations, MEPFixtures,
-        MEPSystems, Rebar, RoomsSpacesZones, Structure, Views,
-    }
-    public enum TransactionStatus { Uninitialized, Started, RolledBack, Committed, Pending, Error, Proceed }
-    public enum FailureSeverity { None, Warning, Error, DocumentCorruption }
-    public enum FailureProcessingResult { Continue, ProceedWithCommit, ProceedWithRollBack, WaitForUserInput }
-    public enum ViewFamily { Invalid, ThreeDimensional, FloorPlan, CeilingPlan, Section, Elevation, Drafting, Legend, Schedule, Sheet }
-    public enum MaterialFunctionAssignment { None, Structure, Substrate, Insulation, Finish1, Finish2, Membrane, StructuralDeck }
-    public enum FillPatternTarget { Drafting, Model }
-    public enum FillPatternHostOrientation { ToView, ToHost, AsInHost }
-    public enum TextAlignFlags
-    {
-        TEF_ALIGN_LEFT = 1, TEF_ALIGN_RIGHT = 2, TEF_ALIGN_CENTER = 4,
-        TEF_ALIGN_TOP = 8, TEF_ALIGN_BOTTOM = 16, TEF_ALIGN_MIDDLE = 32,
-    }
+    public enum ChangePriority { Annotations, FamilySymbolsNamesPatternsLinks, FloorsRoofsStructuralWalls }
+    public enum TransactionStatus { Uninitialized, Started, RolledBack, Committed }
+    public enum FailureSeverity { Warning, Error }
+    public enum FailureProcessingResult { Continue, ProceedWithCommit, ProceedWithRollBack }
+    public enum ViewFamily { Invalid, ThreeDimensional }
+    public enum MaterialFunctionAssignment { None, Structure, Finish1, Finish2 }
+    public enum FillPatternTarget { Model }
+    public enum FillPatternHostOrientation { ToView }
+    public enum TextAlignFlags { TEF_ALIGN_RIGHT = 2, TEF_ALIGN_CENTER = 4 }
     public enum HorizontalTextAlignment { Left, Center, Right }
-    public enum AnalyticalCurveSelector { WholeCurve, StartPoint, EndPoint }
-    public enum BooleanOperationsType { Union, Difference, Intersect }
-    public enum SetComparisonResult { Disjoint, Overlap, Subset, Superset, Equal, Adjacent }
-    public enum BuiltInParameterGroup { INVALID = -1, PG_GEOMETRY, PG_CONSTRAINTS, PG_DATA, PG_TEXT, PG_MATERIALS }
-    public enum FamilySource { Family, Project }
+    public enum AnalyticalCurveSelector { WholeCurve, StartPoint }
+    public enum BooleanOperationsType { Intersect }
+    public enum SetComparisonResult { Disjoint, Overlap, Equal }
+    public enum BuiltInParameterGroup { PG_GEOMETRY }
+    public enum FamilySource { Family }
 }
 
 namespace Autodesk.Revit.DB.Structure
 {
-    public enum StructuralType { NonStructural, Beam, Brace, Column, Footing, UnknownFraming }
+    public enum StructuralType { NonStructural, Beam, Column }
 }
 
 namespace Autodesk.Revit.DB.ExtensibleStorage
 {
-    public enum AccessLevel { Public, Vendor, Application }
+    public enum AccessLevel { Public }
     public enum ContainerType { Simple, Array, Map }
 }

@@ -9,7 +9,7 @@ namespace Autodesk.Revit.DB
     public partial class Floor { public FloorType FloorType => doc.GetElement(typeId) as FloorType; }
     public partial class RoofBase { public RoofType RoofType => doc.GetElement(typeId) as RoofType; }
     public partial class WallFoundation : Element { }
-    public partial class HostedSweep : HostObject { }
+    public partial class HostedSweep : Element { }
     public partial class Opening : Element { }
     public partial class ViewSchedule : View { }
 

@@ -25,7 +25,7 @@
 // arc="x0 y0 z0 x1 y1 z1 xm ym zm" (ends and a point on the arc), box="minx miny minz maxx maxy maxz",
 // size (a FamilySymbol's box around its insertion point, same form), members="ids"
 // (Group), joined="ids", refs="ids" (Dimension), template="true" (View),
-// view-family (ViewFamilyType: ThreeDimensional, FloorPlan...), text and width (TextNote), height
+// view-family (ViewFamilyType: ThreeDimensional), text and width (TextNote), height
 // (Wall), structural (FamilyInstance: Column, Beam...), path (RevitLinkType), color="r g b"
 // (Material), elevation (Level, same as the LEVEL_ELEV parameter).
 // Children of an element: <param bip="NAME or number" | name="..." storage="Double|Integer|String|ElementId"
@@ -72,8 +72,6 @@ namespace Autodesk.Revit.DB
 
         // The file name without folder and extension; the code writes paths with '\\'.
         internal static string NameOf(string path) => Path.GetFileNameWithoutExtension(path.Substring(path.LastIndexOfAny(new[] { '/', '\\' }) + 1));
-
-        internal static Document Blank(Application app, bool family) => Load(app, new XElement("model", new XAttribute("family", family)), family, "Family", null);
 
         internal static Document Load(Application app, XElement root, bool? family, string name, ElementId category)
         {

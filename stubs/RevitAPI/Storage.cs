@@ -1,6 +1,7 @@
 // Part of the stand-in for the Revit API (Revit is a CAD host that no package registry serves):
-// extensible storage. Schemas are kept in memory by GUID (Finish replaces an earlier schema of the
-// same GUID); an entity holds string fields, string maps and string lists by field name.
+// extensible storage. Schemas are kept in memory by GUID (Finish gives back an earlier schema of the
+// same GUID and definition, and refuses a different one); an entity holds string fields, string maps
+// and string lists by field name.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -9,21 +10,17 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
 {
     public partial class Field
     {
-        internal Field(Schema schema, FieldBuilder b) { Schema = schema; FieldName = b.name; ContainerType = b.container; ValueType = b.valueType; KeyType = b.keyType; Documentation = b.documentation; }
+        internal Field(Schema schema, FieldBuilder b) { Schema = schema; FieldName = b.name; ContainerType = b.container; }
         public Schema Schema { get; }
         public string FieldName { get; }
         public ContainerType ContainerType { get; }
-        public Type ValueType { get; }
-        public Type KeyType { get; }
-        public string Documentation { get; }
     }
 
     public partial class FieldBuilder
     {
-        internal string name, documentation = "";
+        internal string name;
         internal ContainerType container;
-        internal Type valueType, keyType;
-        public FieldBuilder SetDocumentation(string documentation) { this.documentation = documentation; return this; }
+        public FieldBuilder SetDocumentation(string documentation) => this;
     }
 
     public partial class SchemaBuilder
@@ -34,7 +31,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public SchemaBuilder(Guid guid) { this.guid = guid; }
         public SchemaBuilder SetReadAccessLevel(AccessLevel level) => this;
         public SchemaBuilder SetWriteAccessLevel(AccessLevel level) => this;
-        public SchemaBuilder SetVendorId(string vendorId) => this;
         public SchemaBuilder SetSchemaName(string schemaName) { name = schemaName; return this; }
         public FieldBuilder AddSimpleField(string fieldName, Type fieldType) => AddField(fieldName, ContainerType.Simple, fieldType, null);
         public FieldBuilder AddArrayField(string fieldName, Type fieldType) => AddField(fieldName, ContainerType.Array, fieldType, null);
@@ -43,7 +39,7 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         {
             if (string.IsNullOrEmpty(fieldName) || fields.Any(f => f.name == fieldName)) throw new Autodesk.Revit.Exceptions.ArgumentException("Invalid or repeated field name: " + fieldName);
             if (valueType != typeof(string) || keyType != null && keyType != typeof(string)) throw new Autodesk.Revit.Exceptions.ArgumentException("The stand-in stores string fields only.");
-            var fb = new FieldBuilder { name = fieldName, container = container, valueType = valueType, keyType = keyType };
+            var fb = new FieldBuilder { name = fieldName, container = container };
             fields.Add(fb);
             return fb;
         }
@@ -52,7 +48,13 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             if (string.IsNullOrEmpty(name)) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The schema has no name.");
             var schema = new Schema(guid, name);
             schema.fields.AddRange(fields.Select(f => new Field(schema, f)));
-            lock (Schema.registry) Schema.registry[guid] = schema;
+            lock (Schema.registry)
+            {
+                if (Schema.registry.TryGetValue(guid, out var old))
+                    return old.SchemaName == name && old.fields.Count == schema.fields.Count && schema.fields.All(f => old.GetField(f.FieldName)?.ContainerType == f.ContainerType)
+                        ? old : throw new Autodesk.Revit.Exceptions.InvalidOperationException("A different Schema with a same identity already exists.");
+                Schema.registry[guid] = schema;
+            }
             return schema;
         }
     }
@@ -68,11 +70,6 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public Field GetField(string fieldName) => fields.FirstOrDefault(f => f.FieldName == fieldName);
         public static Schema Lookup(Guid guid) { lock (registry) return registry.TryGetValue(guid, out var s) ? s : null; }
         public static IList<Schema> ListSchemas() { lock (registry) return registry.Values.ToList(); }
-        public static void EraseSchemaAndAllEntities(Schema schema, bool overrideWriteAccessWithUserPermission)
-        {
-            foreach (var doc in Document.open.ToList()) doc.EraseEntities(schema);
-            lock (registry) registry.Remove(schema.GUID);
-        }
     }
 
     public partial class Entity
@@ -80,10 +77,8 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         internal Dictionary<string, object> values = new Dictionary<string, object>();
         public Entity() { }
         public Entity(Schema schema) { Schema = schema; }
-        public Entity(Guid schemaGuid) : this(Schema.Lookup(schemaGuid)) { }
         public Schema Schema { get; private set; }
         public Guid SchemaGUID => Schema?.GUID ?? Guid.Empty;
-        public bool IsValid() => Schema != null;
 
         public T Get<T>(string fieldName) => Get<T>(FieldOf(fieldName));
         public T Get<T>(Field field)

@@ -9,8 +9,8 @@ namespace Autodesk.Revit.DB
 {
     public partial class Level : Element
     {
-        public double Elevation { get => ParamDouble(BuiltInParameter.LEVEL_ELEV); set => get_Parameter(BuiltInParameter.LEVEL_ELEV).Set(value); }
-        public Reference GetPlaneReference() => new Reference(id, new Plane(new XYZ(0, 0, Elevation), XYZ.BasisZ));
+        public double Elevation => ParamDouble(BuiltInParameter.LEVEL_ELEV);
+        public Reference GetPlaneReference() => new Reference(id, new Plane(new XYZ(0, 0, Elevation)));
     }
 
     public partial class Grid : Element
@@ -53,16 +53,15 @@ namespace Autodesk.Revit.DB
         public void SetCompoundStructure(CompoundStructure structure) { Touch(); this.structure = structure.Copy(); }
     }
 
-    public partial class HostObject : Element { }
     public partial class WallType : HostObjAttributes { public double Width => structure?.GetWidth() ?? 0; }
     public partial class FloorType : HostObjAttributes { }
     public partial class RoofType : HostObjAttributes { }
     public partial class SlabEdgeType : ElementType { }
-    public partial class Floor : HostObject { }
-    public partial class RoofBase : HostObject { }
+    public partial class Floor : Element { }
+    public partial class RoofBase : Element { }
     public partial class FootPrintRoof : RoofBase { }
 
-    public partial class Wall : HostObject
+    public partial class Wall : Element
     {
         internal double height = 10;
         internal bool joinAllowed0 = true, joinAllowed1 = true;
@@ -126,8 +125,6 @@ namespace Autodesk.Revit.DB
         public byte Red { get; set; }
         public byte Green { get; set; }
         public byte Blue { get; set; }
-        public override bool Equals(object obj) => obj is Color c && c.Red == Red && c.Green == Green && c.Blue == Blue;
-        public override int GetHashCode() => Red << 16 | Green << 8 | Blue;
     }
 
     public partial class FillPattern
@@ -169,8 +166,6 @@ namespace Autodesk.Revit.DB
     {
         internal string text = "";
         internal double width;
-        public string Text { get => text; set { Touch(); text = value; } }
-        public double Width { get => width; set { Touch(); width = value; } }
     }
 
     public partial class TextNoteOptions
@@ -247,19 +242,18 @@ namespace Autodesk.Revit.DB
 
     public partial class Plane : GeometryObject
     {
-        public Plane(XYZ origin, XYZ normal) { Origin = origin; Normal = normal; }
+        internal Plane(XYZ origin) { Origin = origin; }
         public XYZ Origin { get; }
-        public XYZ Normal { get; }
     }
 
     public partial class SketchPlane : Element
     {
-        internal Plane GetPlane() => new Plane(point ?? XYZ.Zero, XYZ.BasisZ);
+        internal Plane GetPlane() => new Plane(point ?? XYZ.Zero);
         static SketchPlane Create(Document document, Plane plane) => document.Add(new SketchPlane { point = plane.Origin });
         public static SketchPlane Create(Document document, ElementId levelId) =>
             document.Add(new SketchPlane { point = new XYZ(0, 0, ((Level)document.GetElement(levelId)).Elevation), levelId = levelId });
         public static SketchPlane Create(Document document, Reference reference) =>
-            reference.Geometry is Plane p ? Create(document, p) : Create(document, new Plane(document.ReferencePoint(reference), XYZ.BasisZ));
+            reference.Geometry is Plane p ? Create(document, p) : Create(document, new Plane(document.ReferencePoint(reference)));
     }
 
     public partial class ProjectInfo : Element { }
@@ -268,7 +262,7 @@ namespace Autodesk.Revit.DB
     public partial class Material : Element
     {
         internal Color color = new Color(127, 127, 127);
-        public Color Color { get => new Color(color.Red, color.Green, color.Blue); set { Touch(); color = new Color(value.Red, value.Green, value.Blue); } }
+        public Color Color => new Color(color.Red, color.Green, color.Blue);
     }
 
     public partial class GenericForm : Element

@@ -17,7 +17,7 @@ using Autodesk.Revit.UI.Events;
 
 namespace Autodesk.Revit.UI
 {
-    public enum Result { Failed = -1, Succeeded = 0, Cancelled = 1 }
+    public enum Result { Failed = -1, Succeeded = 0 }
 
     public interface IExternalCommand { Result Execute(ExternalCommandData commandData, ref string message, ElementSet elements); }
     public interface IExternalApplication
@@ -41,7 +41,6 @@ namespace Autodesk.Revit.UI
     {
         public UIApplication(Autodesk.Revit.ApplicationServices.Application application) { Application = application; }
         public Autodesk.Revit.ApplicationServices.Application Application { get; }
-        public AddInId ActiveAddInId => Application.ActiveAddInId;
         public UIDocument ActiveUIDocument => Application.active == null ? null : new UIDocument(Application.active);
         public UIDocument OpenAndActivateDocument(ModelPath modelPath, OpenOptions openOptions, bool detachAndPrompt) =>
             new UIDocument(Application.active = Application.OpenDocumentFile(ModelPathUtils.ConvertModelPathToUserVisiblePath(modelPath)));
@@ -64,7 +63,6 @@ namespace Autodesk.Revit.UI
         }
         public Autodesk.Revit.ApplicationServices.ControlledApplication ControlledApplication { get; }
         public AddInId ActiveAddInId { get; }
-        public event EventHandler<DialogBoxShowingEventArgs> DialogBoxShowing { add => TaskDialog.showing += value; remove => TaskDialog.showing -= value; }
 
         static Autodesk.Windows.RibbonControl Ribbon => Autodesk.Windows.ComponentManager.Ribbon;
         public void CreateRibbonTab(string tabName)
@@ -80,21 +78,16 @@ namespace Autodesk.Revit.UI
             tab.Panels.Add(panel);
             return panel;
         }
-        public List<RibbonPanel> GetRibbonPanels(string tabName) => Ribbon.FindTab(tabName)?.Panels.ToList() ?? new List<RibbonPanel>();
 
-        readonly Dictionary<Guid, DockablePane> panes = new Dictionary<Guid, DockablePane>();
+        readonly Dictionary<DockablePaneId, DockablePane> panes = new Dictionary<DockablePaneId, DockablePane>();
         public DockablePane GetDockablePane(DockablePaneId id)
         {
-            if (!panes.TryGetValue(id.Guid, out var pane)) panes[id.Guid] = pane = new DockablePane();
+            if (!panes.TryGetValue(id, out var pane)) panes[id] = pane = new DockablePane();
             return pane;
         }
     }
 
-    public partial class DockablePaneId
-    {
-        public DockablePaneId(Guid guid) { Guid = guid; }
-        public Guid Guid { get; }
-    }
+    public partial class DockablePaneId { }
     public partial class DockablePane
     {
         bool shown;
@@ -102,7 +95,7 @@ namespace Autodesk.Revit.UI
         public void Hide() => shown = false;
     }
 
-    public enum ContextualHelpType { None, Url, ChmFile, ContextId }
+    public enum ContextualHelpType { Url }
     public partial class ContextualHelp
     {
         readonly ContextualHelpType type;
@@ -114,7 +107,6 @@ namespace Autodesk.Revit.UI
     {
         internal RibbonItemData(string name) { Name = name; }
         public string Name { get; }
-        public string Text { get; set; }
         public string ToolTip { get; set; }
         public string LongDescription { get; set; }
         public Image ToolTipImage { get; set; }
@@ -124,15 +116,13 @@ namespace Autodesk.Revit.UI
     }
     public abstract partial class ButtonData : RibbonItemData
     {
-        internal ButtonData(string name, string text) : base(name) { Text = text; }
+        internal ButtonData(string name, string text) : base(name) { }
         public Image Image { get; set; }
         public Image LargeImage { get; set; }
     }
     public partial class PushButtonData : ButtonData
     {
-        public PushButtonData(string name, string text, string assemblyName, string className) : base(name, text) { AssemblyName = assemblyName; ClassName = className; }
-        public string AssemblyName { get; set; }
-        public string ClassName { get; set; }
+        public PushButtonData(string name, string text, string assemblyName, string className) : base(name, text) { }
         internal override RibbonItem Make() => new PushButton(this);
     }
 
@@ -157,9 +147,7 @@ namespace Autodesk.Revit.UI
     }
     public partial class PushButton : RibbonButton
     {
-        internal PushButton(PushButtonData data) : base(data) { AssemblyName = data.AssemblyName; ClassName = data.ClassName; }
-        public string AssemblyName { get; }
-        public string ClassName { get; }
+        internal PushButton(PushButtonData data) : base(data) { }
     }
 
     public partial class RibbonPanel
@@ -176,9 +164,9 @@ namespace Autodesk.Revit.UI
         }
     }
 
-    public enum TaskDialogResult { None = 0, Ok = 1, Cancel = 2, Retry = 4, Yes = 6, No = 7, Close = 8 }
+    public enum TaskDialogResult { Yes = 6, No = 7, Close = 8 }
     [Flags]
-    public enum TaskDialogCommonButtons { None = 0, Ok = 1, Yes = 2, No = 4, Cancel = 8, Retry = 16, Close = 32 }
+    public enum TaskDialogCommonButtons { Yes = 2, No = 4, Close = 32 }
 
     public partial class TaskDialog
     {
@@ -187,26 +175,20 @@ namespace Autodesk.Revit.UI
         public static TaskDialogResult Show(string title, string mainInstruction) => Show(title, mainInstruction, TaskDialogCommonButtons.Close);
         public static TaskDialogResult Show(string title, string mainInstruction, TaskDialogCommonButtons buttons)
         {
-            var args = new TaskDialogShowingEventArgs(title, mainInstruction);
+            var args = new DialogBoxShowingEventArgs(title);
             showing?.Invoke(null, args);
             if (args.result != null) return (TaskDialogResult)args.result.Value;
-            MessageBoxButtons boxButtons =
-                buttons.HasFlag(TaskDialogCommonButtons.Yes) ? (buttons.HasFlag(TaskDialogCommonButtons.Cancel) ? MessageBoxButtons.YesNoCancel : MessageBoxButtons.YesNo)
-                : buttons.HasFlag(TaskDialogCommonButtons.Retry) ? MessageBoxButtons.RetryCancel
-                : buttons.HasFlag(TaskDialogCommonButtons.Cancel) ? MessageBoxButtons.OKCancel : MessageBoxButtons.OK;
-            switch (MessageBox.Show(mainInstruction, title, boxButtons))
+            switch (MessageBox.Show(mainInstruction, title, buttons.HasFlag(TaskDialogCommonButtons.Yes) ? MessageBoxButtons.YesNo : MessageBoxButtons.OK))
             {
                 case DialogResult.Yes: return TaskDialogResult.Yes;
                 case DialogResult.No: return TaskDialogResult.No;
-                case DialogResult.Cancel: return TaskDialogResult.Cancel;
-                case DialogResult.Retry: return TaskDialogResult.Retry;
-                default: return buttons.HasFlag(TaskDialogCommonButtons.Ok) ? TaskDialogResult.Ok : TaskDialogResult.Close;
+                default: return TaskDialogResult.Close;
             }
         }
     }
 
-    public enum ExternalEventRequest { Accepted, Pending, Denied, TimedOut }
-    public partial class ExternalEvent : IDisposable
+    public enum ExternalEventRequest { Accepted, Pending }
+    public partial class ExternalEvent
     {
         static readonly List<ExternalEvent> raised = new List<ExternalEvent>();
         readonly IExternalEventHandler handler;
@@ -221,7 +203,6 @@ namespace Autodesk.Revit.UI
                 return ExternalEventRequest.Accepted;
             }
         }
-        public void Dispose() { lock (raised) raised.Remove(this); }
 
         // For the host: runs the handlers of the raised events once each, as Revit does when idle.
         public static int ExecutePending(UIApplication app)
@@ -236,15 +217,7 @@ namespace Autodesk.Revit.UI
 
 namespace Autodesk.Revit.DB
 {
-    public partial class ElementSet : System.Collections.Generic.IEnumerable<Element>
-    {
-        readonly List<Element> items = new List<Element>();
-        public int Size => items.Count;
-        public bool IsEmpty => items.Count == 0;
-        public bool Insert(Element element) { if (items.Contains(element)) return false; items.Add(element); return true; }
-        public IEnumerator<Element> GetEnumerator() => items.GetEnumerator();
-        System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator() => items.GetEnumerator();
-    }
+    public partial class ElementSet { }
 }
 
 namespace Autodesk.Revit.UI.Events
@@ -256,24 +229,19 @@ namespace Autodesk.Revit.UI.Events
         public string DialogId { get; }
         public bool OverrideResult(int resultCode) { result = resultCode; return true; }
     }
-    public partial class TaskDialogShowingEventArgs : DialogBoxShowingEventArgs
-    {
-        internal TaskDialogShowingEventArgs(string title, string message) : base(title) { Message = message; }
-        public string Message { get; }
-    }
 }
 
 namespace Autodesk.Revit.Attributes
 {
-    public enum TransactionMode { Automatic, Manual, ReadOnly }
-    public enum RegenerationOption { Automatic, Manual }
+    public enum TransactionMode { Manual }
+    public enum RegenerationOption { Manual }
     public enum JournalingMode { UsingCommandData, NoCommandData }
     [AttributeUsage(AttributeTargets.Class)]
-    public partial class TransactionAttribute : Attribute { public TransactionAttribute(TransactionMode mode) { Mode = mode; } public TransactionMode Mode { get; } }
+    public partial class TransactionAttribute : Attribute { public TransactionAttribute(TransactionMode mode) { } }
     [AttributeUsage(AttributeTargets.Class)]
-    public partial class RegenerationAttribute : Attribute { public RegenerationAttribute(RegenerationOption option) { Option = option; } public RegenerationOption Option { get; } }
+    public partial class RegenerationAttribute : Attribute { public RegenerationAttribute(RegenerationOption option) { } }
     [AttributeUsage(AttributeTargets.Class)]
-    public partial class JournalingAttribute : Attribute { public JournalingAttribute(JournalingMode mode) { Mode = mode; } public JournalingMode Mode { get; } }
+    public partial class JournalingAttribute : Attribute { public JournalingAttribute(JournalingMode mode) { } }
 }
 
 namespace Autodesk.Windows
@@ -294,7 +262,6 @@ namespace Autodesk.Windows
         public string Id { get; set; }
         public string Title { get; set; }
         public bool IsEnabled { get; set; } = true;
-        public bool IsVisible { get; set; } = true;
         public bool IsActive
         {
             get => ComponentManager.Ribbon.ActiveTab == this;

@@ -24,7 +24,6 @@ namespace Autodesk.Revit.DB
         readonly Guid guid;
         public UpdaterId(AddInId addInId, Guid updaterGuid) { addIn = addInId; guid = updaterGuid; }
         public AddInId GetAddInId() => addIn;
-        public Guid GetGUID() => guid;
         public override bool Equals(object obj) => obj is UpdaterId u && u.guid == guid && Equals(u.addIn, addIn);
         public override int GetHashCode() => guid.GetHashCode();
     }
@@ -75,7 +74,6 @@ namespace Autodesk.Revit.DB
         static Registration Find(UpdaterId id) => registered.FirstOrDefault(r => r.updater.GetUpdaterId().Equals(id))
             ?? throw new Autodesk.Revit.Exceptions.ArgumentException("The updater is not registered.");
 
-        public static void RegisterUpdater(IUpdater updater) => RegisterUpdater(updater, null, false);
         public static void RegisterUpdater(IUpdater updater, bool isOptional) => RegisterUpdater(updater, null, isOptional);
         public static void RegisterUpdater(IUpdater updater, Document document) => RegisterUpdater(updater, document, false);
         public static void RegisterUpdater(IUpdater updater, Document document, bool isOptional)

@@ -162,7 +162,7 @@ Public Class RevitLibTests
     Public Sub Job20_CreatesTypesFromFamilyFilesAndPlacesElements()
         Dim doc = Open()
         Dim l1 = CType(E(doc, 1), Level), l2 = CType(E(doc, 2), Level)
-        Dim sym As FamilySymbol = Nothing, beam As FamilySymbol = Nothing
+        Dim sym As FamilySymbol = Nothing, beam As FamilySymbol = Nothing, red As TextNoteType = Nothing
         Dim ids As New List(Of ElementId)
         Tx(doc, Sub()
                     sym = CreateDetailElement.NewGzzType(doc, 0.5, 0.6)
@@ -170,6 +170,7 @@ Public Class RevitLibTests
                     ids.Add(CreateDetailElement.NewColumn(doc, sym, New XYZ(0.1, 0, 0), 0, l1, l2, 0, 0, True))
                     ids.Add(CreateDetailElement.NewColumn(doc, sym, New XYZ(5, 0, 0), 0, l1, l2, 0, 0, True))
                     beam = CreateDetailElement.NewBeamType(doc, "框架柱", "KL", 0.82, 1.64)
+                    red = CreateDetailElement.NewTextNoteType(doc, "字", 255)
                     Dim note = CreateDetailElement.NewTextNote(doc, doc.ActiveView, E(doc, 4), XYZ.Zero, Math.PI / 2, 1, TextAlignFlags.TEF_ALIGN_CENTER, "t")
                     Assert.Equal(Math.PI / 2, CType(note.Location, LocationPoint).Rotation, 9)
                 End Sub)
@@ -179,6 +180,7 @@ Public Class RevitLibTests
         Assert.Null(ids(1))
         Assert.Equal(2, New FilteredElementCollector(doc).OfClass(GetType(FamilyInstance)).ToElements().Count)
         Assert.Equal({"KL矩形截面250*500mm", "0.82021"}, {beam.Name, beam.LookupParameter("b").AsDouble().ToString("f5")})
+        Assert.Equal({"字1", "255"}, {red.Name, red.get_Parameter(BuiltInParameter.LINE_COLOR).AsInteger().ToString()})
         Dim square As New CurveArray
         For Each pts In {({0, 0, 1, 0}), ({1, 0, 1, 1}), ({1, 1, 0, 1}), ({0, 1, 0, 0})}
             square.Append(Line.CreateBound(New XYZ(pts(0), pts(1), 0), New XYZ(pts(2), pts(3), 0)))

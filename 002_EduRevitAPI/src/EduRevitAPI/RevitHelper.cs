@@ -169,7 +169,7 @@ namespace EduRevitAPI
                                 imageName = btn.GetAttribute("image");
                                 if (imageName != "")
                                 {
-                                    // Paths are joined without a separator: SystemPath + ".rgb" +
+                                    // SystemPath ends with a separator: SystemPath + ".rgb" +
                                     // image + ".rgb". For example, image "\open" resolves to
                                     // SystemPath + ".rgb\open.rgb", which is beside GroupTab.rgb.
                                     pulldownButtonData.LargeImage = IOTranform.ToBitmapImageByEncrypt(system_path + @".rgb" + imageName+".rgb");
