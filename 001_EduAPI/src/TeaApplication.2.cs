@@ -12,6 +12,7 @@ using Newtonsoft.Json.Linq;
 
 namespace EduAPI
 {
+    using File = System.IO.File;
     /// <summary>
     /// 教师 API 类
     /// </summary>
@@ -58,7 +59,7 @@ namespace EduAPI
             // Null, empty or nonexistent paths return false and leave the package untouched.
             if (string.IsNullOrEmpty(path))
                 return false;
-            if (!System.IO.File.Exists(path))
+            if (!File.Exists(path))
                 return false;
             var fn = Path.GetFileName(path);
             // Only the file name is kept, so two files with the same name from different folders
