@@ -12,7 +12,6 @@ using Newtonsoft.Json.Linq;
 
 namespace EduAPI
 {
-    using File = System.IO.File;
     /// <summary>
     /// 教师 API 类
     /// </summary>
@@ -59,7 +58,7 @@ namespace EduAPI
             // Null, empty or nonexistent paths return false and leave the package untouched.
             if (string.IsNullOrEmpty(path))
                 return false;
-            if (!File.Exists(path))
+            if (!System.IO.File.Exists(path))
                 return false;
             var fn = Path.GetFileName(path);
             // Only the file name is kept, so two files with the same name from different folders

@@ -11,7 +11,6 @@ using Newtonsoft.Json.Linq;
 
 namespace EduAPI
 {
-    using File = System.IO.File;
     /// <summary>
     /// 教师 API 类
     /// </summary>
@@ -29,7 +28,7 @@ namespace EduAPI
         public static TeaApplication CreateForRevit(string projectZipPath)
         {
             //1 检测文件是否存在
-            if (!File.Exists(projectZipPath))
+            if (!System.IO.File.Exists(projectZipPath))
                 throw new CxException(projectZipPath + " 文件不存在.");
             // Only an existing package file is accepted; a missing path throws before any state is
             // built, so the global app in EduModule is never replaced by a half-made instance.
@@ -51,7 +50,7 @@ namespace EduAPI
         public static TeaApplication CreateTemp(string projectZipPath)
         {
             //1 检测文件是否存在
-            if (!File.Exists(projectZipPath))
+            if (!System.IO.File.Exists(projectZipPath))
                 throw new CxException(projectZipPath + " 文件不存在.");
             var pathInfo = new PathInfo(projectZipPath);
             // A temp instance is flagged IsTemp and, unlike CreateForRevit, is neither stamped
