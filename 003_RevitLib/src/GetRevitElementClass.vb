@@ -8,7 +8,7 @@ Public Class GetRevitElementClass
     ''' Adds to eletypeList the element types, and to eleList the instances, that carry an entity of
     ''' the schema guidStr; a list passed as Nothing is created. An unknown schema adds nothing.
     ''' </summary>
-    Public Shared Sub GetUpdateElementType(doc As Document, guidStr As String, className As String, ByRef eletypeList As IList(Of Element), ByRef eleList As IList(Of Element))
+    Public Shared Sub GetUpdateElementType(doc As Document, guidStr As String, className As String, ByRef eletypeList As List(Of Element), ByRef eleList As List(Of Element))
         If eletypeList Is Nothing Then eletypeList = New List(Of Element)
         If eleList Is Nothing Then eleList = New List(Of Element)
         Dim g As New Guid(guidStr)
@@ -26,7 +26,7 @@ Public Class GetRevitElementClass
     ''' RevitDBOClass.m_GJGuidColl); empty when the class is unknown.
     ''' </summary>
     Public Shared Function GetElementType(doc As Document, className As String) As IList(Of Element)
-        Dim types As IList(Of Element) = New List(Of Element)
+        Dim types As New List(Of Element)
         If Not RevitDBOClass.m_GJGuidColl.Contains(className) Then Return types
         GetUpdateElementType(doc, RevitDBOClass.m_GJGuidColl(className).ToString(), className, types, Nothing)
         Return types

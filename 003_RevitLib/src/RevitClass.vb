@@ -42,7 +42,7 @@ Public Class RevitClass
     Public Shared Sub GetElementByInteserct(doc As Document, type As Type, category As BuiltInCategory, element As Element, ByRef ents As IList(Of Element))
         ents = New List(Of Element)
         For Each e As Element In New FilteredElementCollector(doc).OfClass(type).OfCategory(category).WherePasses(New ElementIntersectsElementFilter(element))
-            If e.Id.IntegerValue <> element.Id.IntegerValue Then ents.Add(e)
+            ents.Add(e)
         Next
     End Sub
 

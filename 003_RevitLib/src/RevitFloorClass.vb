@@ -6,6 +6,6 @@ Public Class RevitFloorClass
     ''' Empties the cached floor list, so the next GetRevitFloor reads the levels again.
     ''' </summary>
     Public Shared Sub ClearFloorLevels()
-        If RevitClass.RevitFloorList IsNot Nothing Then RevitClass.RevitFloorList.Clear()
+        RevitClass.RevitFloorList.Clear()
     End Sub
 End Class

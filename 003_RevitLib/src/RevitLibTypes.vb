@@ -6,7 +6,6 @@ Public Enum EntityClassNameEnum
     构造柱
     窗台
     过梁
-    圈梁
     集水井
 End Enum
 

@@ -7,9 +7,7 @@ Public Class LayerObjectClass
     ''' </summary>
     Public Shared Sub GetExtenGraphy(layer As GLayer, block As GraphicsBlock, distance As Double, ByRef result As GraphicsBlock, inside As Boolean)
         result = Nothing
-        If block Is Nothing Then Return
-        Dim pts = block.Points.Where(Function(p, i) i = 0 OrElse Math.Abs(p.X - block.Points(i - 1).X) + Math.Abs(p.Y - block.Points(i - 1).Y) > 0.000001).ToList()
-        If pts.Count > 1 AndAlso Math.Abs(pts(0).X - pts.Last().X) + Math.Abs(pts(0).Y - pts.Last().Y) <= 0.000001 Then pts.RemoveAt(pts.Count - 1)
+        Dim pts = block.Points
         Dim n = pts.Count
         If n < 3 Then Return
         ' Twice the signed area: positive when the points run anticlockwise, where the outward normal

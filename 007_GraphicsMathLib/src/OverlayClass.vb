@@ -8,7 +8,6 @@ Public Class OverlayClass
     ''' b crosses a side of a. An empty b is covered by any outline; an empty a covers nothing else.
     ''' </summary>
     Public Shared Function IsOverGraphy(a As GraphicsBlock, b As GraphicsBlock) As Boolean
-        If a Is Nothing OrElse b Is Nothing Then Return False
         If b.Points.Count = 0 Then Return True
         If a.Points.Count < 3 Then Return False
         For Each p In b.Points

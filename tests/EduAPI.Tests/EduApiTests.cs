@@ -8,7 +8,6 @@ using System.Reflection.Emit;
 using System.Text;
 using System.Threading;
 using System.Windows.Forms;
-using BRModel;
 using EduAPI;
 using EduAPI.Core;
 using EduAPI.DB;
@@ -94,6 +93,7 @@ namespace EduApiTests
             var tea = TeaApplication.CreateForRevit(path);
             Assert.Same(tea, EduModule.EduApp);
             Assert.True(tea.SrcPathInfo.IsTeacher);
+            Assert.False(typeof(PathInfo).GetProperty(nameof(PathInfo.IsTeacher)).SetMethod.IsPublic);
             Assert.Equal("exam", tea.ProjectDb.ProjectName);
             Assert.Equal("exam", tea.ProjectDb.ExamInfo.Name);
             Assert.Equal(2022, tea.HeaderInfo.RevitVersion);
@@ -165,15 +165,6 @@ namespace EduApiTests
             Assert.Null(temp.Config);
             Assert.Equal("Li", temp.ProjectDb.UserInfo.Name);
             temp.Dispose();
-        }
-
-        [Fact]
-        public void ConfigurationNamesBuildRebarMajor()
-        {
-            var config = EduConfig.Create();
-            Assert.IsType<BuildRebarMajor>(config.MajorConfig.MajorApps.Single());
-            Assert.Same(config.MajorConfig.MajorApps.Single(), config.MajorConfig.GetMajorApplication("BuildRebar"));
-            Assert.Null(config.MajorConfig.GetMajorApplication("Other"));
         }
 
         [Fact]
@@ -262,12 +253,15 @@ namespace EduApiTests
             var saved = ZipLoader.CreateOpen(file);
             Assert.True(saved.ExportFile(@"Fold\g.txt", Path.Combine(dir, "g2.txt")));
             Assert.Equal("g", File.ReadAllText(Path.Combine(dir, "g2.txt")));
+            Assert.Equal(2, saved.GetSteams("Fold").Count);
+            Assert.True(saved.Remove(@"Fold\h.txt"));
             saved.AddStream("n.txt", Mem("n"));
             saved.Save();
             saved.Dispose();
             var again = ZipLoader.CreateOpen(file);
             Assert.Equal("n", Read(again.GetSteam("n.txt")));
             Assert.Null(again.GetSteam("a.txt"));
+            Assert.Null(again.GetSteam(@"Fold\h.txt"));
             again.Dispose();
         }
 

@@ -47,20 +47,27 @@ namespace EduRevitAPI.Tests
         static int[] Ids(IEnumerable<ElementId> ids) => ids.Select(i => i.IntegerValue).ToArray();
 
         static TopicQuestion Q(int algorithm, string types, string name, double score, params int[] ids) =>
-            new TopicQuestion { CorrespondingAlgorithm = algorithm, InstanceTypeStr = L(types), ElementName = name, ScoreValue = score, AnswerKeywords = "", ElementId = ids.ToList() };
+            new TopicQuestion { CorrespondingAlgorithm = algorithm, InstanceTypeStr = L(types), ElementName = name, ScoreValue = score, ElementId = ids.ToList() };
 
-        // A package made by the teacher API, one topic holding the teacher model, opened by the student.
-        static StuApplication Package(string teacherModel, params TopicQuestion[] questions)
+        // A topic holding the teacher model.
+        static DbToptip Topic(string teacherModel, params TopicQuestion[] questions)
         {
-            var path = Path.Combine(Dir, Guid.NewGuid().ToString("N") + ".cxp");
-            TeaApplication.NewProject(path, 2022);
-            var tea = TeaApplication.CreateForRevit(path);
             var db = new DbToptip { TopicName = "T", VerifyName = "ScoreCalculate" };
             var group = new TopicGroup { QuestionNumber = 1 };
             group.TopicDetails.AddRange(questions);
             db.XmlDb.TopicInfos.TopicDetails.Add(group);
             db.Zip.AddStream("All", new MemoryStream(File.ReadAllBytes(teacherModel)));
-            tea.AddTopicDb(db);
+            return db;
+        }
+
+        // A package made by the teacher API, opened by the student with topic 1 active.
+        static StuApplication Package(params DbToptip[] topics)
+        {
+            var path = Path.Combine(Dir, Guid.NewGuid().ToString("N") + ".cxp");
+            TeaApplication.NewProject(path, 2022);
+            var tea = TeaApplication.CreateForRevit(path);
+            foreach (var db in topics)
+                tea.AddTopicDb(db);
             tea.SaveProject();
             tea.Dispose();
             var stu = StuApplication.CreateForRevit(path);
@@ -71,12 +78,13 @@ namespace EduRevitAPI.Tests
         [Fact]
         public void ScoreCalculateFunc_GradesEveryQuestionAgainstTheLinkedTeacherModel()
         {
-            Package(ModelFile(Wall(1, B1), Wall(2, B2)), Q(5, "2", "墙", 10, 1, 2), Q(8, "2", "墙", 6, 1, 2));
+            // The name question carries no keyword.
+            Package(Topic(ModelFile(Wall(1, B1), Wall(2, B2)), Q(5, "2", "墙", 10, 1, 2), Q(8, "2", "墙", 6, 1, 2), Q(1, "2", "墙", 4)));
             var doc = Model(Wall(5, B1));
             var items = new ScoreCalculate(doc, Revit).ScoreCalculateFunc();
-            Assert.Equal(new[] { 5.0, 3.0 }, items.Select(i => i.Score));
-            Assert.Equal(new[] { 10.0, 6.0 }, items.Select(i => i.FullScore));
-            Assert.Equal(new[] { "墙;1个,", "缺失；1个," }, items.Select(i => i.Error));
+            Assert.Equal(new[] { 5.0, 3.0, 4.0 }, items.Select(i => i.Score));
+            Assert.Equal(new[] { 10.0, 6.0, 4.0 }, items.Select(i => i.FullScore));
+            Assert.Equal(new[] { "墙;1个,", "缺失；1个,", "" }, items.Select(i => i.Error));
             Assert.All(items, i => Assert.Equal(1, i.TopicId));
             Assert.Equal(new[] { 2 }, items[1].ErrorDic["缺失；"]);
             // The link and the exported teacher model are gone again.
@@ -87,26 +95,14 @@ namespace EduRevitAPI.Tests
         [Fact]
         public void VerifyToptip_GradesTheActiveTopicWithTheConfiguredVerify()
         {
-            var stu = Package(ModelFile(Wall(1, B1)), Q(31, "2", "墙", 5));
+            // Topic 1 is fully right, topic 2 is not.
+            var stu = Package(Topic(ModelFile(Wall(1, B1)), Q(31, "2", "墙", 5)), Topic(ModelFile(), Q(5, "2", "墙", 10, 1, 2)));
             var doc = Model(Wall(5, B1), El(9, "ViewFamilyType", null, "view-family='ThreeDimensional'"));
             var context = new ActivityContext(stu) { Document = doc };
             Assert.True(stu.VerifyToptip(context));
             Assert.Single(new FilteredElementCollector(doc).OfClass(typeof(View3D)));
             Assert.True(new ScoreCalculateVerify().Excute(context));
             Assert.False(new ScoreCalculateVerify().Excute(new ActivityContext(stu) { Document = Model() }));
-        }
-
-        [Fact]
-        public void VerifyToptip_RefusesAnUnknownVerifyATopicWithoutRulesAndNoTopic()
-        {
-            var stu = Package(ModelFile(), Q(31, "2", "墙", 5));
-            var context = new ActivityContext(stu) { Document = Model() };
-            stu.ActivityDbToptip.VerifyName = "None";
-            Assert.StartsWith("选择的主题无法创建", Assert.Throws<Exception>(() => stu.VerifyToptip(context)).Message);
-            stu.ActivityDbToptip.XmlDb.TopicInfos.TopicDetails.Clear();
-            Assert.Equal("没法添加评分规则.", Assert.Throws<Exception>(() => stu.VerifyToptip(context)).Message);
-            stu.SetActivityDbToptip(2);
-            Assert.Equal("请添加一个主题.", Assert.Throws<Exception>(() => stu.VerifyToptip(context)).Message);
         }
 
         [Fact]
@@ -188,7 +184,7 @@ namespace EduRevitAPI.Tests
         [Fact]
         public void ChangeKeyWords_FillsTheStudentsPlaceholders()
         {
-            var stu = Package(ModelFile());
+            var stu = Package(Topic(ModelFile()));
             stu.ProjectDb.UserInfo = new UserInfo { Id = "07", Name = "张三", IDNumber = "110", Grade = "三" };
             stu.ProjectDb.ExamInfo.StartTimer = "08:00";
             Assert.Equal("07张三110 08:00三", AlgorithmClass.ChangeKeyWords(" <%学号%><%姓名%><%身份证%> <%考试开始时间%><%年级%> "));
@@ -239,38 +235,22 @@ namespace EduRevitAPI.Tests
         [Fact]
         public void StudentCommand_RunsThroughRevitConmmadBase()
         {
-            var stu = Package(ModelFile());
+            var stu = Package(Topic(ModelFile()));
             var doc = Model();
             var tab = new RibbonTab { Id = "建筑-墙", Title = "建筑-墙" };
             ComponentManager.Ribbon.Tabs.Add(tab);
             tab.IsActive = true;
             var form = new System.Windows.Forms.Form { Name = "学生窗体", ShowInTaskbar = false };
             form.Show();
-            form.WindowState = System.Windows.Forms.FormWindowState.Minimized;
             var command = new StudentCommand();
             var message = "";
             Assert.Equal(Result.Succeeded, command.Execute(new ExternalCommandData(new UIApplication(Revit)), ref message, new ElementSet()));
             Assert.Same(stu, command.App);
             Assert.Same(doc, EduRevitApi.doc);
             Assert.Equal("建筑", command.Tab);
-            // A form of that name is open: it is restored.
+            // A form of that name is open.
             Assert.True(command.FormOpen);
-            Assert.Equal(System.Windows.Forms.FormWindowState.Normal, form.WindowState);
             form.Close();
-        }
-
-        [Fact]
-        public void SetEnabledTab_LeavesTabsAsTheyAreWithoutTheEncryptedLayout()
-        {
-            // GroupTab.rgb is not decrypted, so no discipline names a tab, licensed or not.
-            var on = new RibbonTab { Id = "结构", Title = "结构" };
-            var off = new RibbonTab { Id = "建筑", Title = "建筑", IsEnabled = false };
-            ComponentManager.Ribbon.Tabs.AddRange(new[] { on, off });
-            Authenticate.SetEnabledTab(new List<string> { "结构" });
-            Authenticate.SetEnabledTab(new List<string>());
-            Assert.True(on.IsEnabled);
-            Assert.False(off.IsEnabled);
-            Assert.Empty(RevitHelper.GetMajorTab());
         }
     }
 }

@@ -107,7 +107,7 @@ namespace EduAPI.Core
         public int CorrespondingAlgorithm { get; set; }
         public List<string> InstanceTypeStr { get; set; } = new List<string>();
         public List<int> ElementId { get; set; } = new List<int>();
-        public string AnswerKeywords { get; set; }
+        public string AnswerKeywords { get; set; } = "";
         public double ScoreValue { get; set; }
         public string ElementName { get; set; }
     }

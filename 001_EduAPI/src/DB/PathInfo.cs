@@ -19,6 +19,6 @@ namespace EduAPI.DB
         public bool IsTemp { get; set; }
 
         /// <summary>True for a package that TeaApplication opened.</summary>
-        public bool IsTeacher { get; set; }
+        public bool IsTeacher { get; internal set; }
     }
 }

@@ -53,7 +53,7 @@ namespace EduAPI.Library
 
         public MajorApplication GetMajorApplication(string name)
         {
-            return name != null && Apps.TryGetValue(name, out var app) ? app : null;
+            return Apps.TryGetValue(name, out var app) ? app : null;
         }
 
         private Dictionary<string, MajorApplication> Apps

@@ -139,6 +139,7 @@ namespace EduAPI.Net
                         sr.Position = 0;
                         MemoryStream memoryStream = new MemoryStream();
                         sr.CopyTo(memoryStream);
+                        sr.Close();
                         dic.Add(item.FullName, memoryStream);
 
                         // This cannot collide: any cached key in this folder was already put into

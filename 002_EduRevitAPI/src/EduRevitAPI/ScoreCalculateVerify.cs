@@ -6,7 +6,7 @@ namespace EduRevitAPI
 {
     /// <summary>
     /// The Verify the configuration names for the topics: grades the context's document with
-    /// ScoreCalculate and passes when every question got its full score.
+    /// ScoreCalculate and passes when every question of the active topic got its full score.
     /// </summary>
     public class ScoreCalculateVerify : Verify
     {
@@ -14,7 +14,8 @@ namespace EduRevitAPI
         {
             var doc = (Document)context.Document;
             var items = new ScoreCalculate(doc, doc.Application).ScoreCalculateFunc();
-            return items.All(x => x.Score >= x.FullScore);
+            var topicId = context.eduApp.ActivityDbToptip.XmlDb.TopicId;
+            return items.Where(x => x.TopicId == topicId).All(x => x.Score >= x.FullScore);
         }
     }
 }
