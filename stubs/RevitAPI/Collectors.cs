@@ -76,7 +76,7 @@ namespace Autodesk.Revit.DB
         public FilteredElementCollector(Document document, ElementId viewId)
         {
             doc = document;
-            if (!(document.GetElement(viewId) is View)) throw new Autodesk.Revit.Exceptions.ArgumentException("viewId is not a view.");
+            if (!(document.GetElement(viewId) is View)) throw new ArgumentException("viewId is not a view.");
             scope = e => e.categoryId != null && !(e is ElementType) && !(e is View) && !(e is Family) && !(e is Material)
                 && !(e is ProjectInfo) && (e.ownerViewId.IntegerValue == -1 || e.ownerViewId == viewId);
         }

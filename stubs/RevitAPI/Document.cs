@@ -64,12 +64,12 @@ namespace Autodesk.Revit.DB
         void Require()
         {
             if (linked) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document is read-only.");
-            if (openTx == null) throw new Autodesk.Revit.Exceptions.ModificationOutsideTransactionException("Attempt to modify the model outside of transaction.");
+            if (openTx == null) throw new Autodesk.Revit.Exceptions.InvalidOperationException("No transaction is open: the document cannot be changed.");
         }
 
         public ICollection<ElementId> Delete(ElementId elementId)
         {
-            var element = GetElement(elementId) ?? throw new Autodesk.Revit.Exceptions.ArgumentException("The element does not exist in the document.");
+            var element = GetElement(elementId) ?? throw new ArgumentException("The element does not exist in the document.");
             Require();
             var gone = new List<Element>();
             Collect(element, gone);
@@ -144,8 +144,8 @@ namespace Autodesk.Revit.DB
         public void SaveAs(string filepath, SaveAsOptions options)
         {
             NoTransaction();
-            if (app.Raise(app.documentSavingAs, new Events.DocumentSavingAsEventArgs())) throw new Autodesk.Revit.Exceptions.OperationCanceledException("Save As was cancelled.");
-            if (File.Exists(filepath) && !options.OverwriteExistingFile) throw new Autodesk.Revit.Exceptions.FileArgumentAlreadyExistsException("The file already exists: " + filepath);
+            if (app.Raise(app.documentSavingAs, new Events.DocumentSavingAsEventArgs())) throw new OperationCanceledException("Save As was cancelled.");
+            if (File.Exists(filepath) && !options.OverwriteExistingFile) throw new ArgumentException("The file already exists: " + filepath);
             ModelFile.Write(this, filepath);
             PathName = filepath;
             Title = ModelFile.NameOf(filepath);
@@ -240,7 +240,7 @@ namespace Autodesk.Revit.DB
         public TransactionStatus Start()
         {
             if (status == TransactionStatus.Started) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The transaction has already been started.");
-            if (doc.openTx != null) throw new Autodesk.Revit.Exceptions.InvalidOperationException("Starting a new transaction is not permitted: another transaction is open in the document.");
+            if (doc.openTx != null) throw new Autodesk.Revit.Exceptions.InvalidOperationException("Another transaction is already open in the document.");
             if (doc.linked) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document is read-only.");
             journal = new Journal();
             doc.openTx = this;
@@ -311,7 +311,7 @@ namespace Autodesk.Revit.DB
         public IList<FailureMessageAccessor> GetFailureMessages() => messages.ToList();
         public void DeleteWarning(FailureMessageAccessor failure)
         {
-            if (failure.GetSeverity() != FailureSeverity.Warning) throw new Autodesk.Revit.Exceptions.ArgumentException("The failure is not a warning.");
+            if (failure.GetSeverity() != FailureSeverity.Warning) throw new ArgumentException("The failure is not a warning.");
             messages.Remove(failure);
         }
         // Deleting the failing elements resolves the failures they caused.

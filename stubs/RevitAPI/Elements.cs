@@ -65,8 +65,6 @@ namespace Autodesk.Revit.DB
         public bool IsValidObject => !deleted;
         public ElementId OwnerViewId => ownerViewId;
         public virtual ElementId GetTypeId() => typeId;
-        public void ChangeTypeId(ElementId typeId) { Touch(); this.typeId = typeId; }
-        public Location Location => point != null ? new LocationPoint(this) : null;
 
         // Marks the element changed in the open transaction (and throws outside one).
         internal void Touch() => doc?.Modified(this);
@@ -117,7 +115,7 @@ namespace Autodesk.Revit.DB
         public Entity GetEntity(Schema schema) => entities.FirstOrDefault(e => e.SchemaGUID == schema?.GUID)?.Copy(schema) ?? new Entity();
         public void SetEntity(Entity entity)
         {
-            if (entity?.Schema == null) throw new Autodesk.Revit.Exceptions.ArgumentException("The entity is not valid.");
+            if (entity?.Schema == null) throw new ArgumentException("The entity is not valid.");
             Touch();
             entities.RemoveAll(e => e.SchemaGUID == entity.SchemaGUID);
             entities.Add(entity.Copy());
@@ -166,8 +164,6 @@ namespace Autodesk.Revit.DB
         }
 
         public static ChangeType GetChangeTypeElementAddition() => ChangeType.Addition;
-        public static ChangeType GetChangeTypeElementDeletion() => ChangeType.Deletion;
-        public static ChangeType GetChangeTypeAny() => ChangeType.Any;
     }
 
     public partial class ElementType : Element
@@ -177,7 +173,7 @@ namespace Autodesk.Revit.DB
         public ElementType Duplicate(string name)
         {
             if (doc.elements.Values.OfType<ElementType>().Any(t => t.GetType() == GetType() && t.FamilyName == FamilyName && t.Name == name))
-                throw new Autodesk.Revit.Exceptions.ArgumentException("The name \"" + name + "\" is already in use.");
+                throw new ArgumentException("The name \"" + name + "\" is already in use.");
             var copy = (ElementType)Snapshot();
             copy.id = null; copy.uniqueId = null; copy.name = name;
             doc.Add(copy);
@@ -266,17 +262,6 @@ namespace Autodesk.Revit.DB
             : value is ElementId ? StorageType.ElementId : StorageType.None;
         internal static object Default(StorageType st) =>
             st == StorageType.Double ? 0.0 : st == StorageType.Integer ? 0 : st == StorageType.String ? "" : (object)ElementId.InvalidElementId;
-    }
-
-    public partial class Location
-    {
-        internal readonly Element element;
-        internal Location(Element element) { this.element = element; }
-    }
-    public partial class LocationPoint : Location
-    {
-        internal LocationPoint(Element element) : base(element) { }
-        public double Rotation => element.rotation;
     }
 
     public partial class Reference

@@ -41,7 +41,7 @@ namespace Autodesk.Revit.DB
 
 namespace Autodesk.Revit.DB.Structure
 {
-    public enum StructuralType { NonStructural, Beam, Column }
+    public enum StructuralType { Beam, Column }
 }
 
 namespace Autodesk.Revit.DB.ExtensibleStorage

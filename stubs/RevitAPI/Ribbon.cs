@@ -24,7 +24,7 @@ namespace Autodesk.Revit.UI
         internal PulldownButton(PulldownButtonData data) : base(data) { }
         public PushButton AddPushButton(PushButtonData buttonData)
         {
-            if (buttons.Any(b => b.Name == buttonData.Name)) throw new Autodesk.Revit.Exceptions.ArgumentException("Item " + buttonData.Name + " already exists in the button.");
+            if (buttons.Any(b => b.Name == buttonData.Name)) throw new System.ArgumentException("Item " + buttonData.Name + " already exists in the button.");
             var button = new PushButton(buttonData);
             buttons.Add(button);
             return button;

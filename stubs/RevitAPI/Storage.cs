@@ -37,8 +37,8 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public FieldBuilder AddMapField(string fieldName, Type keyType, Type valueType) => AddField(fieldName, ContainerType.Map, valueType, keyType);
         FieldBuilder AddField(string fieldName, ContainerType container, Type valueType, Type keyType)
         {
-            if (string.IsNullOrEmpty(fieldName) || fields.Any(f => f.name == fieldName)) throw new Autodesk.Revit.Exceptions.ArgumentException("Invalid or repeated field name: " + fieldName);
-            if (valueType != typeof(string) || keyType != null && keyType != typeof(string)) throw new Autodesk.Revit.Exceptions.ArgumentException("The stand-in stores string fields only.");
+            if (string.IsNullOrEmpty(fieldName) || fields.Any(f => f.name == fieldName)) throw new ArgumentException("Invalid or repeated field name: " + fieldName);
+            if (valueType != typeof(string) || keyType != null && keyType != typeof(string)) throw new ArgumentException("The stand-in stores string fields only.");
             var fb = new FieldBuilder { name = fieldName, container = container };
             fields.Add(fb);
             return fb;
@@ -52,7 +52,7 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             {
                 if (Schema.registry.TryGetValue(guid, out var old))
                     return old.SchemaName == name && old.fields.Count == schema.fields.Count && schema.fields.All(f => old.GetField(f.FieldName)?.ContainerType == f.ContainerType)
-                        ? old : throw new Autodesk.Revit.Exceptions.InvalidOperationException("A different Schema with a same identity already exists.");
+                        ? old : throw new Autodesk.Revit.Exceptions.InvalidOperationException("The GUID is already taken by a schema of another name or other fields.");
                 Schema.registry[guid] = schema;
             }
             return schema;
@@ -99,16 +99,16 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
             object v = value;
             if (field.ContainerType == ContainerType.Map) v = new Dictionary<string, string>((IDictionary<string, string>)v);
             else if (field.ContainerType == ContainerType.Array) v = new List<string>((IEnumerable<string>)v);
-            else if (!(v is string)) throw new Autodesk.Revit.Exceptions.ArgumentException("The field " + field.FieldName + " holds a string.");
+            else if (!(v is string)) throw new ArgumentException("The field " + field.FieldName + " holds a string.");
             values[field.FieldName] = v;
         }
 
-        Field FieldOf(string fieldName) => Schema?.GetField(fieldName) ?? throw new Autodesk.Revit.Exceptions.ArgumentException("No field " + fieldName + " in the entity's schema.");
+        Field FieldOf(string fieldName) => Schema?.GetField(fieldName) ?? throw new ArgumentException("No field " + fieldName + " in the entity's schema.");
         void Check(Field field)
         {
             if (Schema == null) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The entity is not valid.");
             if (field == null || field.Schema.GUID != Schema.GUID || Schema.GetField(field.FieldName) == null)
-                throw new Autodesk.Revit.Exceptions.ArgumentException("The field does not belong to the entity's schema.");
+                throw new ArgumentException("The field does not belong to the entity's schema.");
         }
 
         internal Entity Copy(Schema schema = null)

@@ -16,8 +16,6 @@ namespace Autodesk.Revit.DB
     public partial class Grid : Element
     {
         public Curve Curve => curve;
-        public static Grid Create(Document document, Line line) =>
-            document.Add(new Grid { name = (document.elements.Values.OfType<Grid>().Count() + 1).ToString(), curve = line, categoryId = new ElementId(BuiltInCategory.OST_Grids) });
     }
 
     public partial class CompoundStructureLayer
@@ -67,12 +65,6 @@ namespace Autodesk.Revit.DB
         internal bool joinAllowed0 = true, joinAllowed1 = true;
         public WallType WallType => doc.GetElement(typeId) as WallType;
         public double Width => WallType?.Width ?? 0;
-        // A wall of the document's first wall type, 10 ft high on the level.
-        public static Wall Create(Document document, Curve curve, ElementId levelId, bool structural)
-        {
-            var type = document.elements.Values.OfType<WallType>().FirstOrDefault() ?? throw new Autodesk.Revit.Exceptions.InvalidOperationException("The document has no wall type.");
-            return document.Add(new Wall { curve = curve, typeId = type.Id, levelId = levelId, categoryId = new ElementId(BuiltInCategory.OST_Walls) });
-        }
         internal override bool GetBox(out XYZ min, out XYZ max)
         {
             if (boxMin != null || curve == null) return base.GetBox(out min, out max);
@@ -102,17 +94,9 @@ namespace Autodesk.Revit.DB
     public static partial class JoinGeometryUtils
     {
         public static ICollection<ElementId> GetJoinedElements(Document document, Element element) => element.joined.ToList();
-        public static bool AreElementsJoined(Document document, Element first, Element second) => first.joined.Contains(second.Id);
-        public static void JoinGeometry(Document document, Element first, Element second)
-        {
-            if (AreElementsJoined(document, first, second)) throw new Autodesk.Revit.Exceptions.ArgumentException("The elements are already joined.");
-            first.Touch(); second.Touch();
-            first.joined = first.joined.Append(second.Id).ToArray();
-            second.joined = second.joined.Append(first.Id).ToArray();
-        }
         public static void UnjoinGeometry(Document document, Element first, Element second)
         {
-            if (!first.joined.Contains(second.Id)) throw new Autodesk.Revit.Exceptions.ArgumentException("The elements are not joined.");
+            if (!first.joined.Contains(second.Id)) throw new ArgumentException("The elements are not joined.");
             first.Touch(); second.Touch();
             first.joined = first.joined.Where(i => i != second.Id).ToArray();
             second.joined = second.joined.Where(i => i != first.Id).ToArray();
@@ -180,11 +164,9 @@ namespace Autodesk.Revit.DB
     public partial class TextNote : TextElement
     {
         internal HorizontalTextAlignment alignment;
-        public static TextNote Create(Document document, ElementId viewId, XYZ position, string text, ElementId typeId) =>
-            Create(document, viewId, position, 0, text, new TextNoteOptions(typeId));
         public static TextNote Create(Document document, ElementId viewId, XYZ position, double width, string text, TextNoteOptions options)
         {
-            if (!(document.GetElement(options.TypeId) is TextNoteType)) throw new Autodesk.Revit.Exceptions.ArgumentException("typeId is not a text note type.");
+            if (!(document.GetElement(options.TypeId) is TextNoteType)) throw new ArgumentException("typeId is not a text note type.");
             return document.Add(new TextNote
             {
                 text = text, width = width, point = position, rotation = options.Rotation, alignment = options.HorizontalAlignment,
@@ -201,14 +183,8 @@ namespace Autodesk.Revit.DB
         public Curve Curve => curve;
     }
 
-    public partial class CurveElement : Element
-    {
-        internal ElementId sketchPlane = ElementId.InvalidElementId;
-        public Curve GeometryCurve => curve;
-    }
-    public partial class ModelCurve : CurveElement { }
-    public partial class ModelLine : ModelCurve { }
-    public partial class ModelArc : ModelCurve { }
+    public partial class CurveElement : Element { }
+    public partial class ModelLine : CurveElement { }
 
     public partial class GroupType : ElementType { }
     public partial class Group : Element
@@ -224,7 +200,7 @@ namespace Autodesk.Revit.DB
         internal static T Create<T>(Document document, ElementId viewFamilyTypeId, ViewFamily family) where T : View, new()
         {
             if (!(document.GetElement(viewFamilyTypeId) is ViewFamilyType vft) || vft.ViewFamily != family)
-                throw new Autodesk.Revit.Exceptions.ArgumentException("viewFamilyTypeId is not a " + family + " view type.");
+                throw new ArgumentException("viewFamilyTypeId is not a " + family + " view type.");
             return document.Add(new T { name = family + " " + (document.elements.Values.OfType<T>().Count() + 1), typeId = viewFamilyTypeId, categoryId = new ElementId(BuiltInCategory.OST_Views) });
         }
     }
@@ -308,7 +284,7 @@ namespace Autodesk.Revit.DB
         public static LinkLoadResult Create(Document document, ModelPath path, RevitLinkOptions options)
         {
             var file = ModelPathUtils.ConvertModelPathToUserVisiblePath(path);
-            if (!System.IO.File.Exists(file)) throw new Autodesk.Revit.Exceptions.FileNotFoundException("The linked file does not exist: " + file);
+            if (!System.IO.File.Exists(file)) throw new System.IO.FileNotFoundException("The linked file does not exist: " + file);
             var type = document.Add(new RevitLinkType { path = file, name = ModelFile.NameOf(file) + System.IO.Path.GetExtension(file), familyName = "Revit Link", categoryId = new ElementId(BuiltInCategory.OST_RvtLinks) });
             return new LinkLoadResult(type.Id);
         }
@@ -318,7 +294,7 @@ namespace Autodesk.Revit.DB
     {
         public static RevitLinkInstance Create(Document document, ElementId revitLinkTypeId)
         {
-            if (!(document.GetElement(revitLinkTypeId) is RevitLinkType)) throw new Autodesk.Revit.Exceptions.ArgumentException("Not a link type.");
+            if (!(document.GetElement(revitLinkTypeId) is RevitLinkType)) throw new ArgumentException("Not a link type.");
             return document.Add(new RevitLinkInstance { typeId = revitLinkTypeId, name = document.GetElement(revitLinkTypeId).Name, categoryId = new ElementId(BuiltInCategory.OST_RvtLinks) });
         }
         public Document GetLinkDocument() => (doc.GetElement(typeId) as RevitLinkType)?.LinkDocument;

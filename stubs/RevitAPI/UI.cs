@@ -67,13 +67,13 @@ namespace Autodesk.Revit.UI
         static Autodesk.Windows.RibbonControl Ribbon => Autodesk.Windows.ComponentManager.Ribbon;
         public void CreateRibbonTab(string tabName)
         {
-            if (string.IsNullOrEmpty(tabName) || Ribbon.FindTab(tabName) != null) throw new Autodesk.Revit.Exceptions.ArgumentException("Tab " + tabName + " already exists or has no name.");
+            if (string.IsNullOrEmpty(tabName) || Ribbon.FindTab(tabName) != null) throw new ArgumentException("Tab " + tabName + " already exists or has no name.");
             Ribbon.Tabs.Add(new Autodesk.Windows.RibbonTab { Id = tabName, Title = tabName });
         }
         public RibbonPanel CreateRibbonPanel(string tabName, string panelName)
         {
-            var tab = Ribbon.FindTab(tabName) ?? throw new Autodesk.Revit.Exceptions.ArgumentException("No tab " + tabName + ".");
-            if (tab.Panels.Any(p => p.Name == panelName)) throw new Autodesk.Revit.Exceptions.ArgumentException("Panel " + panelName + " already exists in " + tabName + ".");
+            var tab = Ribbon.FindTab(tabName) ?? throw new ArgumentException("No tab " + tabName + ".");
+            if (tab.Panels.Any(p => p.Name == panelName)) throw new ArgumentException("Panel " + panelName + " already exists in " + tabName + ".");
             var panel = new RibbonPanel(panelName);
             tab.Panels.Add(panel);
             return panel;
@@ -157,7 +157,7 @@ namespace Autodesk.Revit.UI
         public string Name { get; }
         public RibbonItem AddItem(RibbonItemData itemData)
         {
-            if (items.Any(i => i.Name == itemData.Name)) throw new Autodesk.Revit.Exceptions.ArgumentException("Item " + itemData.Name + " already exists in the panel.");
+            if (items.Any(i => i.Name == itemData.Name)) throw new ArgumentException("Item " + itemData.Name + " already exists in the panel.");
             var item = itemData.Make();
             items.Add(item);
             return item;

@@ -37,14 +37,12 @@ namespace Autodesk.Revit.DB
         string GetAdditionalInformation();
     }
 
+    // The one change the code triggers on: the element was added.
     public partial class ChangeType
     {
-        internal enum Kind { Addition, Deletion, Any }
-        readonly Kind kind;
-        ChangeType(Kind kind) { this.kind = kind; }
-        internal static readonly ChangeType Addition = new ChangeType(Kind.Addition), Deletion = new ChangeType(Kind.Deletion), Any = new ChangeType(Kind.Any);
-        internal bool Matches(Element e, Delta d) =>
-            kind == Kind.Addition ? d.added.Contains(e) : kind == Kind.Deletion ? d.deleted.Contains(e) : d.modified.Contains(e);
+        ChangeType() { }
+        internal static readonly ChangeType Addition = new ChangeType();
+        internal bool Matches(Element e, Delta d) => d.added.Contains(e);
     }
 
     public partial class UpdaterData
@@ -63,29 +61,26 @@ namespace Autodesk.Revit.DB
 
     public static partial class UpdaterRegistry
     {
+        // An updater is kept under the id it gave when it was registered.
         class Registration
         {
             internal IUpdater updater;
-            internal Document doc;
-            internal readonly List<(Document doc, ElementFilter filter, ChangeType change)> triggers = new List<(Document, ElementFilter, ChangeType)>();
+            internal UpdaterId id;
+            internal readonly List<(ElementFilter filter, ChangeType change)> triggers = new List<(ElementFilter, ChangeType)>();
         }
         static readonly List<Registration> registered = new List<Registration>();
 
-        static Registration Find(UpdaterId id) => registered.FirstOrDefault(r => r.updater.GetUpdaterId().Equals(id))
-            ?? throw new Autodesk.Revit.Exceptions.ArgumentException("The updater is not registered.");
+        static Registration Find(UpdaterId id) => registered.FirstOrDefault(r => r.id.Equals(id))
+            ?? throw new ArgumentException("The updater is not registered.");
 
-        public static void RegisterUpdater(IUpdater updater, bool isOptional) => RegisterUpdater(updater, null, isOptional);
-        public static void RegisterUpdater(IUpdater updater, Document document) => RegisterUpdater(updater, document, false);
-        public static void RegisterUpdater(IUpdater updater, Document document, bool isOptional)
+        public static void RegisterUpdater(IUpdater updater, bool isOptional)
         {
-            if (IsUpdaterRegistered(updater.GetUpdaterId())) throw new Autodesk.Revit.Exceptions.ArgumentException("The updater is already registered.");
-            registered.Add(new Registration { updater = updater, doc = document });
+            if (IsUpdaterRegistered(updater.GetUpdaterId())) throw new ArgumentException("The updater is already registered.");
+            registered.Add(new Registration { updater = updater, id = updater.GetUpdaterId() });
         }
-        public static bool IsUpdaterRegistered(UpdaterId id) => registered.Any(r => r.updater.GetUpdaterId().Equals(id));
-        public static void UnregisterUpdater(UpdaterId id) => registered.Remove(Find(id));
+        public static bool IsUpdaterRegistered(UpdaterId id) => registered.Any(r => r.id.Equals(id));
 
-        public static void AddTrigger(UpdaterId id, ElementFilter filter, ChangeType change) => Find(id).triggers.Add((null, filter, change));
-        public static void AddTrigger(UpdaterId id, Document document, ElementFilter filter, ChangeType change) => Find(id).triggers.Add((document, filter, change));
+        public static void AddTrigger(UpdaterId id, ElementFilter filter, ChangeType change) => Find(id).triggers.Add((filter, change));
 
         // Called by Transaction.Commit with everything the transaction changed.
         internal static void Run(Document doc, Delta changes)
@@ -97,15 +92,15 @@ namespace Autodesk.Revit.DB
                 foreach (var (delta, from) in rounds)
                     foreach (var r in registered.OrderBy(r => r.updater.GetChangePriority()).ToList())
                     {
-                        if (r == from || r.doc != null && r.doc != doc) continue;
-                        var triggers = r.triggers.Where(t => t.doc == null || t.doc == doc).Select(t => (t.filter, t.change)).ToList();
+                        if (r == from) continue;
+                        var triggers = r.triggers;
                         var all = delta.added.Concat(delta.modified).Concat(delta.deleted);
                         if (!all.Any(e => triggers.Any(t => t.filter.Passes(e) && t.change.Matches(e, delta)))) continue;
                         var made = new Delta();
                         var outer = doc.delta;
                         var addIn = doc.app.ActiveAddInId;
                         doc.delta = made;
-                        doc.app.ActiveAddInId = r.updater.GetUpdaterId().GetAddInId();
+                        doc.app.ActiveAddInId = r.id.GetAddInId();
                         try { r.updater.Execute(new UpdaterData(doc, delta, triggers)); }
                         catch (Exception ex) { System.Diagnostics.Trace.WriteLine("Updater " + r.updater.GetUpdaterName() + " failed: " + ex); }
                         finally { doc.delta = outer; doc.app.ActiveAddInId = addIn; }

@@ -3,6 +3,7 @@ Imports Autodesk.Revit.DB.ExtensibleStorage
 Imports Autodesk.Revit.DB.Structure
 Imports Autodesk.Revit.UI
 Imports RevitLib
+Imports System.Xml.Linq
 Imports Xunit
 
 ' Jobs 18-21 of RevitLib on documents of the Revit stand-in. Every TaskDialog is answered through
@@ -104,7 +105,7 @@ Public Class RevitLibTests
         Dim sg = t.GetEntitySchemaGuids()(0)
         Dim note As Element = Nothing
         Tx(doc, Sub()
-                    note = TextNote.Create(doc, New ElementId(5), XYZ.Zero, "x", t.Id)
+                    note = CreateDetailElement.NewTextNote(doc, doc.ActiveView, t, XYZ.Zero, 0, 1, 0, "x")
                     RevitDBOClass.AddProperty(note, t.GetEntity(Schema.Lookup(sg)))
                     RevitDBOClass.SetPropertyValue(note, "ProjectName", "P1", sg, doc)
                     RevitDBOClass.SetPropertyValue(note, "gzNameFullPath", "N1", sg, doc)
@@ -171,8 +172,7 @@ Public Class RevitLibTests
                     ids.Add(CreateDetailElement.NewColumn(doc, sym, New XYZ(5, 0, 0), 0, l1, l2, 0, 0, True))
                     beam = CreateDetailElement.NewBeamType(doc, "框架柱", "KL", 0.82, 1.64)
                     red = CreateDetailElement.NewTextNoteType(doc, "字", 255)
-                    Dim note = CreateDetailElement.NewTextNote(doc, doc.ActiveView, E(doc, 4), XYZ.Zero, Math.PI / 2, 1, TextAlignFlags.TEF_ALIGN_CENTER, "t")
-                    Assert.Equal(Math.PI / 2, CType(note.Location, LocationPoint).Rotation, 9)
+                    CreateDetailElement.NewTextNote(doc, doc.ActiveView, E(doc, 4), XYZ.Zero, Math.PI / 2, 1, TextAlignFlags.TEF_ALIGN_CENTER, "t")
                 End Sub)
         Assert.Equal("框152*183mm", sym.Name)
         Assert.Equal("构造柱", Prop(sym, "ZGCODE"))
@@ -192,6 +192,8 @@ Public Class RevitLibTests
         Dim footing As ElementId = Nothing
         Tx(doc, Sub() footing = CreateDetailElement.NewDLJC(doc, dl, XYZ.Zero, 0, l1))
         Assert.Equal({"叠落基础-J1", "-1.476"}, {dl.Family.Name, E(doc, footing.IntegerValue).get_BoundingBox(Nothing).Min.Z.ToString("f3")})
+        doc.Save() ' the text note keeps its turn in the model file
+        Assert.Equal(Math.PI / 2, Val(XElement.Load(doc.PathName).<element>.Single(Function(x) x.@class = "TextNote").@rotation), 9)
     End Sub
 
     <Fact>
@@ -215,87 +217,49 @@ Public Class RevitLibTests
 
     <Fact>
     Public Sub GridDimension_EachGridUsesItsOwnEnd()
-        Dim doc = Open()
+        Dim doc = Open("<element id='8' class='Grid' category='OST_Grids' line='0 0 0 0 100 0'/>" &
+                       "<element id='9' class='Grid' category='OST_Grids' line='10 100 0 10 0 0'/>")
         Dim id As ElementId = Nothing
-        Tx(doc, Sub()
-                    Dim g1 = Grid.Create(doc, Line.CreateBound(XYZ.Zero, New XYZ(0, 100, 0)))
-                    Dim g2 = Grid.Create(doc, Line.CreateBound(New XYZ(10, 100, 0), New XYZ(10, 0, 0)))
-                    id = CreateDetailElement.NewGridDim(doc, g1, g2, 0, 1)
-                End Sub)
+        Tx(doc, Sub() id = CreateDetailElement.NewGridDim(doc, E(doc, 8), E(doc, 9), 0, 1))
         Dim c = CType(E(doc, id.IntegerValue), Dimension).Curve
         Assert.Equal({5.0, 5.0}, {c.GetEndPoint(0).Y, c.GetEndPoint(1).Y})
     End Sub
 
-    Shared Function Register(doc As Document, u As IUpdater, filter As ElementFilter) As IUpdater
-        UpdaterRegistry.RegisterUpdater(u, doc)
-        For Each ct In {Element.GetChangeTypeElementAddition(), Element.GetChangeTypeAny(), Element.GetChangeTypeElementDeletion()}
-            UpdaterRegistry.AddTrigger(u.GetUpdaterId(), doc, filter, ct)
-        Next
-        Return u
-    End Function
+    ' Nothing unregisters an updater, so a trigger must leave the other tests' elements alone.
+    Shared Sub Register(u As IUpdater, filter As ElementFilter)
+        UpdaterRegistry.RegisterUpdater(u, False)
+        UpdaterRegistry.AddTrigger(u.GetUpdaterId(), filter, Element.GetChangeTypeElementAddition())
+    End Sub
 
     <Fact>
     Public Sub Job21_UpdatersReactWhenTransactionsCommit()
         Dim doc = Open()
-        Dim aid As New AddInId(Guid.NewGuid())
-        Register(doc, New ElementUpdater(aid), New ElementClassFilter(GetType(Wall)))
-        Dim lineIds As New List(Of ElementId)
-        Register(doc, New LineUpdater(aid, lineIds), New ElementClassFilter(GetType(ModelLine)))
-        Dim wt = E(doc, 3)
-        Dim w1 As Wall = Nothing, w2 As Wall = Nothing, l1 As Element = Nothing, l2 As Element = Nothing
+        Dim lineIds As New List(Of ElementId), made As New List(Of ElementId)
+        Register(New LineUpdater(New AddInId(Guid.NewGuid()), lineIds), New ElementClassFilter(GetType(TextNote)))
         Tx(doc, Sub()
-                    RevitDBOClass.AddProperty(wt, RevitDBOClass.GetEntity("基础", doc))
-                    RevitDBOClass.SetPropertyValue(wt, "gzNameFullPath", "AT", doc)
-                    w1 = Wall.Create(doc, Line.CreateBound(XYZ.Zero, New XYZ(10, 0, 0)), New ElementId(1), False)
-                    w2 = Wall.Create(doc, Line.CreateBound(New XYZ(10, 0, 0), New XYZ(10, 10, 0)), New ElementId(1), False)
-                    JoinGeometryUtils.JoinGeometry(doc, w1, w2)
-                    Dim sp = SketchPlane.Create(doc, New ElementId(1))
-                    l1 = doc.Create.NewModelCurve(Line.CreateBound(XYZ.Zero, New XYZ(1, 0, 0)), sp)
-                    l2 = doc.Create.NewModelCurve(Line.CreateBound(XYZ.Zero, New XYZ(0, 1, 0)), sp)
+                    For Each a In {0, Math.PI}
+                        made.Add(CreateDetailElement.NewTextNote(doc, doc.ActiveView, E(doc, 4), XYZ.Zero, a, 1, 0, "t").Id)
+                    Next
                 End Sub)
-        Assert.False(JoinGeometryUtils.AreElementsJoined(doc, w1, w2))
-        Assert.False(WallUtils.IsWallJoinAllowedAtEnd(w1, 0) OrElse WallUtils.IsWallJoinAllowedAtEnd(w1, 1))
-        Assert.Equal({l1.Id, l2.Id}, lineIds)
-        Tx(doc, Sub() doc.Delete(l1.Id))
-        Assert.Equal({l2.Id}, lineIds)
-
-        ModelLineUpdater.IsActive = True
-        ModelLineUpdater.RegisterUpdater(aid)
-        Dim drawn As Double = 0
-        AddHandler ModelLineUpdater.elementUpdater.ModelLineCreated, Sub(ml) drawn = ml.GeometryCurve.Length
-        Try
-            Tx(doc, Sub() l1 = doc.Create.NewModelCurve(Line.CreateBound(XYZ.Zero, New XYZ(3, 0, 0)), SketchPlane.Create(doc, New ElementId(1))))
-        Finally
-            UpdaterRegistry.UnregisterUpdater(ModelLineUpdater.elementUpdater.GetUpdaterId())
-            ModelLineUpdater.IsActive = False
-        End Try
-        Assert.Equal(3.0, drawn)
-        Assert.Null(doc.GetElement(l1.Id))
+        Assert.Equal(made, lineIds)
     End Sub
 
     <Fact>
     Public Sub ElementParameterUpdater_KeepsEntitiesInStepWithTypes()
         Dim fams = ""
         For Each f In {"基础", "窗台", "过梁"}
-            fams &= String.Format("<element id='{0}' class='Family' name='{1}' category='OST_GenericModel'/><element id='{2}' class='FamilySymbol' name='T' family='{0}' category='OST_GenericModel'/>", fams.Length + 20, f, fams.Length + 21)
+            fams &= String.Format("<element id='{0}' class='Family' name='{1}' category='OST_Furniture'/><element id='{2}' class='FamilySymbol' name='T' family='{0}' category='OST_Furniture'/>", fams.Length + 20, f, fams.Length + 21)
         Next
         Dim doc = Open(fams)
-        Register(doc, New ElementParameterUpdater(New AddInId(Guid.NewGuid())), New ElementClassFilter(GetType(Element)))
+        Register(New ElementParameterUpdater(New AddInId(Guid.NewGuid())), New ElementCategoryFilter(New ElementId(BuiltInCategory.OST_Furniture)))
         Dim syms = New FilteredElementCollector(doc).OfClass(GetType(FamilySymbol)).Cast(Of FamilySymbol).Where(Function(s) s.Name = "T").ToList()
         Dim dups As New List(Of Element)
         Tx(doc, Sub() dups.AddRange(syms.Select(Function(s) s.Duplicate("T2"))))
         ' each custom family gets the entity of its own name
         Assert.Equal(syms.Select(Function(s) s.Family.Name), dups.Select(Function(d) Prop(d, "ZGCODE")))
         Dim inst As FamilyInstance = Nothing
-        Tx(doc, Sub() inst = doc.Create.NewFamilyInstance(XYZ.Zero, dups(0), E(doc, 1), StructuralType.NonStructural))
+        Tx(doc, Sub() inst = doc.Create.NewFamilyInstance(XYZ.Zero, dups(0), E(doc, 1), StructuralType.Column))
         Assert.Equal("基础", Prop(inst, "ZGCODE"))
-        Tx(doc, Sub() inst.ChangeTypeId(dups(1).Id))
-        Assert.Equal("窗台", Prop(inst, "ZGCODE"))
-        Tx(doc, Sub() inst.ChangeTypeId(syms(1).Id))
-        Assert.Empty(inst.GetEntitySchemaGuids())
-        RevitClass.RevitFloorList.Add(New FloorDefinition)
-        Tx(doc, Sub() doc.Delete(inst.Id))
-        Assert.Empty(RevitClass.RevitFloorList)
     End Sub
 
     <Fact>

@@ -44,9 +44,7 @@ namespace UIClass.Tests
         // What Revit does: edu.ini written by the launcher, the add-in made, then OnStartup.
         static (RibbonAddClass addIn, UIControlledApplication ui, Application app) Start(string package)
         {
-            // Revit starts an add-in once a process; these tests start one a test.
-            if (RevitLinkInstanceUpdate.elementUpdater != null)
-                UpdaterRegistry.UnregisterUpdater(RevitLinkInstanceUpdate.elementUpdater.GetUpdaterId());
+            // Each start has an add-in id of its own, so its link updater registers beside the earlier ones.
             TextLoader.CreateByPath(Sys + @"Project\TempProject\edu.ini").SetParam("ProjectPath", package);
             var app = new Application();
             var ui = new UIControlledApplication(app, new AddInId(Guid.NewGuid()));
@@ -106,7 +104,7 @@ namespace UIClass.Tests
         {
             var doc = Open(out _);
             string other = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".rvt");
-            Assert.Throws<Autodesk.Revit.Exceptions.OperationCanceledException>(() => doc.SaveAs(other));
+            Assert.Throws<OperationCanceledException>(() => doc.SaveAs(other));
             Assert.False(File.Exists(other));
         }
 
