@@ -226,8 +226,6 @@ namespace Autodesk.Revit.DB
     {
         internal Plane GetPlane() => new Plane(point ?? XYZ.Zero);
         static SketchPlane Create(Document document, Plane plane) => document.Add(new SketchPlane { point = plane.Origin });
-        public static SketchPlane Create(Document document, ElementId levelId) =>
-            document.Add(new SketchPlane { point = new XYZ(0, 0, ((Level)document.GetElement(levelId)).Elevation), levelId = levelId });
         public static SketchPlane Create(Document document, Reference reference) =>
             reference.Geometry is Plane p ? Create(document, p) : Create(document, new Plane(document.ReferencePoint(reference)));
     }

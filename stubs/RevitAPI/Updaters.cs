@@ -78,7 +78,7 @@ namespace Autodesk.Revit.DB
             if (IsUpdaterRegistered(updater.GetUpdaterId())) throw new ArgumentException("The updater is already registered.");
             registered.Add(new Registration { updater = updater, id = updater.GetUpdaterId() });
         }
-        public static bool IsUpdaterRegistered(UpdaterId id) => registered.Any(r => r.id.Equals(id));
+        static bool IsUpdaterRegistered(UpdaterId id) => registered.Any(r => r.id.Equals(id));
 
         public static void AddTrigger(UpdaterId id, ElementFilter filter, ChangeType change) => Find(id).triggers.Add((filter, change));
 
