@@ -164,6 +164,8 @@ namespace Autodesk.Revit.DB
         }
 
         public static ChangeType GetChangeTypeElementAddition() => ChangeType.Addition;
+        public static ChangeType GetChangeTypeElementDeletion() => ChangeType.Deletion;
+        public static ChangeType GetChangeTypeAny() => ChangeType.Any;
     }
 
     public partial class ElementType : Element

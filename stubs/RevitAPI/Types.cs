@@ -65,6 +65,12 @@ namespace Autodesk.Revit.DB
         internal bool joinAllowed0 = true, joinAllowed1 = true;
         public WallType WallType => doc.GetElement(typeId) as WallType;
         public double Width => WallType?.Width ?? 0;
+        // A wall drawn along the curve on the level, of the document's first wall type.
+        public static Wall Create(Document document, Curve curve, ElementId levelId, bool structural)
+        {
+            var type = document.elements.Values.OfType<WallType>().First();
+            return document.Add(new Wall { curve = curve, typeId = type.Id, levelId = levelId, categoryId = new ElementId(BuiltInCategory.OST_Walls) });
+        }
         internal override bool GetBox(out XYZ min, out XYZ max)
         {
             if (boxMin != null || curve == null) return base.GetBox(out min, out max);
@@ -94,6 +100,13 @@ namespace Autodesk.Revit.DB
     public static partial class JoinGeometryUtils
     {
         public static ICollection<ElementId> GetJoinedElements(Document document, Element element) => element.joined.ToList();
+        public static void JoinGeometry(Document document, Element first, Element second)
+        {
+            if (first.joined.Contains(second.Id)) throw new ArgumentException("The elements are joined already.");
+            first.Touch(); second.Touch();
+            first.joined = first.joined.Append(second.Id).ToArray();
+            second.joined = second.joined.Append(first.Id).ToArray();
+        }
         public static void UnjoinGeometry(Document document, Element first, Element second)
         {
             if (!first.joined.Contains(second.Id)) throw new ArgumentException("The elements are not joined.");
@@ -184,7 +197,9 @@ namespace Autodesk.Revit.DB
     }
 
     public partial class CurveElement : Element { }
-    public partial class ModelLine : CurveElement { }
+    public partial class ModelCurve : CurveElement { }
+    public partial class ModelLine : ModelCurve { }
+    public partial class ModelArc : ModelCurve { }
 
     public partial class GroupType : ElementType { }
     public partial class Group : Element

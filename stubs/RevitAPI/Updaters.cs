@@ -37,12 +37,15 @@ namespace Autodesk.Revit.DB
         string GetAdditionalInformation();
     }
 
-    // The one change the code triggers on: the element was added.
+    // What an updater triggers on: the element was added, was deleted, or changed in any way.
     public partial class ChangeType
     {
-        ChangeType() { }
-        internal static readonly ChangeType Addition = new ChangeType();
-        internal bool Matches(Element e, Delta d) => d.added.Contains(e);
+        internal enum Kind { Addition, Deletion, Any }
+        readonly Kind kind;
+        ChangeType(Kind kind) { this.kind = kind; }
+        internal static readonly ChangeType Addition = new ChangeType(Kind.Addition), Deletion = new ChangeType(Kind.Deletion), Any = new ChangeType(Kind.Any);
+        internal bool Matches(Element e, Delta d) =>
+            (kind == Kind.Addition ? d.added : kind == Kind.Deletion ? d.deleted : d.modified).Contains(e);
     }
 
     public partial class UpdaterData

@@ -228,20 +228,49 @@ Public Class RevitLibTests
     ' Nothing unregisters an updater, so a trigger must leave the other tests' elements alone.
     Shared Sub Register(u As IUpdater, filter As ElementFilter)
         UpdaterRegistry.RegisterUpdater(u, False)
-        UpdaterRegistry.AddTrigger(u.GetUpdaterId(), filter, Element.GetChangeTypeElementAddition())
+        For Each change In {Element.GetChangeTypeElementAddition(), Element.GetChangeTypeAny(), Element.GetChangeTypeElementDeletion()}
+            UpdaterRegistry.AddTrigger(u.GetUpdaterId(), filter, change)
+        Next
     End Sub
 
     <Fact>
     Public Sub Job21_UpdatersReactWhenTransactionsCommit()
         Dim doc = Open()
+        Dim aid As New AddInId(Guid.NewGuid())
         Dim lineIds As New List(Of ElementId), made As New List(Of ElementId)
-        Register(New LineUpdater(New AddInId(Guid.NewGuid()), lineIds), New ElementClassFilter(GetType(TextNote)))
+        Register(New ElementUpdater(aid), New ElementClassFilter(GetType(Wall)))
+        Register(New LineUpdater(aid, lineIds), New ElementClassFilter(GetType(ModelLine)))
+        Dim w1 As Wall = Nothing, w2 As Wall = Nothing, sp As SketchPlane = Nothing
         Tx(doc, Sub()
-                    For Each a In {0, Math.PI}
-                        made.Add(CreateDetailElement.NewTextNote(doc, doc.ActiveView, E(doc, 4), XYZ.Zero, a, 1, 0, "t").Id)
+                    sp = SketchPlane.Create(doc, New Reference(E(doc, 1)))
+                    RevitDBOClass.AddProperty(E(doc, 3), RevitDBOClass.GetEntity("基础", doc))
+                    RevitDBOClass.SetPropertyValue(E(doc, 3), "gzNameFullPath", "AT", doc)
+                    w1 = Wall.Create(doc, Line.CreateBound(XYZ.Zero, New XYZ(10, 0, 0)), New ElementId(1), False)
+                    w2 = Wall.Create(doc, Line.CreateBound(New XYZ(10, 0, 0), New XYZ(10, 10, 0)), New ElementId(1), False)
+                    JoinGeometryUtils.JoinGeometry(doc, w1, w2)
+                    For Each x In {1, 2}
+                        made.Add(doc.Create.NewModelCurve(Line.CreateBound(XYZ.Zero, New XYZ(x, 1, 0)), sp).Id)
                     Next
                 End Sub)
+        ' the drawn walls are unjoined, and walls of a finish type lose both end joins
+        Assert.Empty(JoinGeometryUtils.GetJoinedElements(doc, w1))
+        Assert.False(WallUtils.IsWallJoinAllowedAtEnd(w1, 0) OrElse WallUtils.IsWallJoinAllowedAtEnd(w1, 1))
         Assert.Equal(made, lineIds)
+        Tx(doc, Sub() doc.Delete(made(0)))
+        Assert.Equal({made(1)}, lineIds)
+
+        ModelLineUpdater.RegisterUpdater(aid)
+        Dim drawn As ElementId = Nothing, drawnLine As Element = Nothing
+        AddHandler ModelLineUpdater.elementUpdater.ModelLineCreated, Sub(ml) drawn = ml.Id
+        ModelLineUpdater.IsActive = True
+        Try
+            Tx(doc, Sub() drawnLine = doc.Create.NewModelCurve(Line.CreateBound(XYZ.Zero, New XYZ(3, 0, 0)), sp))
+        Finally
+            ModelLineUpdater.IsActive = False
+        End Try
+        Assert.Equal(drawnLine.Id, drawn)
+        Assert.Null(doc.GetElement(drawnLine.Id))
+        Assert.Equal({made(1)}, lineIds)
     End Sub
 
     <Fact>
@@ -260,6 +289,13 @@ Public Class RevitLibTests
         Dim inst As FamilyInstance = Nothing
         Tx(doc, Sub() inst = doc.Create.NewFamilyInstance(XYZ.Zero, dups(0), E(doc, 1), StructuralType.Column))
         Assert.Equal("基础", Prop(inst, "ZGCODE"))
+        ' moved after its type lost the entity, the instance loses its own
+        Tx(doc, Sub() RevitDBOClass.ClearProperty(dups(0)))
+        Tx(doc, Sub() ElementTransformUtils.MoveElements(doc, {inst.Id}, New XYZ(1, 0, 0)))
+        Assert.Empty(inst.GetEntitySchemaGuids())
+        RevitClass.RevitFloorList.Add(New FloorDefinition)
+        Tx(doc, Sub() doc.Delete(inst.Id))
+        Assert.Empty(RevitClass.RevitFloorList)
     End Sub
 
     <Fact>
