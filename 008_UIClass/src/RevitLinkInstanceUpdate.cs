@@ -59,8 +59,12 @@ public class RevitLinkInstanceUpdate : IUpdater
         foreach (var item in addIds)
         {
             RevitLinkInstance instance = doc.GetElement(item) as RevitLinkInstance;
+            // An instance is gone when an earlier one of the same link took its type with it.
+            if (instance == null)
+                continue;
+            // A link whose model is not loaded has no link document: it is not the temp file.
             Document pLinkDoc = instance.GetLinkDocument();
-            if (pLinkDoc.PathName != EduAPI.EduModule.SystemPath + "Data\\tempRvt.rvt")
+            if (pLinkDoc?.PathName != EduAPI.EduModule.SystemPath + "Data\\tempRvt.rvt")
             {
                 System.Windows.Forms.MessageBox.Show("正在使用考试系统，无法链接Revit模型！", "提示");
                 // Both the instance and its link type are deleted, so the linked model does not
