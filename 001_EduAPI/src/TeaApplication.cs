@@ -71,7 +71,7 @@ namespace EduAPI
             OptionSettingNewProject option1 = null)
         {
             //1 创建文件夹
-            var dir = Path.GetDirectoryName(projectZipPath);
+            var dir = Path.GetDirectoryName(Path.GetFullPath(projectZipPath));
             // The package's folder is created first so ZipLoader.CreateOpen can write the new file
             // there.
             if (!Directory.Exists(dir))

@@ -113,6 +113,8 @@ namespace EduApiTests
             Assert.Equal("model T2", File.ReadAllText(model));
             Assert.Equal("extra", Read(temp.GetExtraFile("extra.txt")));
             temp.Dispose();
+            Environment.CurrentDirectory = Tmp();
+            Assert.True(TeaApplication.NewProject("bare.cxp", 2022));
         }
 
         [Fact]
@@ -249,6 +251,9 @@ namespace EduApiTests
             Assert.Null(open.GetSteam("a.txt"));
             var file = Path.Combine(dir, "out", "p.zip");
             Assert.True(open.SaveAs(file));
+            Environment.CurrentDirectory = dir;
+            Assert.True(open.SaveAs("bare.zip"));
+            Assert.True(File.Exists(Path.Combine(dir, "bare.zip")));
 
             var saved = ZipLoader.CreateOpen(file);
             Assert.True(saved.ExportFile(@"Fold\g.txt", Path.Combine(dir, "g2.txt")));
@@ -306,7 +311,10 @@ namespace EduApiTests
             var dir = Tmp();
             Write(dir, "a3.txt", "");
             Write(dir, "b7.txt", "");
-            Assert.Equal("a8", AppHepler.GetDefaultPath(Write(dir, "a.txt", "")));
+            Write(dir, "c20240305123456.txt", "");
+            Assert.Equal(Path.Combine(dir, "a8.txt"), AppHepler.GetDefaultPath(Write(dir, "a.txt", "")));
+            Environment.CurrentDirectory = dir;
+            Assert.Equal(Path.Combine(dir, "a8.txt"), AppHepler.GetDefaultPath("a.txt"));
             using (var form = new Form { Name = "probe", ShowInTaskbar = false })
             {
                 AppHepler.SettingForm(form);
@@ -348,7 +356,10 @@ namespace EduApiTests
         [Fact]
         public void RevitVersionIsReadFromThePackageHeader()
         {
-            Assert.Equal(2022, AppHepler.GetRevitVersionByZip(NewPackage()));
+            var path = NewPackage();
+            // A package held open by a reader is still read.
+            using (File.OpenRead(path))
+                Assert.Equal(2022, AppHepler.GetRevitVersionByZip(path));
             Assert.Equal(0, AppHepler.GetRevitVersionByZip(Path.Combine(Tmp(), "none.cxp")));
         }
 

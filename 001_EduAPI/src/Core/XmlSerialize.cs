@@ -92,7 +92,7 @@ namespace EduAPI.Core
                 XmlSerializerNamespaces ns = new XmlSerializerNamespaces();
                 ns.Add("", "");
                 XmlSerializer serializer = new XmlSerializer(this.GetType());
-                serializer.Serialize(xmlWriter, this);
+                serializer.Serialize(xmlWriter, this, ns);
             }
         }
 
@@ -108,7 +108,7 @@ namespace EduAPI.Core
                 XmlSerializerNamespaces ns = new XmlSerializerNamespaces();
                 ns.Add("", "");
                 XmlSerializer serializer = new XmlSerializer(this.GetType());
-                serializer.Serialize(xmlWriter, this);
+                serializer.Serialize(xmlWriter, this, ns);
             }
         }
 
@@ -124,7 +124,7 @@ namespace EduAPI.Core
                 XmlSerializerNamespaces ns = new XmlSerializerNamespaces();
                 ns.Add("", "");
                 XmlSerializer serializer = new XmlSerializer(this.GetType());
-                serializer.Serialize(xmlWriter, this);
+                serializer.Serialize(xmlWriter, this, ns);
             }
             // The stream stays open with its position at the end. Callers rewind it before
             // reading.

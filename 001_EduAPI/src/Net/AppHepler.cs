@@ -248,15 +248,14 @@ namespace EduAPI.Net
       arrayList.Add("<RevitAddIns>");
       arrayList.Add("<AddIn Type = \"Application\" >");
       arrayList.Add("<Name>CxTools</Name>");
-      arrayList.Add("<Assembly>" + AssemblyvaluePath + "</Assembly>");
+      arrayList.Add("<Assembly>" + System.Security.SecurityElement.Escape(AssemblyvaluePath) + "</Assembly>");
       arrayList.Add("<FullClassName>CxTools.Cance.LoadConfig.App</FullClassName>");
       arrayList.Add("<AddInId>EDD6CE0B-ADA2-415F-9229-2652C95CF131</AddInId>");
       arrayList.Add("<VendorId>TALVONIX</VendorId>");
       arrayList.Add("<VendorDescription>https://www.raldaza.example/</VendorDescription>");
       arrayList.Add("</AddIn>");
       arrayList.Add("</RevitAddIns>");
-      // The assembly path is inserted unescaped, so a path containing '<' or '&' would yield
-      // invalid XML.
+      // The assembly path is escaped, so a path containing '<' or '&' still yields valid XML.
       File.WriteAllLines(dirpath, arrayList.Cast<string>().ToList());
     }
 
@@ -276,6 +275,7 @@ namespace EduAPI.Net
       // 创建名值对的新项 ,这个名值对的名字默认为空
 
       root.SetValue("", name, RegistryValueKind.String);
+      root.Close();
 
       bool needChange = false;
       using (RegistryKey rootname = Registry.ClassesRoot.CreateSubKey(name))
@@ -292,6 +292,7 @@ namespace EduAPI.Net
           commandKey1.SetValue("", exeValue2);
           needChange = true;
         }
+        commandKey1.Close();
 
         // 当前文件的打开方式
         string offic = startUpPath + Convert.ToString(167);
@@ -304,6 +305,7 @@ namespace EduAPI.Net
           onlyOpenCommandKey.SetValue("", offic, RegistryValueKind.ExpandString);
           needChange = true;
         }
+        onlyOpenCommandKey.Close();
       }
 
       // The shell is told to reload associations only when something was written, so icons update
@@ -318,7 +320,7 @@ namespace EduAPI.Net
       // SHCNE_ASSOCCHANGED with SHCNF_FLUSH makes the call wait until the notification has been
       // handled.
       uint SHCNE_ASSOCCHANGED = 0x08000000;
-      uint SHCNF_FLUSH = 0x00008000;
+      uint SHCNF_FLUSH = 0x00001000;
       SHChangeNotify(SHCNE_ASSOCCHANGED, SHCNF_FLUSH, IntPtr.Zero, IntPtr.Zero);
     }
     [DllImport("shell32.dll", CharSet = CharSet.Auto, SetLastError = true)]
@@ -380,15 +382,16 @@ namespace EduAPI.Net
     private static EduXmlHeaderInfo CreateByZipPath(string zipPath)
     {
       if (!File.Exists(zipPath)) return null;
-      // Opening in Update mode needs write access to the archive, even though it is only read
-      // here.
-      using (System.IO.Compression.ZipArchive archive = System.IO.Compression.ZipFile.Open(zipPath, System.IO.Compression.ZipArchiveMode.Update))
+      // The archive is only read here, so it is opened in Read mode, which needs no write access.
+      using (System.IO.Compression.ZipArchive archive = System.IO.Compression.ZipFile.Open(zipPath, System.IO.Compression.ZipArchiveMode.Read))
       {
         var entry = archive.GetEntry("Header.emthd");
         if (entry != null)
         {
-          var stream = entry.Open();
+          // A Read-mode entry stream cannot seek, so it is copied into memory for the reader.
+          var stream = new MemoryStream();
           // The entry stream is not disposed here; it is released when the archive is disposed.
+          entry.Open().CopyTo(stream);
           EduXmlHeaderInfo fromModel = XmlSerialize.DeSerialize<EduXmlHeaderInfo>(stream);
           return fromModel;
         }
@@ -496,10 +499,10 @@ namespace EduAPI.Net
       List<int> versions = GetSoftwareSupportRevitVersions();
       if (versions.Contains(revitbb) == false)
       {
-        // The message assumes versions is non-empty and already sorted in ascending order, since
-        // it quotes the first and last entries as the supported range.
+        // The message assumes versions is non-empty; it quotes the lowest and highest entries as
+        // the supported range.
         reErr = string.Format("无忧工具箱暂时不支持revit{0},\n兼容revit,{1}—{2}版本", revitbb,
-          versions[0], versions[versions.Count - 1]);
+          versions.Min(), versions.Max());
         return false;
       }
       // revit安装路径
@@ -543,6 +546,7 @@ namespace EduAPI.Net
         {
           RegistryKey subKey = registryKey.OpenSubKey(keyname, false);
           object regvalue = subKey.GetValue("InstallationLocation");
+          subKey.Close();
           if (regvalue == null || string.IsNullOrEmpty(regvalue.ToString()))
           {
             continue;
@@ -632,7 +636,7 @@ namespace EduAPI.Net
       // The validation result is ignored; an invalid path will throw later instead.
       IsValidPath(path, out error);
       if (!File.Exists(path)) return path;
-      string folder = Path.GetDirectoryName(path);
+      string folder = Path.GetDirectoryName(Path.GetFullPath(path));
       string[] names = Directory.GetFiles(folder, "*" + Path.GetExtension(path));
 
       List<string> otherNames = new List<string>();
@@ -657,9 +661,9 @@ namespace EduAPI.Net
         fileName = fileName.TrimEnd(result.ToCharArray());
         fileName += maxEndNumble;
       }
-      // This returns a bare file name without folder or extension, unlike the early return above,
-      // which returns the full path.
-      return fileName;
+      // Like the early return above, this returns a path: the numbered name in the same folder,
+      // with the same extension.
+      return Path.Combine(folder, fileName + Path.GetExtension(path));
     }
 
     [MethodImpl(MethodImplOptions.NoInlining)]
@@ -672,9 +676,9 @@ namespace EduAPI.Net
         string result = Regex.Match(item, pattern).Value;
         if (!string.IsNullOrWhiteSpace(result))
         {
-          // A run of more than 10 digits overflows int.Parse and throws.
-          int nan = int.Parse(result);
-          if (maxNumble < nan) maxNumble = nan;
+          // A run too large for an int, such as a timestamp, is skipped.
+          int nan;
+          if (int.TryParse(result, out nan) && maxNumble < nan) maxNumble = nan;
         }
       }
       return maxNumble;

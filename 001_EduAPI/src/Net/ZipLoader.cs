@@ -76,13 +76,13 @@ namespace EduAPI.Net
         public void AddFold(string foldPath, string foldName)
         {
             // Only files directly in the folder are added, not subfolders. The names are joined
-            // with a backslash, and the file streams stay open in the cache until saved.
+            // with a backslash, and each file is read into memory so no file handle stays open.
             if (Directory.Exists(foldPath))
             {
                 string[] files = Directory.GetFiles(foldPath);
                 foreach (string file in files)
                 {
-                    FileStream fileStream = File.OpenRead(file);
+                    MemoryStream fileStream = new MemoryStream(File.ReadAllBytes(file));
                     string filename = Path.GetFileName(file);
                     AddStream(foldName + "\\" + filename, fileStream);
                 }
@@ -256,7 +256,7 @@ namespace EduAPI.Net
         public bool SaveAs(string ppath)
         {
             if (ppath == null) return false;
-            string dir = Path.GetDirectoryName(ppath);
+            string dir = Path.GetDirectoryName(Path.GetFullPath(ppath));
             if (!Directory.Exists(dir))
             {
                 Directory.CreateDirectory(dir);
