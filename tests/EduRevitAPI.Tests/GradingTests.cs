@@ -90,6 +90,11 @@ namespace EduRevitAPI.Tests
             // The link and the exported teacher model are gone again.
             Assert.Empty(new FilteredElementCollector(doc).OfClass(typeof(RevitLinkInstance)));
             Assert.False(File.Exists(EduModule.SystemPath + "EduTemp.rvt"));
+            // A topic with no teacher model to link stops the grading; it is not graded against the last one.
+            var noModel = Topic(ModelFile(), Q(8, "2", "墙", 6, 1));
+            noModel.Zip.Remove("All");
+            Package(Topic(ModelFile(Wall(1, B1)), Q(31, "2", "墙", 5)), noModel);
+            Assert.Throws<FileNotFoundException>(() => new ScoreCalculate(doc, Revit).ScoreCalculateFunc());
         }
 
         [Fact]
@@ -112,6 +117,8 @@ namespace EduRevitAPI.Tests
             Assert.Equal(Tuple.Create(7.5, ""), AlgorithmClass.QuantityComparison(doc, L("2"), new List<int> { 1, 2, 3 }, 7.5));
             Assert.Equal(Tuple.Create(5.0, "墙;4个,"), AlgorithmClass.QuantityComparison(doc, L("2"), Enumerable.Range(1, 8).ToList(), 10));
             Assert.Equal(Tuple.Create(6.0, "墙,"), AlgorithmClass.NameComparison_ExactMatch(doc, L("2"), " A ", 8));
+            // Alternatives: a name holding either counts.
+            Assert.Equal(Tuple.Create(6.0, "墙,"), AlgorithmClass.NameComparison_ExactMatch(doc, L("2"), "B-|A-", 8));
         }
 
         [Fact]
@@ -150,7 +157,7 @@ namespace EduRevitAPI.Tests
             Assert.Equal(new[] { 2 }, AlgorithmClass.ErrorDic["缺失；"]);
             // One teacher wall, two keywords, one passing: half the score.
             AlgorithmClass.ErrorDic = new Dictionary<string, List<int>>();
-            Assert.Equal(Tuple.Create(5.0, "0个,Mark缺失；"), AlgorithmClass.FindElementBySolid(student, teacher, new List<int> { 1 }, 10, "墙", 2, "Mark,Comments"));
+            Assert.Equal(Tuple.Create(5.0, "0个,Mark缺失；,1个,Comments缺失；"), AlgorithmClass.FindElementBySolid(student, teacher, new List<int> { 1 }, 10, "墙", 2, "Mark,Comments"));
             Assert.Equal(new[] { 1 }, AlgorithmClass.ErrorDic["Comments缺失；"]);
             Assert.Equal("2个,高度缺失；,0个,宽度缺失；", AlgorithmClass.GetErrorStr(5, new Dictionary<string, int> { { "高度", 3 }, { "宽度", 5 } }));
         }
@@ -171,6 +178,8 @@ namespace EduRevitAPI.Tests
                 Assert.Equal(Tuple.Create(5.0, "1个," + key + "缺失；"), AlgorithmClass.FindElementByBox(student, teacher, new List<int> { 1, 2 }, 10, "墙", mode, key, isType));
                 Assert.Equal(new[] { 2 }, AlgorithmClass.ErrorDic[key + "缺失；"]);
             }
+            // Two keywords over two walls, three of four passing.
+            Assert.Equal(7.5, AlgorithmClass.FindElementByBox(student, teacher, new List<int> { 1, 2 }, 10, "墙", 2, "Fire,Y", true).Item1);
         }
 
         [Fact]
@@ -203,6 +212,8 @@ namespace EduRevitAPI.Tests
             grading.MoveAllEle();
             Assert.True(student.GetElement(new ElementId(5)).get_BoundingBox(null).Min.IsAlmostEqualTo(new XYZ(8, 4, 0)));
             Assert.False(new ScoreCalculate(Model(), Revit).CalculateOriginAndMove());
+            // The grid check takes a student grid lying right on the teacher's.
+            Assert.Equal(Tuple.Create(5.0, ""), AlgorithmClass.CorrectlyAxis(Model(Grids(2, 1, 0)), Model(Grids(2, 1, 0)), L("20"), 5, "轴网"));
         }
 
         [Fact]
@@ -212,11 +223,21 @@ namespace EduRevitAPI.Tests
             // A single keyword is a list of one, in both overloads.
             Assert.Equal(new[] { 1, 3 }, Ids(GetElementClass.GetAllElementIdByList(doc, L("2,构件过滤_关键字过滤,外墙"))));
             Assert.Equal(new[] { 1, 3 }, Ids(GetElementClass.GetAllElementIdByEnum(doc, "2,构件过滤_关键字过滤,外墙")));
+            Assert.Equal(new[] { 3 }, Ids(GetElementClass.GetAllElementIdByEnum(doc, "2,构件过滤_关键字过滤,外墙,B")));
             Assert.Equal(new[] { 2, 3 }, Ids(GetElementClass.GetAllElementIdByList(doc, new List<string> { "2", "构件过滤_关键字过滤", "墙,B" })));
             Assert.Equal(new[] { 1, 2 }, Ids(GetElementClass.GetAllElementIdByList(doc, L("2,构件过滤_关键字过滤,A|内"))));
             Assert.Equal(new[] { 11, 12 }, Ids(GetElementClass.GetAllElementIdByList(doc, L("2,构件过滤_包含关键字"))));
             Assert.Equal(new[] { 2 }, GetElementClass.GetStudentElement(doc, Model(Wall(9, "25 0 0 26 1 1")), 9).Select(e => e.Id.IntegerValue));
             Assert.Equal(100.0, GetElementClass.GetSolidFromInstance(doc, doc.GetElement(new ElementId(1))).Single().Volume, 6);
+        }
+
+        [Fact]
+        public void OpenDocumentFile_OpensTheFileWithNoDocumentActive()
+        {
+            var uiApp = new UIApplication(new Autodesk.Revit.ApplicationServices.Application());
+            var path = ModelFile();
+            Assert.False(RevitHelper.OpenDocumentFile(uiApp, path));
+            Assert.Equal(path, uiApp.ActiveUIDocument.Document.PathName);
         }
 
         class StudentCommand : RevitConmmadBase

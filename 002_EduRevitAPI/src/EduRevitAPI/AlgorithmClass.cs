@@ -70,7 +70,7 @@ namespace EduRevitAPI
             //获取学生源元素对应的Element集合
             List<Autodesk.Revit.DB.ElementId> StudentEleIdLlist = GetElementClass.GetAllElementIdByList(doc, pInstanceTypeStr);
             string AnswerKey = ChangeKeyWords(pAnswerKeywords);
-            List<string> AllKey = new List<string>();
+            List<string> AllKey = new List<string> { AnswerKey };
             if (AnswerKey.Contains("|"))
             {
                 AllKey = AnswerKey.Split('|').ToList();
@@ -83,9 +83,9 @@ namespace EduRevitAPI
             foreach (Autodesk.Revit.DB.ElementId id in StudentEleIdLlist)
             {
                 Autodesk.Revit.DB.Element ele = doc.GetElement(id);
-                // The whole substituted key is tested, not the split parts in AllKey, so a key
-                // containing '|' or ',' is matched literally.
-                if (ele.Name.Trim().Contains(AnswerKey))
+                // A key split on '|' or ',' lists alternatives: a name containing any one of them
+                // counts.
+                if (AllKey.Any(x => ele.Name.Trim().Contains(x)))
                 {
                     CorrectNumber++;
                 }
@@ -260,7 +260,11 @@ namespace EduRevitAPI
                                 }
                             }
                             else
+                            {
                                 AddErrorInfo(keyword + "缺失；", teacherid);//如果参数值不等，则定位到以teacherId为Id的图元，当前参数缺失
+                                // A keyword that never passes is still listed in the error text.
+                                if (!DifferenceKeyWords.ContainsKey(keyword)) DifferenceKeyWords.Add(keyword, 0);
+                            }
                         }
                     }
                 }
@@ -351,7 +355,11 @@ namespace EduRevitAPI
                                 }
                             }
                             else
+                            {
                                 AddErrorInfo(keyword + "缺失；", teacherid);//如果参数值不等，则定位到以teacherId为Id的图元，当前参数缺失
+                                // A keyword that never passes is still listed in the error text.
+                                if (!DifferenceKeyWords.ContainsKey(keyword)) DifferenceKeyWords.Add(keyword, 0);
+                            }
                         }
                     }
                 }
@@ -439,13 +447,15 @@ namespace EduRevitAPI
 
                             Autodesk.Revit.DB.XYZ stuDir = StuL.Direction.Normalize();//主要方向
                             Autodesk.Revit.DB.XYZ stuPt = (StuL.GetEndPoint(0) + StuL.GetEndPoint(1)) * 0.5;
-                            Autodesk.Revit.DB.Line connLine = Autodesk.Revit.DB.Line.CreateBound(masPt, stuPt);
+                            // Coinciding midpoints give no connecting line; the student grid then
+                            // passes the midpoint test.
+                            Autodesk.Revit.DB.Line connLine = masPt.IsAlmostEqualTo(stuPt) ? null : Autodesk.Revit.DB.Line.CreateBound(masPt, stuPt);
                             // The direction and midpoint tests only run for straight grids; arc
                             // grids of matching type never set the flag. The result of this loop
                             // does not change the returned score or error.
                             if (masDir.DotProduct(stuDir) < 0.01)
                             {
-                                Autodesk.Revit.DB.XYZ connDir = connLine.Direction.Normalize();
+                                Autodesk.Revit.DB.XYZ connDir = connLine == null ? Autodesk.Revit.DB.XYZ.Zero : connLine.Direction.Normalize();
                                 if (masDir.DotProduct(connDir) < 0.01)
                                 {
                                     isCorrectlyAxi = true;
@@ -567,9 +577,9 @@ namespace EduRevitAPI
                 return layers1;
             }
 
-            // structure is null when the type has no compound structure, and GetLayers would then
-            // throw; the same holds in GetMaterialColorList.
-            List<Autodesk.Revit.DB.CompoundStructureLayer> layers = structure.GetLayers().ToList();
+            // structure is null when the type has no compound structure (a curtain wall); the
+            // layers are then null and no name is listed; the same holds in GetMaterialColorList.
+            List<Autodesk.Revit.DB.CompoundStructureLayer> layers = structure?.GetLayers().ToList();
             return LayerListToStringList(doc, ele, layers);
         }
         public static List<string> LayerListToStringList(Autodesk.Revit.DB.Document doc, Autodesk.Revit.DB.Element ele, List<Autodesk.Revit.DB.CompoundStructureLayer> layers)
@@ -625,7 +635,7 @@ namespace EduRevitAPI
                 List<Autodesk.Revit.DB.Color> layers1 = new List<Autodesk.Revit.DB.Color>();
                 return layers1;
             }
-            List<Autodesk.Revit.DB.CompoundStructureLayer> layers = structure.GetLayers().ToList();
+            List<Autodesk.Revit.DB.CompoundStructureLayer> layers = structure?.GetLayers().ToList();
 
             return LayerListToColorList(doc, ele, layers);
         }

@@ -258,10 +258,9 @@ namespace EduRevitAPI
                 }
                 else if (s == "构件过滤_关键字过滤")
                 {
-                    // The keywords always come from the last entry of the split, so they must be
-                    // placed last. Because the input was already split on ',', that entry can
-                    // never itself contain ','.
-                    var str = strs.Last();
+                    // The keywords are all the entries after this one, joined again by ',', so
+                    // they must be placed last.
+                    var str = string.Join(",", strs.Skip(Array.IndexOf(strs, s) + 1));
                     var kwstrs = new List<string> { str };
                     var isTOrF = false;
                     if (str.Contains(','))

@@ -255,7 +255,7 @@ namespace EduRevitAPI
             }
             IList<RibbonItem> Stackeditems = null;
             // Revit stacks only two or three items. For any other count nothing is added, and
-            // Stackeditems stays null.
+            // Stackeditems stays null, so no pull-down children are added either.
             if (BtnList.Count == 2)
             {
                 Stackeditems = btnPanel.AddStackedItems(
@@ -274,6 +274,7 @@ namespace EduRevitAPI
             // The returned stacked items keep the order of BtnList, so index i links each
             // pull-down back to its XML node. Its children can only be added once the stack
             // exists.
+            if (Stackeditems == null) return;
             for (int i = 0; i < BtnList.Count; i++)
             {
                 if (spButtons.ContainsKey(BtnList[i].Name))
@@ -388,11 +389,11 @@ namespace EduRevitAPI
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static bool OpenDocumentFile(UIApplication uiApp, string rvtPath)
         {
-            // The active document is captured only after this first open. It is closed once the
-            // file has been reopened with audit and made active, because Revit cannot close the
-            // active document. The method always returns false.
-            uiApp.Application.OpenDocumentFile(rvtPath);
-            Document doc = uiApp.ActiveUIDocument.Document;
+            // The file opened without a UI is closed again. The active document, if any, is
+            // closed once the file has been reopened with audit and made active, because Revit
+            // cannot close the active document. The method always returns false.
+            uiApp.Application.OpenDocumentFile(rvtPath).Close(false);
+            Document doc = uiApp.ActiveUIDocument?.Document;
             OpenOptions opts = new OpenOptions();
             opts.Audit = true;
             // A local file that belongs to another user is not opened.
@@ -400,16 +401,16 @@ namespace EduRevitAPI
             ModelPath modelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(rvtPath);
 
             UIDocument uidoc = uiApp.OpenAndActivateDocument(modelPath, opts, false);
-            doc.Close();
+            doc?.Close();
             return false;
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static bool OpenRevit(Autodesk.Revit.ApplicationServices.Application application, string rvtPath)
         {
-            // The file is opened once without a UI and then opened again as the active document.
-            // The method always returns false.
-            application.OpenDocumentFile(rvtPath);
+            // The file is opened once without a UI, closed, and then opened again as the active
+            // document. The method always returns false.
+            application.OpenDocumentFile(rvtPath).Close(false);
             UIApplication uiApp = new UIApplication(application);
             OpenOptions opts = new OpenOptions();
             opts.Audit = true;

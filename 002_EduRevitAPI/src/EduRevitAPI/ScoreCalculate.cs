@@ -76,10 +76,12 @@ namespace EduRevitAPI
         {
             FilteredElementCollector dsa = new FilteredElementCollector(mdoc);
             dsa.WhereElementIsNotElementType().WhereElementIsViewIndependent();
-            Transaction trans = new Transaction(mdoc, "移动");
-            trans.Start();
-            ElementTransformUtils.MoveElements(mdoc, dsa.ToElementIds(), AlgorithmClass.MovePt);
-            trans.Commit();
+            using (Transaction trans = new Transaction(mdoc, "移动"))
+            {
+                trans.Start();
+                ElementTransformUtils.MoveElements(mdoc, dsa.ToElementIds(), AlgorithmClass.MovePt);
+                trans.Commit();
+            }
         }
 
         //计算并赋值AlgorithmClass中的偏移量
@@ -170,8 +172,8 @@ namespace EduRevitAPI
                     InstanceElement = RevitLinkInstance.Create(mdoc, linkType);
                     trans.Commit();
                     // The linked document is read only after the commit. If linking fails, the
-                    // transaction is rolled back, the exception is swallowed and Tdoc keeps its
-                    // earlier value.
+                    // transaction is rolled back and the error goes to the caller, so no question
+                    // is graded against an earlier topic's Tdoc.
                     Tdoc = InstanceElement.GetLinkDocument();
                 }
                 catch
@@ -180,6 +182,7 @@ namespace EduRevitAPI
                     {
                         trans.RollBack();
                     }
+                    throw;
                 }
             }
         }
