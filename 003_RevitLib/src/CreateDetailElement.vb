@@ -151,9 +151,13 @@ Public Class CreateDetailElement
                 If bAddSuffix Then
                     StrTypeName &= "_"
                 End If
+                Dim tran1 As New Transaction(doc1, "新建族单元")
+                tran1.Start()
                 Dim NewType = fmng.NewType(StrTypeName)
+                tran1.Commit()
                 Dim m_FamilyLoadOptionsNew = New MeFamilyLoadOptions
                 family = doc1.LoadFamily(doc, m_FamilyLoadOptionsNew)
+                syms = RevitVersionClass.GetFamilySymbols(family)
             End If
 
             doc1.Close(False)
@@ -226,9 +230,13 @@ Public Class CreateDetailElement
                 If bAddSuffix Then
                     StrTypeName &= "_"
                 End If
+                Dim tran1 As New Transaction(doc1, "新建族单元")
+                tran1.Start()
                 Dim NewType = fmng.NewType(StrTypeName)
+                tran1.Commit()
                 Dim m_FamilyLoadOptionsNew = New MeFamilyLoadOptions
                 family = doc1.LoadFamily(doc, m_FamilyLoadOptionsNew)
+                syms = RevitVersionClass.GetFamilySymbols(family)
             End If
             doc1.Close(False)
         End If
@@ -387,11 +395,15 @@ Public Class CreateDetailElement
 
                 Dim faces = GeometryGraphy.GetTopFaceFromInstance(doc1, app, ext)
                 If faces Is Nothing OrElse faces.Count = 0 Then
+                    tran1.RollBack()
+                    doc1.Close(False)
                     Return Nothing
                 End If
                 Dim face = faces(0)
                 Dim sections = New FilteredElementCollector(doc1).OfClass(GetType(ViewSection)).ToElements()
                 If sections Is Nothing OrElse sections.Count = 0 Then
+                    tran1.RollBack()
+                    doc1.Close(False)
                     Return Nothing
                 End If
                 Dim view As ViewSection = sections(0)
@@ -491,9 +503,13 @@ Public Class CreateDetailElement
                 If bAddSuffix Then
                     StrTypeName &= "_"
                 End If
+                Dim tran1 As New Transaction(doc1, "新建族单元")
+                tran1.Start()
                 Dim NewType = fmng.NewType(StrTypeName)
+                tran1.Commit()
                 Dim m_FamilyLoadOptionsNew = New MeFamilyLoadOptions
                 family = doc1.LoadFamily(doc, m_FamilyLoadOptionsNew)
+                syms = RevitVersionClass.GetFamilySymbols(family)
             End If
             doc1.Close(False)
         End If
@@ -584,11 +600,15 @@ Public Class CreateDetailElement
                 Dim para1 = RevitVersionClass.AddParameter("yhD", doc1)
                 Dim faces = GeometryGraphy.GetTopFaceFromInstance(doc1, app, ext)
                 If faces Is Nothing OrElse faces.Count = 0 Then
+                    tran1.RollBack()
+                    doc1.Close(False)
                     Return Nothing
                 End If
                 Dim face = faces(0)
                 Dim sections = New FilteredElementCollector(doc1).OfClass(GetType(ViewSection)).ToElements()
                 If sections Is Nothing OrElse sections.Count = 0 Then
+                    tran1.RollBack()
+                    doc1.Close(False)
                     Return Nothing
                 End If
                 Dim view As ViewSection = sections(0)
@@ -795,10 +815,14 @@ Public Class CreateDetailElement
             Dim doc1 = doc.EditFamily(family)
             If Not doc1 Is Nothing Then
                 Dim fmng = doc1.FamilyManager
+                Dim tran1 As New Transaction(doc1, "新建族单元")
+                tran1.Start()
                 Dim NewType = fmng.NewType("混合结构-构件样式")
+                tran1.Commit()
 
                 Dim m_FamilyLoadOptionsNew = New MeFamilyLoadOptions
                 family = doc1.LoadFamily(doc, m_FamilyLoadOptionsNew)
+                syms = RevitVersionClass.GetFamilySymbols(family)
             End If
 
             doc1.Close(False)
@@ -960,7 +984,8 @@ Public Class CreateDetailElement
 
     ''' <summary>
     ''' Slab edge type that uses a profile named TypeName. If no profile has that name, the first
-    ''' profile of the matching family is duplicated under it.
+    ''' profile of the matching family is duplicated under it, and without any such profile the
+    ''' result is Nothing.
     ''' </summary>
     Public Shared Function NewSlabEdgeType(ByVal doc As Document, ByVal duplicateType As SlabEdgeType, ByVal TypeName As String, ByVal width As Double) As SlabEdgeType
         Dim seType As SlabEdgeType = Nothing
@@ -988,6 +1013,7 @@ Public Class CreateDetailElement
             End If
         Next
         If mwSym Is Nothing Then
+            If tpMTSym Is Nothing Then Return Nothing
             mwSym = tpMTSym.Duplicate(TypeName)
         End If
 

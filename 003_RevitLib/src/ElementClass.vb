@@ -10,7 +10,7 @@ Public Class ElementClass
 
     End Sub
 
-    Public Sub IdentifyElement(ByVal elem As Autodesk.Revit.DB.Element)
+    Public Function IdentifyElement(ByVal elem As Autodesk.Revit.DB.Element) As String
         Dim elemid As String = ""
         If TypeOf elem Is Autodesk.Revit.DB.Wall Then
             elemid = "WALL"
@@ -29,7 +29,8 @@ Public Class ElementClass
                 elemid = "UNTRACED FAMILY INSTANCE"
             End If
         End If
-    End Sub
+        Return elemid
+    End Function
 
     ''' <summary>
     ''' Places a column of columnType at origin on level1, spanning to level2 with the given

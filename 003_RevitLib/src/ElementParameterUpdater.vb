@@ -166,9 +166,8 @@ Public Class ElementParameterUpdater
 
                         m_bChangeLevelP = False
                     End If
-                    ' Ends the whole call at the first modified level. Later modified elements
-                    ' and the deleted-element refresh are not processed in this pass.
-                    Exit Sub
+                    ' A level needs no entity reconciling, so the next modified element follows.
+                    Continue For
                 End If
 
 

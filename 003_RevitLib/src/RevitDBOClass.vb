@@ -465,8 +465,8 @@ Public Class RevitDBOClass
 
             Dim OldGuid As String = xmlnode.Attributes.GetNamedItem("ClassGuid").InnerText
 
-            ' Both the old GUID and its project-derived form are collected. Schemas with these
-            ' GUIDs are erased, with all their entities, after their data has been copied.
+            ' Both the old GUID and its project-derived form are collected. A schema with one of
+            ' these GUIDs is erased, with all its entities, once its data has been copied.
             GuidNewlist.Add(OldGuid)
 
             Dim guidValue As String = GetNewGuid(doc, OldGuid)
@@ -565,7 +565,8 @@ Public Class RevitDBOClass
 
             For i As Integer = 0 To GuidNewlist.Count - 1
                 Dim ss As Schema = Schema.Lookup(New Guid(GuidNewlist(i)))
-                If ss Is Nothing Then Continue For
+                ' Only a schema whose data was copied above is erased. Another keeps its entities.
+                If ss Is Nothing OrElse Not m_CollectInEntity.Values.Any(Function(p) p.guid = GuidNewlist(i)) Then Continue For
                 Try
                     ' A failed erase of one schema is ignored so the remaining schemas are still
                     ' erased.
@@ -610,9 +611,10 @@ Public Class RevitDBOClass
                 Try
                     Try
 
+                        Dim typeEntity As Entity = GetEntity(bxTypeName, doc)
                         ClearProperty(element)
 
-                        AddProperty(element, GetEntity(bxTypeName, doc))
+                        AddProperty(element, typeEntity)
                         lx = GetProperties(element)
 
                     Catch ex As Exception
@@ -834,11 +836,10 @@ Public Class RevitDBOClass
             If m_proList Is Nothing Or m_proList.Count = 0 Then
                 AddProperty(m_ele, CType(m_Init5DEntity.Item("定制"), Entity))
             End If
-
+            m_Trans.Commit()
         Catch ex As Exception
             m_Trans.RollBack()
         End Try
-        m_Trans.Commit()
         If doc.PathName IsNot Nothing AndAlso doc.PathName <> "" Then
             doc.Save()
         End If
@@ -1457,7 +1458,7 @@ Public Class RevitDBOClass
             If myField Is Nothing Then
                 Return result
             End If
-            result = myEntity.Get(Of List(Of String))(myField)
+            result = myEntity.Get(Of IList(Of String))(myField).ToList()
 
         End If
 
@@ -1490,7 +1491,7 @@ Public Class RevitDBOClass
         If sdf Is Nothing Then
             Return
         End If
-        myEntity.Set(Of List(Of String))(sdf, values)
+        myEntity.Set(Of IList(Of String))(sdf, values)
         element.SetEntity(myEntity)
     End Sub
 

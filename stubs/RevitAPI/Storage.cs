@@ -1,7 +1,8 @@
 // Part of the stand-in for the Revit API (Revit is a CAD host that no package registry serves):
 // extensible storage. Schemas are kept in memory by GUID (Finish gives back an earlier schema of the
 // same GUID and definition, and refuses a different one); an entity holds string fields, string maps
-// and string lists by field name.
+// and string lists by field name, read and written as string, IDictionary<string, string> and
+// IList<string>, as Revit requires.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -83,7 +84,7 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public T Get<T>(string fieldName) => Get<T>(FieldOf(fieldName));
         public T Get<T>(Field field)
         {
-            Check(field);
+            Check(field, typeof(T));
             values.TryGetValue(field.FieldName, out var v);
             switch (field.ContainerType)
             {
@@ -95,7 +96,7 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         public void Set<T>(string fieldName, T value) => Set(FieldOf(fieldName), value);
         public void Set<T>(Field field, T value)
         {
-            Check(field);
+            Check(field, typeof(T));
             object v = value;
             if (field.ContainerType == ContainerType.Map) v = new Dictionary<string, string>((IDictionary<string, string>)v);
             else if (field.ContainerType == ContainerType.Array) v = new List<string>((IEnumerable<string>)v);
@@ -104,11 +105,13 @@ namespace Autodesk.Revit.DB.ExtensibleStorage
         }
 
         Field FieldOf(string fieldName) => Schema?.GetField(fieldName) ?? throw new ArgumentException("No field " + fieldName + " in the entity's schema.");
-        void Check(Field field)
+        void Check(Field field, Type type)
         {
             if (Schema == null) throw new Autodesk.Revit.Exceptions.InvalidOperationException("The entity is not valid.");
             if (field == null || field.Schema.GUID != Schema.GUID || Schema.GetField(field.FieldName) == null)
                 throw new ArgumentException("The field does not belong to the entity's schema.");
+            var want = field.ContainerType == ContainerType.Map ? typeof(IDictionary<string, string>) : field.ContainerType == ContainerType.Array ? typeof(IList<string>) : typeof(string);
+            if (type != want) throw new ArgumentException("The field " + field.FieldName + " is read and written as " + want.Name + ".");
         }
 
         internal Entity Copy(Schema schema = null)

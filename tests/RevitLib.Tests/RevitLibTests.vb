@@ -66,16 +66,23 @@ Public Class RevitLibTests
 
     <Fact>
     Public Sub Job18_InitPropertiesMovesOldDataThenReadsAndWrites()
-        Const old = "fdb31e2d-2a61-4408-a32d-360f94c8b52a" ' 构造柱's ClassGuid
-        Dim doc = Open("<schema guid='" & old & "' name='LX'><field name='ZGProperties' container='Map'/></schema>" &
-                       "<element id='9' class='WallType' name='旧' family-name='系统墙' category='OST_Walls'><entity schema='" & old &
-                       "'><field name='ZGProperties'><item key='gzaBH' value='HPB300'/></field></entity></element>")
+        Const old = "fdb31e2d-2a61-4408-a32d-360f94c8b52a", cur = "a7c5a5da-ef0b-4746-a02c-e6f0d596d7df" ' 构造柱's ClassGuid and guid
+        Dim Wall = Function(id As Integer, g As String) String.Format("<schema guid='{1}' name='LX'><field name='ZGProperties' container='Map'/></schema>" &
+                       "<element id='{0}' class='WallType' name='旧{0}' family-name='系统墙' category='OST_Walls'><entity schema='{1}'>" &
+                       "<field name='ZGProperties'><item key='gzaBH' value='HPB300'/></field></entity></element>", id, g)
+        Dim doc = Open(Wall(9, old))
         Dim w = E(doc, 9)
         Assert.Null(Schema.Lookup(New Guid(old)))
         Assert.Equal("HPB300", Prop(w, "gzaBH"))
         Assert.Equal("构造柱", Prop(w, "ZGCODE"))
         Tx(doc, Sub() RevitDBOClass.SetPropertyValue(w, "ylgGJ", "8@200", doc))
         Assert.Equal("8@200", Prop(w, "ylgGJ"))
+        ' beside data already on the current schema, the old data is not copied and so not erased
+        Dim part = Open(Wall(9, old) & Wall(10, cur))
+        Assert.Equal("HPB300", RevitDBOClass.GetProperties(E(part, 9), old).Single().propertyValue)
+        ' with no text type to copy, the 5D type is not made, and its transaction is only rolled back
+        Tx(part, Sub() part.Delete(New ElementId(4)))
+        RevitDBOClass.Add5DProjectProperty(part)
     End Sub
 
     <Fact>
@@ -94,6 +101,14 @@ Public Class RevitLibTests
         Assert.Equal("mapB", Prop(w, "B"))
         Assert.Equal("基础", Prop(w, "ZGCODE"))
         Assert.Equal("", Prop(w, "none"))
+        Dim a = Guid.NewGuid()
+        RevitDBOClass.GuidList.Add(a.ToString())
+        Dim doc2 = Open("<schema guid='" & a.ToString() & "' name='A'><field name='L' container='Array'/></schema><element id='9' class='WallType' name='列' " &
+                        "family-name='系统墙' category='OST_Walls'><entity schema='" & a.ToString() & "'><field name='L'><item value='x'/></field></entity></element>")
+        Dim arr = E(doc2, 9)
+        Assert.Equal({"x"}, RevitDBOClass.GetPropertyArrayValue(arr, "L"))
+        Tx(doc2, Sub() RevitDBOClass.SetPropertyArrayValue(arr, "L", New List(Of String) From {"y", "z"}))
+        Assert.Equal({"y", "z"}, RevitDBOClass.GetPropertyArrayValue(arr, "L"))
     End Sub
 
     <Fact>
@@ -125,6 +140,12 @@ Public Class RevitLibTests
                 End Sub)
         Assert.Equal("窗台", lx.First(Function(p) p.propertyName = "ZGCODE").propertyValue)
         Assert.Equal("窗台", Prop(E(doc, 8), "ZGCODE"))
+        ' a type code with no entity to take leaves the instance's own entity in place
+        Tx(doc, Sub()
+                    RevitDBOClass.SetPropertyValue(E(doc, 7), "ZGCODE", "未知", doc)
+                    lx = RevitDBOClass.GetListPropeyData(E(doc, 8), doc)
+                End Sub)
+        Assert.Equal({"窗台", "窗台"}, {Prop(E(doc, 8), "ZGCODE"), lx.First(Function(p) p.propertyName = "ZGCODE").propertyValue})
     End Sub
 
     <Fact>
@@ -161,9 +182,10 @@ Public Class RevitLibTests
 
     <Fact>
     Public Sub Job20_CreatesTypesFromFamilyFilesAndPlacesElements()
-        Dim doc = Open()
+        Dim doc = Open("<element id='20' class='Family' name='甲' category='OST_StructuralFraming'><model family='true'><familyparam name='b' storage='Double'/><familyparam name='h' storage='Double'/></model></element><element id='21' class='Family' name='乙' category='OST_StructuralColumns'/>" &
+                       "<element id='22' class='Family' name='丙' category='OST_StructuralColumns'/><element id='23' class='Family' name='装饰结构框柱' category='OST_StructuralColumns'/>")
         Dim l1 = CType(E(doc, 1), Level), l2 = CType(E(doc, 2), Level)
-        Dim sym As FamilySymbol = Nothing, beam As FamilySymbol = Nothing, red As TextNoteType = Nothing
+        Dim sym As FamilySymbol = Nothing, beam As FamilySymbol = Nothing, red As TextNoteType = Nothing, made As FamilySymbol() = Nothing
         Dim ids As New List(Of ElementId)
         Tx(doc, Sub()
                     sym = CreateDetailElement.NewGzzType(doc, 0.5, 0.6)
@@ -173,7 +195,12 @@ Public Class RevitLibTests
                     beam = CreateDetailElement.NewBeamType(doc, "框架柱", "KL", 0.82, 1.64)
                     red = CreateDetailElement.NewTextNoteType(doc, "字", 255)
                     CreateDetailElement.NewTextNote(doc, doc.ActiveView, E(doc, 4), XYZ.Zero, Math.PI / 2, 1, TextAlignFlags.TEF_ALIGN_CENTER, "t")
+                    ' families with no types get one made in the family editor, then copied
+                    made = {CreateDetailElement.NewBeamType(doc, "甲", "L", 0.82, 1.64), CreateDetailElement.NewColumnType_R(doc, "乙", "R", 1, True),
+                            CreateDetailElement.NewDLJCType_JX(doc, "丙", "J", 1, 1, True), CreateDetailElement.NewDecorateJsjType(doc)}
                 End Sub)
+        Assert.Equal({"L矩形截面250*500mm", "R1", "J1", "混合结构-构件样式1"}, made.Select(Function(t) t.Name))
+        Assert.Equal("UNTRACED FAMILY INSTANCE", New ElementClass().IdentifyElement(E(doc, ids(0).IntegerValue)))
         Assert.Equal("框152*183mm", sym.Name)
         Assert.Equal("构造柱", Prop(sym, "ZGCODE"))
         Assert.Equal(10.0, E(doc, ids(0).IntegerValue).get_BoundingBox(Nothing).Max.Z)
