@@ -90,11 +90,12 @@ namespace EduRevitAPI.Tests
             // The link and the exported teacher model are gone again.
             Assert.Empty(new FilteredElementCollector(doc).OfClass(typeof(RevitLinkInstance)));
             Assert.False(File.Exists(EduModule.SystemPath + "EduTemp.rvt"));
-            // A topic with no teacher model to link stops the grading; it is not graded against the last one.
-            var noModel = Topic(ModelFile(), Q(8, "2", "墙", 6, 1));
+            // A topic with no teacher model to link is graded all the same, and not against the last one.
+            var noModel = Topic(ModelFile(), Q(5, "2", "墙", 10, 1, 2));
             noModel.Zip.Remove("All");
             Package(Topic(ModelFile(Wall(1, B1)), Q(31, "2", "墙", 5)), noModel);
-            Assert.Throws<FileNotFoundException>(() => new ScoreCalculate(doc, Revit).ScoreCalculateFunc());
+            Assert.Equal(new[] { 5.0, 5.0 }, new ScoreCalculate(doc, Revit).ScoreCalculateFunc().Select(i => i.Score));
+            Assert.Null(ScoreCalculate.Tdoc);
         }
 
         [Fact]

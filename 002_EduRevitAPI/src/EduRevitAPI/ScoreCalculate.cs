@@ -162,6 +162,9 @@ namespace EduRevitAPI
         {
             Autodesk.Revit.DB.ModelPath myModelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(path);
             RevitLinkOptions roptions = new RevitLinkOptions(true);
+            Tdoc = null;
+            InstanceElement = null;
+            linkType = null;
             using (Transaction trans = new Transaction(mdoc))
             {
                 try
@@ -172,8 +175,8 @@ namespace EduRevitAPI
                     InstanceElement = RevitLinkInstance.Create(mdoc, linkType);
                     trans.Commit();
                     // The linked document is read only after the commit. If linking fails, the
-                    // transaction is rolled back and the error goes to the caller, so no question
-                    // is graded against an earlier topic's Tdoc.
+                    // transaction is rolled back, the exception is swallowed and Tdoc stays null,
+                    // so no question is graded against an earlier topic's model.
                     Tdoc = InstanceElement.GetLinkDocument();
                 }
                 catch
@@ -182,7 +185,6 @@ namespace EduRevitAPI
                     {
                         trans.RollBack();
                     }
-                    throw;
                 }
             }
         }
