@@ -1,4 +1,4 @@
-Imports CadLib.Math_Renamed.ListExtensions
+Imports CadLib.Math.ListExtensions
 Imports CadLib.WinMsg
 Imports CadLib
 
