@@ -25,7 +25,6 @@ public class RevitLinkInstanceUpdate : IUpdater
     public static void AnnotationSymbolStart(AddInId Id)
     {
         elementUpdater = new RevitLinkInstanceUpdate(Id);
-        UpdaterId m_updaterId = elementUpdater.GetUpdaterId();
         // 注册与刚才创建DocumentChangedEvent比较，它只能注册再有文档打开的情况进行，
         // 它可以再没有文档打开的情况下进行注册。
         UpdaterRegistry.RegisterUpdater(elementUpdater, false);

@@ -23,7 +23,7 @@ namespace UIClass
             // The constructor runs when Revit loads the add-in, before OnStartup. It reads
             // ProjectPath from edu.ini under the system path so that EduApp and its active topic
             // exist before any document event fires.
-            EduAPI.Net.DllInit init = new EduAPI.Net.DllInit(EduModule.SystemPath + "Dev\\");
+            new EduAPI.Net.DllInit(EduModule.SystemPath + "Dev\\");
             string path = EduModule.SystemPath + @"Project\TempProject\edu.ini";
             var loader = EduAPI.Net.TextLoader.CreateByPath(path);
             string ProjectPath = loader.GetParam("ProjectPath");
@@ -96,7 +96,7 @@ namespace UIClass
             ModelPath modelPath = ModelPathUtils.ConvertUserVisiblePathToModelPath(Path);
             // The same model is then activated in the UI, with an audit on open and no opening of
             // a local file by another user.
-            UIDocument uiDoc = uiApp.OpenAndActivateDocument(modelPath, options, false);
+            uiApp.OpenAndActivateDocument(modelPath, options, false);
         }
 
         public Result OnShutdown(UIControlledApplication application)
