@@ -22,7 +22,7 @@ public class RevitLinkInstanceUpdate : IUpdater
     /// <summary>
     /// There is a single static updater instance, created once from OnStartup.
     /// </summary>
-    public static void AnnotationSymbolStart(AddInId Id)
+    public static void RegisterUpdater(AddInId Id)
     {
         elementUpdater = new RevitLinkInstanceUpdate(Id);
         // 注册与刚才创建DocumentChangedEvent比较，它只能注册再有文档打开的情况进行，

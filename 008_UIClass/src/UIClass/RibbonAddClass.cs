@@ -49,7 +49,7 @@ namespace UIClass
 
             // The link updater is registered at startup because updater registration does not need
             // an open document.
-            RevitLinkInstanceUpdate.AnnotationSymbolStart(application.ActiveAddInId);
+            RevitLinkInstanceUpdate.RegisterUpdater(application.ActiveAddInId);
             EduAPI.Net.AppHepler.Copydll(application.ControlledApplication.VersionNumber);
             EduAPI.Net.AppHepler.DeleteAddin();
             EduAPI.Net.AppHepler.OpenSoft();
