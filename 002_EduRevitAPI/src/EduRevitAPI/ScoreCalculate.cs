@@ -229,40 +229,40 @@ namespace EduRevitAPI
                 // is plan outline. The final bool switches the property check from instance to
                 // type parameters.
                 case (int)AlgorithmType.通过三维体碰撞比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 0, "", false);
+                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.无, "", false);
                     break;
                 case (int)AlgorithmType.通过矩形外包框比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 0, "", false);
+                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.无, "", false);
                     break;
                 case (int)AlgorithmType.构件属性_与教师一致_通过三维体碰撞比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 2, pAnswerKeywords, false);
+                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.构件属性_与教师一致, pAnswerKeywords, false);
                     break;
                 case (int)AlgorithmType.构件属性_与教师一致_通过矩形外包框比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 2, pAnswerKeywords, false);
+                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.构件属性_与教师一致, pAnswerKeywords, false);
                     break;
                 case (int)AlgorithmType.构件材质名称_与教师一致_通过三维体碰撞比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 4, pAnswerKeywords, false);
+                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.构件材质名称_与教师一致, pAnswerKeywords, false);
                     break;
                 case (int)AlgorithmType.构件材质名称_与教师一致_通过矩形外包框比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 4, pAnswerKeywords, false);
+                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.构件材质名称_与教师一致, pAnswerKeywords, false);
                     break;
                 case (int)AlgorithmType.构件材质颜色_与教师一致_通过三维体碰撞比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 6, pAnswerKeywords, false);
+                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.构件材质颜色_与教师一致, pAnswerKeywords, false);
                     break;
                 case (int)AlgorithmType.构件材质颜色_与教师一致_通过矩形外包框比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 6, pAnswerKeywords, false);
+                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.构件材质颜色_与教师一致, pAnswerKeywords, false);
                     break;
                 case (int)AlgorithmType.构件类型属性匹配_与教师一致_通过三维体碰撞比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 2, pAnswerKeywords, true);
+                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.构件属性_与教师一致, pAnswerKeywords, true);
                     break;
                 case (int)AlgorithmType.构件类型属性匹配_与教师一致_通过矩形外包框比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 2, pAnswerKeywords, true);
+                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.构件属性_与教师一致, pAnswerKeywords, true);
                     break;
                 case (int)AlgorithmType.构件平面轮廓比较_通过三维体碰撞比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 8, pAnswerKeywords, false);
+                    (ScoreGet, error) = AlgorithmClass.FindElementBySolid(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.构件平面轮廓, pAnswerKeywords, false);
                     break;
                 case (int)AlgorithmType.构件平面轮廓比较_通过矩形外包框比较位置:
-                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, 8, pAnswerKeywords, false);
+                    (ScoreGet, error) = AlgorithmClass.FindElementByBox(mdoc, Tdoc, TeacherEleId, pScoreValue, ElementName, (int)SpecificComparisonObjects.构件平面轮廓, pAnswerKeywords, false);
                     break;
                 case (int)AlgorithmType.轴网位置比较:
                     break;
