@@ -55,12 +55,12 @@ namespace EduRevitAPI
                     {
                         // The ids and names passed as zero or empty are replaced just below with
                         // the topic and question labels.
-                        AnswerItem aaa = AlgorithmSelect(toi.CorrespondingAlgorithm, toi.InstanceTypeStr, toi.ElementId,
+                        AnswerItem answerItem = AlgorithmSelect(toi.CorrespondingAlgorithm, toi.InstanceTypeStr, toi.ElementId,
                             toi.AnswerKeywords, toi.ScoreValue, toi.ElementName);
-                        aaa.TopicId = tt.Id;
-                        aaa.TopicItemId = $"{tti.QuestionNumber}以上答案【第{toi.QuestionNumber}";
-                        aaa.TopicItemName = toi.ElementName;
-                        CalResultCollection.Add(aaa);
+                        answerItem.TopicId = tt.Id;
+                        answerItem.TopicItemId = $"{tti.QuestionNumber}以上答案【第{toi.QuestionNumber}";
+                        answerItem.TopicItemName = toi.ElementName;
+                        CalResultCollection.Add(answerItem);
                     }
                 }
 
@@ -74,12 +74,12 @@ namespace EduRevitAPI
         //先moveAll
         public void MoveAllEle()
         {
-            FilteredElementCollector dsa = new FilteredElementCollector(mdoc);
-            dsa.WhereElementIsNotElementType().WhereElementIsViewIndependent();
+            FilteredElementCollector collector = new FilteredElementCollector(mdoc);
+            collector.WhereElementIsNotElementType().WhereElementIsViewIndependent();
             using (Transaction trans = new Transaction(mdoc, "移动"))
             {
                 trans.Start();
-                ElementTransformUtils.MoveElements(mdoc, dsa.ToElementIds(), AlgorithmClass.MovePt);
+                ElementTransformUtils.MoveElements(mdoc, collector.ToElementIds(), AlgorithmClass.MovePt);
                 trans.Commit();
             }
         }
@@ -90,32 +90,32 @@ namespace EduRevitAPI
             // Tdoc must already be set by LoadLink before this runs.
             List<ElementId> TelementIds =
                 GetElementClass.GetAllElementIdByEnum(Tdoc, "20"); //老师（20：轴网）
-            List<XYZ> Ms = GetIntersections(Tdoc, TelementIds);
+            List<XYZ> teacherIntersections = GetIntersections(Tdoc, TelementIds);
             List<ElementId> MelementIds =
                 GetElementClass.GetAllElementIdByEnum(mdoc, "20"); //学生
-            List<XYZ> Mss = GetIntersections(mdoc, MelementIds);
+            List<XYZ> studentIntersections = GetIntersections(mdoc, MelementIds);
             // If either model has no crossing grids, MovePt is left unchanged and false tells the
             // caller not to move.
-            if (Ms.Count > 0 && Mss.Count > 0)
+            if (teacherIntersections.Count > 0 && studentIntersections.Count > 0)
             {
                 // Offset is teacher minus student at the first sorted intersection. For example,
                 // teacher (10,5,3) and student (2,1,0) give (8,4,3), which becomes (8,4,0) once Z
                 // is dropped. The move is horizontal only, so levels are compared unshifted.
-                var Mt = Ms.First() - Mss.First();
-                Mt = new XYZ(Mt.X, Mt.Y, 0);
-                AlgorithmClass.MovePt = Mt;
+                var offset = teacherIntersections.First() - studentIntersections.First();
+                offset = new XYZ(offset.X, offset.Y, 0);
+                AlgorithmClass.MovePt = offset;
                 return true;
             }
 
             return false;
         }
 
-        public static List<XYZ> GetIntersections(Document doc, List<ElementId> TelementIds)
+        public static List<XYZ> GetIntersections(Document doc, List<ElementId> gridIds)
         {
             List<Curve> xGridCurves = new List<Curve>();
             List<Curve> yGridCurves = new List<Curve>();
 
-            foreach (var sElementId in TelementIds)
+            foreach (var sElementId in gridIds)
             {
                 Grid sGrid = (Grid)doc.GetElement(sElementId);
                 //提取轴线方向
