@@ -180,7 +180,7 @@ namespace EduRevitAPI
             double GetScoreValue = pScoreValue;
             string GetError = "";
             List<Autodesk.Revit.DB.ElementId> StudentEleIdLlist = GetElementClass.GetAllElementIdByList(doc, pInstanceTypeStr);
-            int num = 0;
+            int matchedCount = 0;
             foreach (int id in TeacherEleId)
             {
                 bool isFind = false;
@@ -193,7 +193,7 @@ namespace EduRevitAPI
                     // same level. A teacher level counts once, at its first matching student level.
                     if (Math.Abs(teacherLevel.Elevation - studentLevel.Elevation) < 0.01)
                     {
-                        num++;
+                        matchedCount++;
                         isFind = true;
                         break;
                     }
@@ -201,12 +201,12 @@ namespace EduRevitAPI
                 if (!isFind)
                     AddErrorInfo(GetElementClass.GetElementEnumString(pInstanceTypeStr.Select(x => int.Parse(x)).ToList()) + "对应标高不存在或错误;", id);
             }
-            if (num < TeacherEleId.Count)
+            if (matchedCount < TeacherEleId.Count)
             {
                 // Score is scaled by matched over expected. Example: 4 teacher levels, 3 matched
                 // gives 75 percent of pScoreValue.
-                GetScoreValue = GetScoreValue * ((double)num / (double)TeacherEleId.Count);
-                GetError = GetElementClass.GetElementEnumString(pInstanceTypeStr.Select(x => int.Parse(x)).ToList()) + "对应标高不存在或错误;" + (TeacherEleId.Count - num) + "个,";
+                GetScoreValue = GetScoreValue * ((double)matchedCount / (double)TeacherEleId.Count);
+                GetError = GetElementClass.GetElementEnumString(pInstanceTypeStr.Select(x => int.Parse(x)).ToList()) + "对应标高不存在或错误;" + (TeacherEleId.Count - matchedCount) + "个,";
             }
             return Tuple.Create<double, string>(GetScoreValue, GetError);
         }
@@ -567,9 +567,9 @@ namespace EduRevitAPI
             {
                 structure = floor.FloorType.GetCompoundStructure();
             }
-            else if (ele is Autodesk.Revit.DB.FootPrintRoof oof)
+            else if (ele is Autodesk.Revit.DB.FootPrintRoof roof)
             {
-                structure = oof.RoofType.GetCompoundStructure();
+                structure = roof.RoofType.GetCompoundStructure();
             }
             else
             {
@@ -626,9 +626,9 @@ namespace EduRevitAPI
             {
                 structure = floor.FloorType.GetCompoundStructure();
             }
-            else if (ele is Autodesk.Revit.DB.FootPrintRoof oof)
+            else if (ele is Autodesk.Revit.DB.FootPrintRoof roof)
             {
-                structure = oof.RoofType.GetCompoundStructure();
+                structure = roof.RoofType.GetCompoundStructure();
             }
             else
             {
@@ -780,13 +780,13 @@ namespace EduRevitAPI
         /// <returns></returns>
         public static string GetTProjectString(string pAnswerKeywords, Autodesk.Revit.DB.ProjectInfo projectInfo)
         {
-            string ElementName = ChangeKeyWords(pAnswerKeywords);
-            string GetString = GetProjectString(ElementName, projectInfo);
+            string AnswerKey = ChangeKeyWords(pAnswerKeywords);
+            string GetString = GetProjectString(AnswerKey, projectInfo);
             // When the key names no project field, the substituted key text itself becomes the
             // expected answer, so a literal value can be graded.
             if (GetString == "")
             {
-                GetString = ElementName;
+                GetString = AnswerKey;
             }
             return GetString;
         }
@@ -882,13 +882,13 @@ namespace EduRevitAPI
                 // Only the largest solid of each element takes part: both lists were sorted by
                 // volume descending, so FirstOrDefault is the biggest piece. The intersection is
                 // disposed here because it is a temporary solid.
-                using (Autodesk.Revit.DB.Solid sdbSolid = Autodesk.Revit.DB.BooleanOperationsUtils.ExecuteBooleanOperation(TeacherSolid.FirstOrDefault(), StudentSolid.FirstOrDefault(), Autodesk.Revit.DB.BooleanOperationsType.Intersect))
+                using (Autodesk.Revit.DB.Solid intersection = Autodesk.Revit.DB.BooleanOperationsUtils.ExecuteBooleanOperation(TeacherSolid.FirstOrDefault(), StudentSolid.FirstOrDefault(), Autodesk.Revit.DB.BooleanOperationsType.Intersect))
                 {
                     // Ratio of overlap to the teacher's volume, so a student solid that fully
                     // contains the teacher solid still scores 1. Example: teacher 2.0 cubic feet,
                     // overlap 1.9 gives 0.95, which passes the 0.9 threshold; overlap 1.7 gives
                     // 0.85 and fails.
-                    double res = sdbSolid.Volume / TeacherSolid.FirstOrDefault().Volume;//体积相似化
+                    double res = intersection.Volume / TeacherSolid.FirstOrDefault().Volume;//体积相似化
                     if (res > AlgorithmClass.JudgmentCoefficient)//图元几何建模90%相似则认为匹配
                     {
                         return true;
