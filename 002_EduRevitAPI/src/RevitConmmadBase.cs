@@ -56,8 +56,7 @@ public abstract class RevitConmmadBase : IExternalCommand
         int index = tab.IndexOf("-");
         // The tab name must contain "-"; only the part before the first one is returned, so
         // "A-B-C" gives "A". Without a "-", IndexOf returns -1 and Substring throws.
-        string activityTabName = tab.Substring(0, index);
-        return activityTabName;
+        return tab.Substring(0, index);
     }
     /// <summary>
     /// 判断指定的窗体名称是否已经打开

@@ -573,8 +573,7 @@ namespace EduRevitAPI
             }
             else
             {
-                List<string> layers1 = new List<string>();
-                return layers1;
+                return new List<string>();
             }
 
             // structure is null when the type has no compound structure (a curtain wall); the
@@ -632,8 +631,7 @@ namespace EduRevitAPI
             }
             else
             {
-                List<Autodesk.Revit.DB.Color> layers1 = new List<Autodesk.Revit.DB.Color>();
-                return layers1;
+                return new List<Autodesk.Revit.DB.Color>();
             }
             List<Autodesk.Revit.DB.CompoundStructureLayer> layers = structure?.GetLayers().ToList();
 

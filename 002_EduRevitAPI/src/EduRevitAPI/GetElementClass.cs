@@ -477,10 +477,8 @@ namespace EduRevitAPI
             var bd = element.get_BoundingBox(curv);
             // The cast assumes the element's category is a built-in one. The search uses the same
             // category in mdoc.
-            var Elements = GetElementByBoxAndCategory(mdoc,
+            return GetElementByBoxAndCategory(mdoc,
                 (BuiltInCategory)element.Category.Id.IntegerValue, bd);
-
-            return Elements;
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]

@@ -297,8 +297,7 @@ namespace EduRevitAPI
             // The assembly path is SystemPath + the "assemblyName" attribute + the chosen dll. For
             // example, "Tools\" with an unlisted name gives SystemPath + "Tools\URevitAPI.dll".
             // The "ToolTip" attribute becomes the class name passed to PushButtonData.
-            PushButtonData dataCheckTable = new PushButtonData(btn_name, btn_text, EduModule.SystemPath + btn_assemblyName + assembly, btn_toolTip);
-            return dataCheckTable;
+            return new PushButtonData(btn_name, btn_text, EduModule.SystemPath + btn_assemblyName + assembly, btn_toolTip);
         }
 
 
