@@ -262,7 +262,7 @@ namespace EduRevitAPI
                     // they must be placed last.
                     var str = string.Join(",", strs.Skip(Array.IndexOf(strs, s) + 1));
                     var kwstrs = new List<string> { str };
-                    var isTOrF = false;
+                    var matchAny = false;
                     if (str.Contains(','))
                     {
                         kwstrs = str.Split(',').ToList();
@@ -272,13 +272,13 @@ namespace EduRevitAPI
                     if (str.Contains('|'))
                     {
                         kwstrs = str.Split('|').ToList();
-                        isTOrF = true;
+                        matchAny = true;
                     }
                     var elementIds = new List<ElementId>();
                     foreach (ElementId id in elements)
                     {
                         var ele = doc.GetElement(id);
-                        if (isTOrF)
+                        if (matchAny)
                         {
                             foreach (var kwstr in kwstrs)
                             {
@@ -340,7 +340,7 @@ namespace EduRevitAPI
                     // list entry, '|' means any-match, otherwise all must match.
                     var str = pstrs.Last();
                     var kwstrs = new List<string> { str };
-                    var isTOrF = false;
+                    var matchAny = false;
                     if (str.Contains(','))
                     {
                         kwstrs = str.Split(',').ToList();
@@ -348,13 +348,13 @@ namespace EduRevitAPI
                     if (str.Contains('|'))
                     {
                         kwstrs = str.Split('|').ToList();
-                        isTOrF = true;
+                        matchAny = true;
                     }
                     var elementIds = new List<ElementId>();
                     foreach (ElementId id in elements)
                     {
                         var ele = doc.GetElement(id);
-                        if (isTOrF)
+                        if (matchAny)
                         {
                             foreach (var kwstr in kwstrs)
                             {
@@ -422,7 +422,7 @@ namespace EduRevitAPI
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static Dictionary<int, List<ElementId>> GetDimensionOnView(Document doc, List<ElementId> elements)
         {
-            var Dictionary = new Dictionary<int, List<ElementId>>();
+            var dimensionsByView = new Dictionary<int, List<ElementId>>();
             foreach (var elementId in elements)
             {
                 // Passing the id to the collector restricts it to elements visible in that view,
@@ -433,9 +433,9 @@ namespace EduRevitAPI
                 // Views without dimensions get no key, and keys are the view's integer id. A view
                 // id listed twice makes Add throw.
                 if (dimensions.Count > 0)
-                    Dictionary.Add(elementId.IntegerValue, dimensions.Select(x=>x.Id).ToList());
+                    dimensionsByView.Add(elementId.IntegerValue, dimensions.Select(x=>x.Id).ToList());
             }
-            return Dictionary;
+            return dimensionsByView;
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -474,11 +474,11 @@ namespace EduRevitAPI
             {
                 curv = V3D;
             }
-            var bd = element.get_BoundingBox(curv);
+            var box = element.get_BoundingBox(curv);
             // The cast assumes the element's category is a built-in one. The search uses the same
             // category in mdoc.
             return GetElementByBoxAndCategory(mdoc,
-                (BuiltInCategory)element.Category.Id.IntegerValue, bd);
+                (BuiltInCategory)element.Category.Id.IntegerValue, box);
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -509,7 +509,7 @@ namespace EduRevitAPI
             var geomElem = elem.get_Geometry(geomOptions);
             if (geomElem != null && geomElem.Count() > 0)
             {
-                bool volume = false;
+                bool hasSolid = false;
                 foreach (var o in geomElem)
                 {
                     if (o is Solid)
@@ -518,14 +518,14 @@ namespace EduRevitAPI
                         // Solids with no faces or edges are skipped.
                         if (oSolid.Faces.Size > 0 && oSolid.Edges.Size > 0)
                         {
-                            volume = true;
+                            hasSolid = true;
                             solids.Add(oSolid);
                         }
                     }
                 }
                 // Instance geometry is read only when no direct solid was found. An element that
                 // has both kinds returns only its direct solids.
-                if (!volume)
+                if (!hasSolid)
                 {
                     foreach (var o in geomElem)
                     {
