@@ -174,14 +174,14 @@ namespace EduRevitAPI
                                     // SystemPath + ".rgb\open.rgb", which is beside GroupTab.rgb.
                                     pulldownButtonData.LargeImage = IOTranform.ToBitmapImageByEncrypt(system_path + @".rgb" + imageName+".rgb");
                                 }
-                                PulldownButton culldownButton = (PulldownButton)panel.AddItem(pulldownButtonData);
+                                PulldownButton pulldownButton = (PulldownButton)panel.AddItem(pulldownButtonData);
 
 
                                 foreach (XmlElement child_btn in btn.ChildNodes)
                                 {                                
                                     PushButtonData pushButtonData = CreatePushButton(child_btn);                                   
                                    
-                                    PushButton pushButton = culldownButton.AddPushButton(pushButtonData);
+                                    PushButton pushButton = pulldownButton.AddPushButton(pushButtonData);
                                     SetBtn(system_path, child_btn, pushButton);
                                 }
                             }
@@ -451,10 +451,10 @@ namespace EduRevitAPI
                 {
                     foreach (XmlElement node in xmlNode.ChildNodes)
                     {
-                        string jor = node.GetAttribute("name");
-                        if (!pairs.ContainsKey(jor))
+                        string groupName = node.GetAttribute("name");
+                        if (!pairs.ContainsKey(groupName))
                         {
-                            pairs.Add(jor, node);
+                            pairs.Add(groupName, node);
                         }
                     }
                 }
