@@ -174,14 +174,14 @@ namespace EduRevitAPI
                                     // SystemPath + ".rgb\open.rgb", which is beside GroupTab.rgb.
                                     pulldownButtonData.LargeImage = IOTranform.ToBitmapImageByEncrypt(system_path + @".rgb" + imageName+".rgb");
                                 }
-                                PulldownButton culldownButton = (PulldownButton)panel.AddItem(pulldownButtonData);
+                                PulldownButton pulldownButton = (PulldownButton)panel.AddItem(pulldownButtonData);
 
 
                                 foreach (XmlElement child_btn in btn.ChildNodes)
                                 {                                
                                     PushButtonData pushButtonData = CreatePushButton(child_btn);                                   
                                    
-                                    PushButton pushButton = culldownButton.AddPushButton(pushButtonData);
+                                    PushButton pushButton = pulldownButton.AddPushButton(pushButtonData);
                                     SetBtn(system_path, child_btn, pushButton);
                                 }
                             }
@@ -297,8 +297,7 @@ namespace EduRevitAPI
             // The assembly path is SystemPath + the "assemblyName" attribute + the chosen dll. For
             // example, "Tools\" with an unlisted name gives SystemPath + "Tools\URevitAPI.dll".
             // The "ToolTip" attribute becomes the class name passed to PushButtonData.
-            PushButtonData dataCheckTable = new PushButtonData(btn_name, btn_text, EduModule.SystemPath + btn_assemblyName + assembly, btn_toolTip);
-            return dataCheckTable;
+            return new PushButtonData(btn_name, btn_text, EduModule.SystemPath + btn_assemblyName + assembly, btn_toolTip);
         }
 
 
@@ -452,10 +451,10 @@ namespace EduRevitAPI
                 {
                     foreach (XmlElement node in xmlNode.ChildNodes)
                     {
-                        string jor = node.GetAttribute("name");
-                        if (!pairs.ContainsKey(jor))
+                        string groupName = node.GetAttribute("name");
+                        if (!pairs.ContainsKey(groupName))
                         {
-                            pairs.Add(jor, node);
+                            pairs.Add(groupName, node);
                         }
                     }
                 }
