@@ -1025,25 +1025,25 @@ Public Class RevitDBOClass
 
             propDatanIfo.propertyValue = xmlele.GetAttribute("DefaultValue")
 
-            Dim str4 As String = xmlele.GetAttribute("valueType")
+            Dim valueTypeStr As String = xmlele.GetAttribute("valueType")
 
-            If str4 <> "" Then propDatanIfo.valueType = CInt(str4)
+            If valueTypeStr <> "" Then propDatanIfo.valueType = CInt(valueTypeStr)
 
-            Dim str5 As String = xmlele.GetAttribute("valueList")
-            If str5 <> "" Then propDatanIfo.valueList = str5.Split(New Char() {";"c})
-            Dim str6 As String = xmlele.GetAttribute("bExtend")
-            If str6 <> "" Then propDatanIfo.bExtend = CInt(str6)
+            Dim valueListStr As String = xmlele.GetAttribute("valueList")
+            If valueListStr <> "" Then propDatanIfo.valueList = valueListStr.Split(New Char() {";"c})
+            Dim bExtendStr As String = xmlele.GetAttribute("bExtend")
+            If bExtendStr <> "" Then propDatanIfo.bExtend = CInt(bExtendStr)
 
-            Dim str7 As String = xmlele.GetAttribute("bBelong")
-            If str7 <> "" Then propDatanIfo.bBelong = CInt(str7)
+            Dim bBelongStr As String = xmlele.GetAttribute("bBelong")
+            If bBelongStr <> "" Then propDatanIfo.bBelong = CInt(bBelongStr)
 
-            Dim str8 As String = xmlele.GetAttribute("formula")
-            If str8 <> "" Then
+            Dim formulaStr As String = xmlele.GetAttribute("formula")
+            If formulaStr <> "" Then
 
             End If
 
-            Dim str9 As String = xmlele.GetAttribute("constraint")
-            If str9 <> "" Then
+            Dim constraintStr As String = xmlele.GetAttribute("constraint")
+            If constraintStr <> "" Then
 
             End If
 
