@@ -682,20 +682,18 @@ Public Class RevitDBOClass
             Dim xmlnode As XmlNode = nodeList.Item(i)
             newPropertyCollection = CollectionAdd(xmlnode)
 
-            ' In this method guidstr receives the ShortClass attribute and className receives
-            ' ClassGuid. The calls below are written for that assignment.
-            Dim guidstr As String = xmlnode.Attributes.GetNamedItem("ShortClass").InnerText
-            Dim className As String = xmlnode.Attributes.GetNamedItem("ClassGuid").InnerText
+            Dim className As String = xmlnode.Attributes.GetNamedItem("ShortClass").InnerText
+            Dim classGuid As String = xmlnode.Attributes.GetNamedItem("ClassGuid").InnerText
             eleList = Nothing
             eletypeList = Nothing
-            GetRevitElementClass.GetUpdateElementType(doc, className, guidstr, eletypeList, eleList)
+            GetRevitElementClass.GetUpdateElementType(doc, classGuid, className, eletypeList, eleList)
 
 
             Dim dic As New Dictionary(Of String, Collection)
-            dic.Add(guidstr, newPropertyCollection)
+            dic.Add(className, newPropertyCollection)
             ' The same definition is stored under the old ClassGuid and, below, under its derived
             ' GUID. A repeated key makes Collection.Add throw, so ClassGuid values must be unique.
-            m_StrList.Add(dic, className)
+            m_StrList.Add(dic, classGuid)
 
             '设置实体数值
             '(1)如果没有这个实例的更新GUID数据则根据原来的新建
@@ -706,22 +704,22 @@ Public Class RevitDBOClass
                 ss = True
             End If
 
-            NewGuid = GetNewGuid(doc, className)
+            NewGuid = GetNewGuid(doc, classGuid)
             m_StrList.Add(dic, NewGuid)
 
-            OldGNewlGuiDic.Add(className, NewGuid)
-            ' From here on className holds the derived GUID. The schema is built and looked up
+            OldGNewlGuiDic.Add(classGuid, NewGuid)
+            ' From here on classGuid holds the derived GUID. The schema is built and looked up
             ' under that GUID.
-            className = NewGuid
-            If Not m_GJGuidColl.Contains(guidstr) Then
-                m_GJGuidColl.Add(New Guid(className), guidstr)
+            classGuid = NewGuid
+            If Not m_GJGuidColl.Contains(className) Then
+                m_GJGuidColl.Add(New Guid(classGuid), className)
             End If
-            If Not m_GJPropertyColl.ContainsKey(guidstr) Then
-                m_GJPropertyColl.Add(guidstr, newPropertyCollection)
+            If Not m_GJPropertyColl.ContainsKey(className) Then
+                m_GJPropertyColl.Add(className, newPropertyCollection)
             End If
 
 
-            Call GetEntity5D(guidstr, doc, newPropertyCollection, className)
+            Call GetEntity5D(className, doc, newPropertyCollection, classGuid)
 
             ' Data still on the old ClassGuid is read by element. Because ss is set, elements
             ' found this way skip the check of the derived schema.
@@ -731,8 +729,8 @@ Public Class RevitDBOClass
             End If
             eleList = Nothing
             eletypeList = Nothing
-            GetRevitElementClass.GetUpdateElementType(doc, className, guidstr, eletypeList, eleList)
-            UpdateProperty(eleList, eletypeList, doc, guidstr, NewGuid, newPropertyCollection, m_geoList)
+            GetRevitElementClass.GetUpdateElementType(doc, classGuid, className, eletypeList, eleList)
+            UpdateProperty(eleList, eletypeList, doc, className, NewGuid, newPropertyCollection, m_geoList)
         Next
 
         Dim Traans As New Transaction(doc, "LX")
