@@ -538,10 +538,10 @@ Public Class RevitDBOClass
 
             If m_CollectInEntity.Count > 0 Then
                 Dim m_index As Integer = 0
-                For Each sss As KeyValuePair(Of String, ProperDataClass) In m_CollectInEntity
+                For Each entry As KeyValuePair(Of String, ProperDataClass) In m_CollectInEntity
 
-                    Dim pCollect As ProperDataClass = sss.Value
-                    Dim newEntity1 As Entity = NewGetEntity(pCollect.ClassName, doc, pCollect.pCol, sss.Key)
+                    Dim pCollect As ProperDataClass = entry.Value
+                    Dim newEntity1 As Entity = NewGetEntity(pCollect.ClassName, doc, pCollect.pCol, entry.Key)
 
                     For i2 As Integer = 0 To pCollect.eleList.Count - 1
                         Dim ele As Element = pCollect.eleList(i2)
@@ -554,7 +554,7 @@ Public Class RevitDBOClass
                         ' as well.
                         AddProperty(ele, newEntity1)
                         For Each prop As PropertyData In doPropertList
-                            SetPropertyValue(ele, prop.propertyName, prop.propertyValue, New Guid(sss.Key), doc)
+                            SetPropertyValue(ele, prop.propertyName, prop.propertyValue, New Guid(entry.Key), doc)
                         Next
                     Next
                     m_index += 1
@@ -564,13 +564,13 @@ Public Class RevitDBOClass
 
 
             For i As Integer = 0 To GuidNewlist.Count - 1
-                Dim ss As Schema = Schema.Lookup(New Guid(GuidNewlist(i)))
+                Dim oldSchema As Schema = Schema.Lookup(New Guid(GuidNewlist(i)))
                 ' Only a schema whose data was copied above is erased. Another keeps its entities.
-                If ss Is Nothing OrElse Not m_CollectInEntity.Values.Any(Function(p) p.guid = GuidNewlist(i)) Then Continue For
+                If oldSchema Is Nothing OrElse Not m_CollectInEntity.Values.Any(Function(p) p.guid = GuidNewlist(i)) Then Continue For
                 Try
                     ' A failed erase of one schema is ignored so the remaining schemas are still
                     ' erased.
-                    RevitVersionClass.EraseSchemaAndAllEntities(doc, ss)
+                    RevitVersionClass.EraseSchemaAndAllEntities(doc, oldSchema)
                 Catch ex As Exception
 
                 End Try
@@ -698,10 +698,10 @@ Public Class RevitDBOClass
             '设置实体数值
             '(1)如果没有这个实例的更新GUID数据则根据原来的新建
             '(2)如果有实例的参数可删除这个实例的参数GUID然后自己生成较新的GUID
-            Dim ss As Boolean = False
+            Dim bOldFound As Boolean = False
             If (eleList IsNot Nothing AndAlso eleList.Count > 0) OrElse (eletypeList IsNot Nothing AndAlso eletypeList.Count > 0) Then
                 bUpdate = True
-                ss = True
+                bOldFound = True
             End If
 
             NewGuid = GetNewGuid(doc, classGuid)
@@ -721,10 +721,10 @@ Public Class RevitDBOClass
 
             Call GetEntity5D(className, doc, newPropertyCollection, classGuid)
 
-            ' Data still on the old ClassGuid is read by element. Because ss is set, elements
+            ' Data still on the old ClassGuid is read by element. Because bOldFound is set, elements
             ' found this way skip the check of the derived schema.
             UpdatOldEntityGuid(eleList, eletypeList, xmlnode.Attributes.GetNamedItem("ClassGuid").InnerText, m_geoList1, newPropertyCollection)
-            If ss Then
+            If bOldFound Then
                 Continue For
             End If
             eleList = Nothing
@@ -743,18 +743,18 @@ Public Class RevitDBOClass
                 Traans.Start()
                 If m_view IsNot Nothing Then
 
-                    Dim m_move As IList(Of Element) = New FilteredElementCollector(doc, m_view.Id).ToElements
+                    Dim viewElems As IList(Of Element) = New FilteredElementCollector(doc, m_view.Id).ToElements
 
-                    For i As Integer = 0 To m_move.Count - 1
+                    For i As Integer = 0 To viewElems.Count - 1
                         m_number = i
-                        Dim ss = m_move(i)
-                        If ss.Parameter(-1001552) IsNot Nothing Then
+                        Dim elem = viewElems(i)
+                        If elem.Parameter(-1001552) IsNot Nothing Then
 
-                            If ss.Parameter(-1001552).IsReadOnly Then
+                            If elem.Parameter(-1001552).IsReadOnly Then
                                 Continue For
                             End If
-                            ss.Parameter(-1001552).Set(0)
-                            ss.Parameter(-1001552).SetValueString("分析")
+                            elem.Parameter(-1001552).Set(0)
+                            elem.Parameter(-1001552).SetValueString("分析")
                         End If
                     Next
                 End If
