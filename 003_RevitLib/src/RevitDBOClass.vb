@@ -603,9 +603,9 @@ Public Class RevitDBOClass
             Dim bxName As String
             bxName = CType(GetPropertyValue(element, "ZGCODE", doc), String)
             Dim bxTypeName As String
-            Dim s As Element = doc.GetElement(bTypeID)
+            Dim typeElem As Element = doc.GetElement(bTypeID)
 
-            bxTypeName = CType(GetPropertyValue(s, "ZGCODE", doc), String)
+            bxTypeName = CType(GetPropertyValue(typeElem, "ZGCODE", doc), String)
             If bxName <> bxTypeName Then
 
                 Try
@@ -627,8 +627,8 @@ Public Class RevitDBOClass
 
 
         If lx Is Nothing Then
-            Dim s As Element = doc.GetElement(bTypeID)
-            Dim bxTypeName As String = CType(GetPropertyValue(s, "ZGCODE", doc), String)
+            Dim typeElem As Element = doc.GetElement(bTypeID)
+            Dim bxTypeName As String = CType(GetPropertyValue(typeElem, "ZGCODE", doc), String)
             Try
                 Try
                     AddProperty(element, GetEntity(bxTypeName, doc))
@@ -1320,7 +1320,7 @@ Public Class RevitDBOClass
             Return
         End If
         Dim GuidStr As String = ""
-        Dim BLousource = False
+        Dim bOnType = False
         Dim mySchemaField As Field = mySchema.GetField("ClassGuid")
 
         If mySchemaField IsNot Nothing Then
@@ -1331,7 +1331,7 @@ Public Class RevitDBOClass
                 If pCol.Contains(name) Then
                     Dim GJ_Pro As PropertyData = pCol.Item(name)
                     If GJ_Pro.bBelong = 1 Then
-                        BLousource = True
+                        bOnType = True
                     End If
                 End If
             End If
@@ -1341,16 +1341,16 @@ Public Class RevitDBOClass
         ' to the type's entity of the same schema, and nothing is written if the type has no such
         ' entity. Only schemas with a simple "ClassGuid" field can redirect. Map-only "LX" schemas
         ' have none, so their writes always stay on the element.
-        If BLousource Then
+        If bOnType Then
             If element.GetTypeId IsNot Nothing AndAlso element.GetTypeId.IntegerValue <> -1 Then
                 ' This GUID comparison redirects a Group's write to the type of its TextNote
                 ' members instead of the group's own type. If several members are TextNotes, the
                 ' last one found wins.
                 If GuidStr = "0c7fef5e-8d92-4276-92e3-a21741d69e4c" AndAlso TypeOf element Is Group Then
-                    Dim ListELe As IList(Of ElementId) = (CType(element, Group).GetMemberIds)
-                    For Each ritm As ElementId In ListELe
-                        If TypeOf m_doc.GetElement(ritm) Is TextNote Then
-                            element = m_doc.GetElement(m_doc.GetElement(ritm).GetTypeId)
+                    Dim memberIds As IList(Of ElementId) = (CType(element, Group).GetMemberIds)
+                    For Each memberId As ElementId In memberIds
+                        If TypeOf m_doc.GetElement(memberId) Is TextNote Then
+                            element = m_doc.GetElement(m_doc.GetElement(memberId).GetTypeId)
                         End If
                     Next
                 Else
@@ -1371,21 +1371,21 @@ Public Class RevitDBOClass
         ' A named simple field takes the value directly. Otherwise the value goes into the
         ' ZGProperties map, replacing any earlier entry. If the schema has neither, nothing is
         ' stored.
-        Dim xx As Field = mySchema.GetField(name)
+        Dim myField As Field = mySchema.GetField(name)
 
-        If xx Is Nothing Then
-            xx = mySchema.GetField("ZGProperties")
-            If xx IsNot Nothing Then
-                Dim DDD As IDictionary(Of String, String) = myEntity.Get(Of IDictionary(Of String, String))(xx)
-                If DDD.ContainsKey(name) Then DDD.Remove(name)
-                DDD.Add(name, value)
-                myEntity.Set(Of IDictionary(Of String, String))(xx, DDD)
+        If myField Is Nothing Then
+            myField = mySchema.GetField("ZGProperties")
+            If myField IsNot Nothing Then
+                Dim dic As IDictionary(Of String, String) = myEntity.Get(Of IDictionary(Of String, String))(myField)
+                If dic.ContainsKey(name) Then dic.Remove(name)
+                dic.Add(name, value)
+                myEntity.Set(Of IDictionary(Of String, String))(myField, dic)
                 element.SetEntity(myEntity)
             End If
 
             Return
         End If
-        myEntity.Set(Of String)(xx, value)
+        myEntity.Set(Of String)(myField, value)
         element.SetEntity(myEntity)
 
 
@@ -1485,11 +1485,11 @@ Public Class RevitDBOClass
 
         End If
 
-        Dim sdf As Field = mySchema.GetField(name)
-        If sdf Is Nothing Then
+        Dim myField As Field = mySchema.GetField(name)
+        If myField Is Nothing Then
             Return
         End If
-        myEntity.Set(Of IList(Of String))(sdf, values)
+        myEntity.Set(Of IList(Of String))(myField, values)
         element.SetEntity(myEntity)
     End Sub
 
@@ -1574,10 +1574,10 @@ Public Class RevitDBOClass
                 ElseIf myField.ContainerType = ContainerType.Map Then
                     Dim dic As IDictionary(Of String, String) = myEntity.Get(Of IDictionary(Of String, String))(myField)
                     For Each kvP As KeyValuePair(Of String, String) In dic
-                        Dim xx As New PropertyData
-                        xx.propertyName = kvP.Key
-                        xx.propertyValue = kvP.Value
-                        item.Add(xx)
+                        Dim prop As New PropertyData
+                        prop.propertyName = kvP.Key
+                        prop.propertyValue = kvP.Value
+                        item.Add(prop)
                     Next
                 End If
 
