@@ -1700,11 +1700,11 @@ Public Class RevitDBOClass
 
     End Function
     '2020.1.26 编号更新
-    Private Shared Sub BiaoGaoLevelBind(ByRef existinglevels As List(Of FloorDefinition), b As Boolean)
+    Private Shared Sub BiaoGaoLevelBind(ByRef existinglevels As List(Of FloorDefinition), bSortOnly As Boolean)
         Dim LevelNumberOne As Integer = 0
         Dim tempFloor As New FloorDefinition
         If existinglevels.Count > 0 Then
-            ' This bubble sort orders the levels by ascending elevation in place. With b True the
+            ' This bubble sort orders the levels by ascending elevation in place. With bSortOnly True the
             ' method stops after sorting and keeps the existing numbers.
             For i As Integer = 0 To existinglevels.Count - 1
                 For m As Integer = 0 To existinglevels.Count - i - 2
@@ -1717,7 +1717,7 @@ Public Class RevitDBOClass
                 Next
             Next
         End If
-        If b Then Return
+        If bSortOnly Then Return
         ' Levels below zero are numbered upward from minus their count, and levels at zero or
         ' above from 1. For example, elevations -6, -3, 0 and 3.5 give -2, -1, 1 and 2.
         For i As Integer = 0 To existinglevels.Count - 1
