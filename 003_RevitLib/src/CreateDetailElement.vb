@@ -789,7 +789,7 @@ Public Class CreateDetailElement
             Dim fillpe = FillPatternElement.Create(doc, fillp)
             RevitVersionClass.FilledRegionTypeBackground(Sym, True)
             RevitVersionClass.FilledRegionTypeFillPatternId(Sym, fillpe.Id)
-            Dim col1 = New Color(CType(255, Byte), CType(0, Byte), CType(0, Byte))
+            Dim col1 = New Color(255, 0, 0)
             RevitVersionClass.FilledRegionTypeColor(Sym, col1)
 
             Sym.LineWeight = 8

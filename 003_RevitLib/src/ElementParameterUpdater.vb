@@ -77,7 +77,7 @@ Public Class ElementParameterUpdater
                         End If
                     ElseIf addedElem.Category.Id.IntegerValue = BuiltInCategory.OST_StructuralColumns OrElse addedElem.Category.Id.IntegerValue = BuiltInCategory.OST_Columns Then
                         '结构柱和柱，不可设置坡度
-                        Dim floorSlope As Parameter = CType(addedElem, Element).get_Parameter(BuiltInParameter.FLOOR_HAS_SLOPE_ARROW)
+                        Dim floorSlope As Parameter = addedElem.get_Parameter(BuiltInParameter.FLOOR_HAS_SLOPE_ARROW)
                         If Not floorSlope Is Nothing Then
                             floorSlope.Set(0)
                         End If
@@ -91,7 +91,7 @@ Public Class ElementParameterUpdater
                         If m_bChangeLevelP = True Then
                         Else
                             m_bChangeLevelP = True
-                            Dim levelOffsetP As Parameter = CType(addedElem, Element).get_Parameter(BuiltInParameter.LEVEL_IS_STRUCTURAL)
+                            Dim levelOffsetP As Parameter = addedElem.get_Parameter(BuiltInParameter.LEVEL_IS_STRUCTURAL)
                             If Not levelOffsetP Is Nothing Then
                                 levelOffsetP.Set(0)
                             End If
@@ -158,7 +158,7 @@ Public Class ElementParameterUpdater
                     Else
                         m_bChangeLevelP = True
                         ' Toggle: 1 becomes 0 and 0 becomes 1. Any other value is left as is.
-                        If CType(ModifiedElem, Element).get_Parameter(BuiltInParameter.LEVEL_IS_STRUCTURAL).AsInteger = 1 Then
+                        If ModifiedElem.get_Parameter(BuiltInParameter.LEVEL_IS_STRUCTURAL).AsInteger = 1 Then
                             ModifiedElem.get_Parameter(BuiltInParameter.LEVEL_IS_STRUCTURAL).Set(0)
                         ElseIf ModifiedElem.get_Parameter(BuiltInParameter.LEVEL_IS_STRUCTURAL).AsInteger = 0 Then
                             ModifiedElem.get_Parameter(BuiltInParameter.LEVEL_IS_STRUCTURAL).Set(1)

@@ -593,7 +593,7 @@ Public Class RevitDBOClass
     Public Shared Function GetListPropeyData(element As Element, doc As Document) As List(Of PropertyData)
         Dim lx As New List(Of PropertyData)
         Dim bTypeID As ElementId
-        bTypeID = CType(element.GetTypeId, ElementId)
+        bTypeID = element.GetTypeId
         If bTypeID.IntegerValue = -1 Then
             Return lx
         End If
@@ -601,11 +601,11 @@ Public Class RevitDBOClass
         lx = GetProperties(element)
         If lx IsNot Nothing Then
             Dim bxName As String
-            bxName = CType(GetPropertyValue(element, "ZGCODE", doc), String)
+            bxName = GetPropertyValue(element, "ZGCODE", doc)
             Dim bxTypeName As String
             Dim typeElem As Element = doc.GetElement(bTypeID)
 
-            bxTypeName = CType(GetPropertyValue(typeElem, "ZGCODE", doc), String)
+            bxTypeName = GetPropertyValue(typeElem, "ZGCODE", doc)
             If bxName <> bxTypeName Then
 
                 Try
@@ -628,7 +628,7 @@ Public Class RevitDBOClass
 
         If lx Is Nothing Then
             Dim typeElem As Element = doc.GetElement(bTypeID)
-            Dim bxTypeName As String = CType(GetPropertyValue(typeElem, "ZGCODE", doc), String)
+            Dim bxTypeName As String = GetPropertyValue(typeElem, "ZGCODE", doc)
             Try
                 Try
                     AddProperty(element, GetEntity(bxTypeName, doc))
@@ -1282,7 +1282,7 @@ Public Class RevitDBOClass
     ''' </summary>
     Public Shared Sub SetPropertyValue(element As Element, name As String, value As String, m_doc As Document)
         If element Is Nothing Then Return
-        If value Is Nothing Then value = New String(CType(Nothing, Char()))
+        If value Is Nothing Then value = ""
 
         If element Is Nothing OrElse element.GetEntitySchemaGuids().Count = 0 Then
             Return
@@ -1299,7 +1299,7 @@ Public Class RevitDBOClass
     ''' </summary>
     Public Shared Sub SetPropertyValue(element As Element, name As String, value As String, guid As Guid, m_doc As Document)
         If element Is Nothing Then Return
-        If value Is Nothing Then value = New String(CType(Nothing, Char()))
+        If value Is Nothing Then value = ""
 
         If element Is Nothing OrElse element.GetEntitySchemaGuids().Count = 0 Then
             Return
@@ -1404,7 +1404,7 @@ Public Class RevitDBOClass
             m_Trnas.Start()
 
             If element Is Nothing Then Return
-            If value Is Nothing Then value = New String(CType(Nothing, Char()))
+            If value Is Nothing Then value = ""
 
             If element Is Nothing OrElse element.GetEntitySchemaGuids().Count = 0 Then
                 Return
