@@ -112,8 +112,7 @@ Public Class CreateDetailElement
                 Return symbol
             End If
         Next
-        Dim sym As FamilySymbol = syms(0)
-        Return sym.Duplicate(TypeName)
+        Return syms(0).Duplicate(TypeName)
     End Function
 
     ''' <summary>
@@ -447,8 +446,7 @@ Public Class CreateDetailElement
             If fsyms.Count = 0 Then
                 Return Nothing
             Else
-                Dim fSym As FamilySymbol = fsyms(0)
-                Return fSym
+                Return fsyms(0)
             End If
         Catch ex As Exception
             Return Nothing
@@ -655,8 +653,7 @@ Public Class CreateDetailElement
             If fsyms.Count = 0 Then
                 Return Nothing
             Else
-                Dim fSym As FamilySymbol = fsyms(0)
-                Return fSym
+                Return fsyms(0)
             End If
         Catch ex As Exception
             Return Nothing
@@ -667,8 +664,7 @@ Public Class CreateDetailElement
     Public Shared Function NewDecorateWallType(ByVal doc As Document, ByVal TypeName As String, Optional bAddSuffix As Boolean = True) As WallType
         ' Fixed thickness of 40 mm, converted to feet.
         Dim w1 = 40.0 / 304.8
-        Dim wallType = NewWallType(doc, TypeName, w1, bAddSuffix)
-        Return wallType
+        Return NewWallType(doc, TypeName, w1, bAddSuffix)
     End Function
 
     '卫生器具类型
@@ -1081,9 +1077,7 @@ Public Class CreateDetailElement
         tr.Start()
         ElementTypeDuplicate(typeColl, duplicateType, newType, typeName, 1, "")
         If Not newType Is Nothing Then
-            Dim bmEnt As Entity = Nothing
-            bmEnt = RevitDBOClass.GetPropertyEntity(duplicateType)
-            RevitDBOClass.AddProperty(newType, bmEnt)
+            RevitDBOClass.AddProperty(newType, RevitDBOClass.GetPropertyEntity(duplicateType))
         End If
 
         tr.Commit()
@@ -1166,9 +1160,7 @@ Public Class CreateDetailElement
         Dim upDirection As XYZ = XYZ.BasisY
         rightDirection = MeMatrix.MatrixRotationOnZ(rightDirection, angle)
         upDirection = MeMatrix.MatrixRotationOnZ(upDirection, angle)
-        Dim txtnote As TextNote = Nothing
-        txtnote = RevitVersionClass.NewTextNote(doc, view, textT, origin, rightDirection, upDirection, length, textAlign, strText)
-        Return txtnote
+        Return RevitVersionClass.NewTextNote(doc, view, textT, origin, rightDirection, upDirection, length, textAlign, strText)
     End Function
 
     ''' <summary>

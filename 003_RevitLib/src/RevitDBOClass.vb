@@ -79,11 +79,9 @@ Public Class RevitDBOClass
     ''' for a class name therefore fixes which schema later calls get.
     ''' </summary>
     Public Shared Function GetEntity(ClassName As String, m_doc As Document, Optional pCol As Collection = Nothing, Optional guidstr As String = "") As Entity
-        Dim newEntity As Entity = Nothing
 
         If EntityCol.ContainsKey(ClassName) Then
-            newEntity = EntityCol(ClassName)
-            Return newEntity
+            Return EntityCol(ClassName)
         End If
 
 
@@ -1146,7 +1144,7 @@ Public Class RevitDBOClass
 
         Dim mySchema As Schema = Schema.Lookup(myGuid)
         If mySchema Is Nothing Then Exit Sub
-        Dim Mm As Boolean = element.DeleteEntity(mySchema)
+        element.DeleteEntity(mySchema)
     End Sub
     ''' <summary>
     ''' The first schema on the element whose GUID is in GuidList wins. m_DfGuid is the "none found"
@@ -1235,8 +1233,7 @@ Public Class RevitDBOClass
 
             Dim myField As Field = mySchema.GetField("ZGProperties")
             If myField IsNot Nothing Then
-                Dim dic As IDictionary(Of String, String) = myEntity.Get(Of IDictionary(Of String, String))(myField)
-                Return dic
+                Return myEntity.Get(Of IDictionary(Of String, String))(myField)
 
             End If
 
