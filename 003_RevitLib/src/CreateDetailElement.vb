@@ -1262,7 +1262,7 @@ Public Class CreateDetailElement
     ''' reject as too short. The threshold matches Precision2.
     ''' </summary>
     Public Shared Function CreateLine(ByVal pt0 As XYZ, ByVal pt1 As XYZ) As Line
-        If pt0.DistanceTo(pt1) < 0.00263 Then
+        If pt0.DistanceTo(pt1) < Precision2 Then
             Return Nothing
         End If
         Return Line.CreateBound(pt0, pt1)
