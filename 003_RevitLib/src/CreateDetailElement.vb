@@ -1380,24 +1380,24 @@ Public Class CreateDetailElement
         familyinstance = doc.Create.NewFamilyInstance(dCurve, beamType, Level, st)
         If Not familyinstance Is Nothing Then
             ' The reference level is set explicitly only when it differs from Level.
-            Dim pMirr = familyinstance.Parameter(BuiltInParameter.INSTANCE_REFERENCE_LEVEL_PARAM)
-            If pMirr IsNot Nothing Then
+            Dim pRefLevel = familyinstance.Parameter(BuiltInParameter.INSTANCE_REFERENCE_LEVEL_PARAM)
+            If pRefLevel IsNot Nothing Then
                 If Not Level Is Nothing Then
-                    If (pMirr.AsElementId <> Level.Id) Then
-                        pMirr.Set(Level.Id)
+                    If (pRefLevel.AsElementId <> Level.Id) Then
+                        pRefLevel.Set(Level.Id)
                     End If
                 End If
             End If
-            Dim pStart = familyinstance.Parameter(BuiltInParameter.YZ_JUSTIFICATION)
-            pStart.Set(0)
-            Dim pOrient = familyinstance.Parameter(BuiltInParameter.Y_JUSTIFICATION)
-            pOrient.Set(2)
-            Dim pEnd = familyinstance.Parameter(BuiltInParameter.Y_OFFSET_VALUE)
-            pEnd.Set(0)
-            Dim pEnd1 = familyinstance.Parameter(BuiltInParameter.Z_JUSTIFICATION)
-            pEnd1.Set(0)
-            Dim pCenter = familyinstance.Parameter(BuiltInParameter.Z_OFFSET_VALUE)
-            pCenter.Set(0)
+            Dim pYZJustification = familyinstance.Parameter(BuiltInParameter.YZ_JUSTIFICATION)
+            pYZJustification.Set(0)
+            Dim pYJustification = familyinstance.Parameter(BuiltInParameter.Y_JUSTIFICATION)
+            pYJustification.Set(2)
+            Dim pYOffset = familyinstance.Parameter(BuiltInParameter.Y_OFFSET_VALUE)
+            pYOffset.Set(0)
+            Dim pZJustification = familyinstance.Parameter(BuiltInParameter.Z_JUSTIFICATION)
+            pZJustification.Set(0)
+            Dim pZOffset = familyinstance.Parameter(BuiltInParameter.Z_OFFSET_VALUE)
+            pZOffset.Set(0)
             Return familyinstance.Id
         End If
         Return Nothing

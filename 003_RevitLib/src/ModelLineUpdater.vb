@@ -32,8 +32,8 @@ Public Class ModelLineUpdater
 
         ' A one-filter Or matches the same set as the class filter alone. Additions of any
         ' CurveElement trigger, not only model lines.
-        Dim andFilter As LogicalOrFilter = New LogicalOrFilter(filterList)
-        UpdaterRegistry.AddTrigger(elementUpdater.GetUpdaterId(), andFilter, Element.GetChangeTypeElementAddition())
+        Dim orFilter As LogicalOrFilter = New LogicalOrFilter(filterList)
+        UpdaterRegistry.AddTrigger(elementUpdater.GetUpdaterId(), orFilter, Element.GetChangeTypeElementAddition())
 
     End Sub
 
