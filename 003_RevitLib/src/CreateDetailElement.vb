@@ -992,17 +992,17 @@ Public Class CreateDetailElement
 
         Dim notype_ent As Entity
         For Each seid In seTypeIdColl
-            Dim secidr As FamilySymbol = TryCast(doc.GetElement(seid), FamilySymbol)
+            Dim profileSym As FamilySymbol = TryCast(doc.GetElement(seid), FamilySymbol)
 
-            If secidr Is Nothing Then
+            If profileSym Is Nothing Then
                 Continue For
             Else
-                If secidr.Parameter(BuiltInParameter.ALL_MODEL_FAMILY_NAME).AsString = "板边缘轮廓" Then
+                If profileSym.Parameter(BuiltInParameter.ALL_MODEL_FAMILY_NAME).AsString = "板边缘轮廓" Then
                     If tpMTSym Is Nothing Then
-                        tpMTSym = secidr
+                        tpMTSym = profileSym
                     End If
-                    If (TypeName.Equals(secidr.Name)) Then
-                        mwSym = secidr
+                    If (TypeName.Equals(profileSym.Name)) Then
+                        mwSym = profileSym
                         Exit For
                     End If
                 End If
@@ -1019,15 +1019,15 @@ Public Class CreateDetailElement
             Dim fc1 As FilteredElementCollector = New FilteredElementCollector(doc).OfClass(GetType(SlabEdgeType))
             Dim ele1 = fc1.ToElementIds()
             For Each seid In ele1
-                Dim secidr As SlabEdgeType = TryCast(doc.GetElement(seid), SlabEdgeType)
-                If secidr Is Nothing Then
+                Dim edgeType As SlabEdgeType = TryCast(doc.GetElement(seid), SlabEdgeType)
+                If edgeType Is Nothing Then
                     Continue For
                 Else
-                    If secidr.Parameter(BuiltInParameter.ALL_MODEL_FAMILY_NAME).AsString = "板边缘" Then
-                        duplicateType = secidr
+                    If edgeType.Parameter(BuiltInParameter.ALL_MODEL_FAMILY_NAME).AsString = "板边缘" Then
+                        duplicateType = edgeType
                     End If
-                    If (TypeName.Equals(secidr.Name)) Then
-                        seType = secidr
+                    If (TypeName.Equals(edgeType.Name)) Then
+                        seType = edgeType
                         Return seType
                     End If
                 End If
