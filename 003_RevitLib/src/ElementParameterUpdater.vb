@@ -91,9 +91,9 @@ Public Class ElementParameterUpdater
                         If m_bChangeLevelP = True Then
                         Else
                             m_bChangeLevelP = True
-                            Dim levelOffsetP As Parameter = addedElem.get_Parameter(BuiltInParameter.LEVEL_IS_STRUCTURAL)
-                            If Not levelOffsetP Is Nothing Then
-                                levelOffsetP.Set(0)
+                            Dim levelStructuralP As Parameter = addedElem.get_Parameter(BuiltInParameter.LEVEL_IS_STRUCTURAL)
+                            If Not levelStructuralP Is Nothing Then
+                                levelStructuralP.Set(0)
                             End If
                             m_bChangeLevelP = False
                         End If
