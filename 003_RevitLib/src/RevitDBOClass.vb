@@ -133,10 +133,10 @@ Public Class RevitDBOClass
         builder.SetSchemaName("TalneLia")
 
         Dim EX_Schema As Schema = Schema.Lookup(m_guid)
-        Dim myCol As New Collection
+        Dim existingProps As New Collection
         If EX_Schema IsNot Nothing Then
             For i As Integer = 0 To EX_Schema.ListFields.Count - 1
-                If myCol.Contains(EX_Schema.ListFields()(i).FieldName) Then
+                If existingProps.Contains(EX_Schema.ListFields()(i).FieldName) Then
                     Continue For
                 End If
                 Dim m_prop As New PropertyData
@@ -144,14 +144,14 @@ Public Class RevitDBOClass
                 m_prop.propertyValue = ""
                 If EX_Schema.ListFields()(i).ContainerType = ContainerType.Map Then m_prop.valueType = 2
 
-                myCol.Add(m_prop, EX_Schema.ListFields()(i).FieldName)
+                existingProps.Add(m_prop, EX_Schema.ListFields()(i).FieldName)
             Next
         End If
 
 
         For Each prop As PropertyData In propertys
-            If myCol.Contains(prop.propertyName) Then
-                myCol.Remove(prop.propertyName)
+            If existingProps.Contains(prop.propertyName) Then
+                existingProps.Remove(prop.propertyName)
             End If
 
             Dim fb As FieldBuilder = Nothing
@@ -168,7 +168,7 @@ Public Class RevitDBOClass
         Next
 
 
-        For Each prop As PropertyData In myCol
+        For Each prop As PropertyData In existingProps
             propertys.Add(prop)
             Dim fb As FieldBuilder = Nothing
             If prop.valueType = 2 Then
@@ -202,7 +202,7 @@ Public Class RevitDBOClass
             End If
         Next
 
-        For Each prop As PropertyData In myCol
+        For Each prop As PropertyData In existingProps
             Dim myField As Field = mySchema.GetField(prop.propertyName)
             If prop.valueType <> 2 Then
 
@@ -1698,7 +1698,7 @@ Public Class RevitDBOClass
     End Function
     '2020.1.26 编号更新
     Private Shared Sub BiaoGaoLevelBind(ByRef existinglevels As List(Of FloorDefinition), bSortOnly As Boolean)
-        Dim LevelNumberOne As Integer = 0
+        Dim belowNumber As Integer = 0
         Dim tempFloor As New FloorDefinition
         If existinglevels.Count > 0 Then
             ' This bubble sort orders the levels by ascending elevation in place. With bSortOnly True the
@@ -1720,18 +1720,18 @@ Public Class RevitDBOClass
         For i As Integer = 0 To existinglevels.Count - 1
             If existinglevels(i).mElevation < 0 Then
 
-                LevelNumberOne -= 1
+                belowNumber -= 1
             End If
         Next
         If existinglevels.Count > 0 Then
-            Dim LevelNumberTwo As Integer = 1
+            Dim aboveNumber As Integer = 1
             For i As Integer = 0 To existinglevels.Count - 1
                 If existinglevels(i).mElevation >= 0 Then
-                    existinglevels(i).Number = LevelNumberTwo.ToString()
-                    LevelNumberTwo += 1
+                    existinglevels(i).Number = aboveNumber.ToString()
+                    aboveNumber += 1
                 Else
-                    existinglevels(i).Number = LevelNumberOne.ToString()
-                    LevelNumberOne += 1
+                    existinglevels(i).Number = belowNumber.ToString()
+                    belowNumber += 1
                 End If
             Next
         End If
