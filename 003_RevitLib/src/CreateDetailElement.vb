@@ -112,8 +112,7 @@ Public Class CreateDetailElement
                 Return symbol
             End If
         Next
-        Dim sym As FamilySymbol = syms(0)
-        Return sym.Duplicate(TypeName)
+        Return syms(0).Duplicate(TypeName)
     End Function
 
     ''' <summary>
@@ -447,8 +446,7 @@ Public Class CreateDetailElement
             If fsyms.Count = 0 Then
                 Return Nothing
             Else
-                Dim fSym As FamilySymbol = fsyms(0)
-                Return fSym
+                Return fsyms(0)
             End If
         Catch ex As Exception
             Return Nothing
@@ -655,8 +653,7 @@ Public Class CreateDetailElement
             If fsyms.Count = 0 Then
                 Return Nothing
             Else
-                Dim fSym As FamilySymbol = fsyms(0)
-                Return fSym
+                Return fsyms(0)
             End If
         Catch ex As Exception
             Return Nothing
@@ -667,8 +664,7 @@ Public Class CreateDetailElement
     Public Shared Function NewDecorateWallType(ByVal doc As Document, ByVal TypeName As String, Optional bAddSuffix As Boolean = True) As WallType
         ' Fixed thickness of 40 mm, converted to feet.
         Dim w1 = 40.0 / 304.8
-        Dim wallType = NewWallType(doc, TypeName, w1, bAddSuffix)
-        Return wallType
+        Return NewWallType(doc, TypeName, w1, bAddSuffix)
     End Function
 
     '卫生器具类型
@@ -789,7 +785,7 @@ Public Class CreateDetailElement
             Dim fillpe = FillPatternElement.Create(doc, fillp)
             RevitVersionClass.FilledRegionTypeBackground(Sym, True)
             RevitVersionClass.FilledRegionTypeFillPatternId(Sym, fillpe.Id)
-            Dim col1 = New Color(CType(255, Byte), CType(0, Byte), CType(0, Byte))
+            Dim col1 = New Color(255, 0, 0)
             RevitVersionClass.FilledRegionTypeColor(Sym, col1)
 
             Sym.LineWeight = 8
@@ -996,17 +992,17 @@ Public Class CreateDetailElement
 
         Dim notype_ent As Entity
         For Each seid In seTypeIdColl
-            Dim secidr As FamilySymbol = TryCast(doc.GetElement(seid), FamilySymbol)
+            Dim profileSym As FamilySymbol = TryCast(doc.GetElement(seid), FamilySymbol)
 
-            If secidr Is Nothing Then
+            If profileSym Is Nothing Then
                 Continue For
             Else
-                If secidr.Parameter(BuiltInParameter.ALL_MODEL_FAMILY_NAME).AsString = "板边缘轮廓" Then
+                If profileSym.Parameter(BuiltInParameter.ALL_MODEL_FAMILY_NAME).AsString = "板边缘轮廓" Then
                     If tpMTSym Is Nothing Then
-                        tpMTSym = secidr
+                        tpMTSym = profileSym
                     End If
-                    If (TypeName.Equals(secidr.Name)) Then
-                        mwSym = secidr
+                    If (TypeName.Equals(profileSym.Name)) Then
+                        mwSym = profileSym
                         Exit For
                     End If
                 End If
@@ -1023,15 +1019,15 @@ Public Class CreateDetailElement
             Dim fc1 As FilteredElementCollector = New FilteredElementCollector(doc).OfClass(GetType(SlabEdgeType))
             Dim ele1 = fc1.ToElementIds()
             For Each seid In ele1
-                Dim secidr As SlabEdgeType = TryCast(doc.GetElement(seid), SlabEdgeType)
-                If secidr Is Nothing Then
+                Dim edgeType As SlabEdgeType = TryCast(doc.GetElement(seid), SlabEdgeType)
+                If edgeType Is Nothing Then
                     Continue For
                 Else
-                    If secidr.Parameter(BuiltInParameter.ALL_MODEL_FAMILY_NAME).AsString = "板边缘" Then
-                        duplicateType = secidr
+                    If edgeType.Parameter(BuiltInParameter.ALL_MODEL_FAMILY_NAME).AsString = "板边缘" Then
+                        duplicateType = edgeType
                     End If
-                    If (TypeName.Equals(secidr.Name)) Then
-                        seType = secidr
+                    If (TypeName.Equals(edgeType.Name)) Then
+                        seType = edgeType
                         Return seType
                     End If
                 End If
@@ -1081,9 +1077,7 @@ Public Class CreateDetailElement
         tr.Start()
         ElementTypeDuplicate(typeColl, duplicateType, newType, typeName, 1, "")
         If Not newType Is Nothing Then
-            Dim bmEnt As Entity = Nothing
-            bmEnt = RevitDBOClass.GetPropertyEntity(duplicateType)
-            RevitDBOClass.AddProperty(newType, bmEnt)
+            RevitDBOClass.AddProperty(newType, RevitDBOClass.GetPropertyEntity(duplicateType))
         End If
 
         tr.Commit()
@@ -1166,9 +1160,7 @@ Public Class CreateDetailElement
         Dim upDirection As XYZ = XYZ.BasisY
         rightDirection = MeMatrix.MatrixRotationOnZ(rightDirection, angle)
         upDirection = MeMatrix.MatrixRotationOnZ(upDirection, angle)
-        Dim txtnote As TextNote = Nothing
-        txtnote = RevitVersionClass.NewTextNote(doc, view, textT, origin, rightDirection, upDirection, length, textAlign, strText)
-        Return txtnote
+        Return RevitVersionClass.NewTextNote(doc, view, textT, origin, rightDirection, upDirection, length, textAlign, strText)
     End Function
 
     ''' <summary>
@@ -1270,7 +1262,7 @@ Public Class CreateDetailElement
     ''' reject as too short. The threshold matches Precision2.
     ''' </summary>
     Public Shared Function CreateLine(ByVal pt0 As XYZ, ByVal pt1 As XYZ) As Line
-        If pt0.DistanceTo(pt1) < 0.00263 Then
+        If pt0.DistanceTo(pt1) < Precision2 Then
             Return Nothing
         End If
         Return Line.CreateBound(pt0, pt1)
@@ -1388,24 +1380,24 @@ Public Class CreateDetailElement
         familyinstance = doc.Create.NewFamilyInstance(dCurve, beamType, Level, st)
         If Not familyinstance Is Nothing Then
             ' The reference level is set explicitly only when it differs from Level.
-            Dim pMirr = familyinstance.Parameter(BuiltInParameter.INSTANCE_REFERENCE_LEVEL_PARAM)
-            If pMirr IsNot Nothing Then
+            Dim pRefLevel = familyinstance.Parameter(BuiltInParameter.INSTANCE_REFERENCE_LEVEL_PARAM)
+            If pRefLevel IsNot Nothing Then
                 If Not Level Is Nothing Then
-                    If (pMirr.AsElementId <> Level.Id) Then
-                        pMirr.Set(Level.Id)
+                    If (pRefLevel.AsElementId <> Level.Id) Then
+                        pRefLevel.Set(Level.Id)
                     End If
                 End If
             End If
-            Dim pStart = familyinstance.Parameter(BuiltInParameter.YZ_JUSTIFICATION)
-            pStart.Set(0)
-            Dim pOrient = familyinstance.Parameter(BuiltInParameter.Y_JUSTIFICATION)
-            pOrient.Set(2)
-            Dim pEnd = familyinstance.Parameter(BuiltInParameter.Y_OFFSET_VALUE)
-            pEnd.Set(0)
-            Dim pEnd1 = familyinstance.Parameter(BuiltInParameter.Z_JUSTIFICATION)
-            pEnd1.Set(0)
-            Dim pCenter = familyinstance.Parameter(BuiltInParameter.Z_OFFSET_VALUE)
-            pCenter.Set(0)
+            Dim pYZJustification = familyinstance.Parameter(BuiltInParameter.YZ_JUSTIFICATION)
+            pYZJustification.Set(0)
+            Dim pYJustification = familyinstance.Parameter(BuiltInParameter.Y_JUSTIFICATION)
+            pYJustification.Set(2)
+            Dim pYOffset = familyinstance.Parameter(BuiltInParameter.Y_OFFSET_VALUE)
+            pYOffset.Set(0)
+            Dim pZJustification = familyinstance.Parameter(BuiltInParameter.Z_JUSTIFICATION)
+            pZJustification.Set(0)
+            Dim pZOffset = familyinstance.Parameter(BuiltInParameter.Z_OFFSET_VALUE)
+            pZOffset.Set(0)
             Return familyinstance.Id
         End If
         Return Nothing

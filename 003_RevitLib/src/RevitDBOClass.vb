@@ -79,11 +79,9 @@ Public Class RevitDBOClass
     ''' for a class name therefore fixes which schema later calls get.
     ''' </summary>
     Public Shared Function GetEntity(ClassName As String, m_doc As Document, Optional pCol As Collection = Nothing, Optional guidstr As String = "") As Entity
-        Dim newEntity As Entity = Nothing
 
         If EntityCol.ContainsKey(ClassName) Then
-            newEntity = EntityCol(ClassName)
-            Return newEntity
+            Return EntityCol(ClassName)
         End If
 
 
@@ -135,10 +133,10 @@ Public Class RevitDBOClass
         builder.SetSchemaName("TalneLia")
 
         Dim EX_Schema As Schema = Schema.Lookup(m_guid)
-        Dim myCol As New Collection
+        Dim existingProps As New Collection
         If EX_Schema IsNot Nothing Then
             For i As Integer = 0 To EX_Schema.ListFields.Count - 1
-                If myCol.Contains(EX_Schema.ListFields()(i).FieldName) Then
+                If existingProps.Contains(EX_Schema.ListFields()(i).FieldName) Then
                     Continue For
                 End If
                 Dim m_prop As New PropertyData
@@ -146,14 +144,14 @@ Public Class RevitDBOClass
                 m_prop.propertyValue = ""
                 If EX_Schema.ListFields()(i).ContainerType = ContainerType.Map Then m_prop.valueType = 2
 
-                myCol.Add(m_prop, EX_Schema.ListFields()(i).FieldName)
+                existingProps.Add(m_prop, EX_Schema.ListFields()(i).FieldName)
             Next
         End If
 
 
         For Each prop As PropertyData In propertys
-            If myCol.Contains(prop.propertyName) Then
-                myCol.Remove(prop.propertyName)
+            If existingProps.Contains(prop.propertyName) Then
+                existingProps.Remove(prop.propertyName)
             End If
 
             Dim fb As FieldBuilder = Nothing
@@ -170,7 +168,7 @@ Public Class RevitDBOClass
         Next
 
 
-        For Each prop As PropertyData In myCol
+        For Each prop As PropertyData In existingProps
             propertys.Add(prop)
             Dim fb As FieldBuilder = Nothing
             If prop.valueType = 2 Then
@@ -204,7 +202,7 @@ Public Class RevitDBOClass
             End If
         Next
 
-        For Each prop As PropertyData In myCol
+        For Each prop As PropertyData In existingProps
             Dim myField As Field = mySchema.GetField(prop.propertyName)
             If prop.valueType <> 2 Then
 
@@ -538,10 +536,10 @@ Public Class RevitDBOClass
 
             If m_CollectInEntity.Count > 0 Then
                 Dim m_index As Integer = 0
-                For Each sss As KeyValuePair(Of String, ProperDataClass) In m_CollectInEntity
+                For Each entry As KeyValuePair(Of String, ProperDataClass) In m_CollectInEntity
 
-                    Dim pCollect As ProperDataClass = sss.Value
-                    Dim newEntity1 As Entity = NewGetEntity(pCollect.ClassName, doc, pCollect.pCol, sss.Key)
+                    Dim pCollect As ProperDataClass = entry.Value
+                    Dim newEntity1 As Entity = NewGetEntity(pCollect.ClassName, doc, pCollect.pCol, entry.Key)
 
                     For i2 As Integer = 0 To pCollect.eleList.Count - 1
                         Dim ele As Element = pCollect.eleList(i2)
@@ -554,7 +552,7 @@ Public Class RevitDBOClass
                         ' as well.
                         AddProperty(ele, newEntity1)
                         For Each prop As PropertyData In doPropertList
-                            SetPropertyValue(ele, prop.propertyName, prop.propertyValue, New Guid(sss.Key), doc)
+                            SetPropertyValue(ele, prop.propertyName, prop.propertyValue, New Guid(entry.Key), doc)
                         Next
                     Next
                     m_index += 1
@@ -564,13 +562,13 @@ Public Class RevitDBOClass
 
 
             For i As Integer = 0 To GuidNewlist.Count - 1
-                Dim ss As Schema = Schema.Lookup(New Guid(GuidNewlist(i)))
+                Dim oldSchema As Schema = Schema.Lookup(New Guid(GuidNewlist(i)))
                 ' Only a schema whose data was copied above is erased. Another keeps its entities.
-                If ss Is Nothing OrElse Not m_CollectInEntity.Values.Any(Function(p) p.guid = GuidNewlist(i)) Then Continue For
+                If oldSchema Is Nothing OrElse Not m_CollectInEntity.Values.Any(Function(p) p.guid = GuidNewlist(i)) Then Continue For
                 Try
                     ' A failed erase of one schema is ignored so the remaining schemas are still
                     ' erased.
-                    RevitVersionClass.EraseSchemaAndAllEntities(doc, ss)
+                    RevitVersionClass.EraseSchemaAndAllEntities(doc, oldSchema)
                 Catch ex As Exception
 
                 End Try
@@ -593,7 +591,7 @@ Public Class RevitDBOClass
     Public Shared Function GetListPropeyData(element As Element, doc As Document) As List(Of PropertyData)
         Dim lx As New List(Of PropertyData)
         Dim bTypeID As ElementId
-        bTypeID = CType(element.GetTypeId, ElementId)
+        bTypeID = element.GetTypeId
         If bTypeID.IntegerValue = -1 Then
             Return lx
         End If
@@ -601,11 +599,11 @@ Public Class RevitDBOClass
         lx = GetProperties(element)
         If lx IsNot Nothing Then
             Dim bxName As String
-            bxName = CType(GetPropertyValue(element, "ZGCODE", doc), String)
+            bxName = GetPropertyValue(element, "ZGCODE", doc)
             Dim bxTypeName As String
-            Dim s As Element = doc.GetElement(bTypeID)
+            Dim typeElem As Element = doc.GetElement(bTypeID)
 
-            bxTypeName = CType(GetPropertyValue(s, "ZGCODE", doc), String)
+            bxTypeName = GetPropertyValue(typeElem, "ZGCODE", doc)
             If bxName <> bxTypeName Then
 
                 Try
@@ -627,8 +625,8 @@ Public Class RevitDBOClass
 
 
         If lx Is Nothing Then
-            Dim s As Element = doc.GetElement(bTypeID)
-            Dim bxTypeName As String = CType(GetPropertyValue(s, "ZGCODE", doc), String)
+            Dim typeElem As Element = doc.GetElement(bTypeID)
+            Dim bxTypeName As String = GetPropertyValue(typeElem, "ZGCODE", doc)
             Try
                 Try
                     AddProperty(element, GetEntity(bxTypeName, doc))
@@ -682,57 +680,55 @@ Public Class RevitDBOClass
             Dim xmlnode As XmlNode = nodeList.Item(i)
             newPropertyCollection = CollectionAdd(xmlnode)
 
-            ' In this method guidstr receives the ShortClass attribute and className receives
-            ' ClassGuid. The calls below are written for that assignment.
-            Dim guidstr As String = xmlnode.Attributes.GetNamedItem("ShortClass").InnerText
-            Dim className As String = xmlnode.Attributes.GetNamedItem("ClassGuid").InnerText
+            Dim className As String = xmlnode.Attributes.GetNamedItem("ShortClass").InnerText
+            Dim classGuid As String = xmlnode.Attributes.GetNamedItem("ClassGuid").InnerText
             eleList = Nothing
             eletypeList = Nothing
-            GetRevitElementClass.GetUpdateElementType(doc, className, guidstr, eletypeList, eleList)
+            GetRevitElementClass.GetUpdateElementType(doc, classGuid, className, eletypeList, eleList)
 
 
             Dim dic As New Dictionary(Of String, Collection)
-            dic.Add(guidstr, newPropertyCollection)
+            dic.Add(className, newPropertyCollection)
             ' The same definition is stored under the old ClassGuid and, below, under its derived
             ' GUID. A repeated key makes Collection.Add throw, so ClassGuid values must be unique.
-            m_StrList.Add(dic, className)
+            m_StrList.Add(dic, classGuid)
 
             '设置实体数值
             '(1)如果没有这个实例的更新GUID数据则根据原来的新建
             '(2)如果有实例的参数可删除这个实例的参数GUID然后自己生成较新的GUID
-            Dim ss As Boolean = False
+            Dim bOldFound As Boolean = False
             If (eleList IsNot Nothing AndAlso eleList.Count > 0) OrElse (eletypeList IsNot Nothing AndAlso eletypeList.Count > 0) Then
                 bUpdate = True
-                ss = True
+                bOldFound = True
             End If
 
-            NewGuid = GetNewGuid(doc, className)
+            NewGuid = GetNewGuid(doc, classGuid)
             m_StrList.Add(dic, NewGuid)
 
-            OldGNewlGuiDic.Add(className, NewGuid)
-            ' From here on className holds the derived GUID. The schema is built and looked up
+            OldGNewlGuiDic.Add(classGuid, NewGuid)
+            ' From here on classGuid holds the derived GUID. The schema is built and looked up
             ' under that GUID.
-            className = NewGuid
-            If Not m_GJGuidColl.Contains(guidstr) Then
-                m_GJGuidColl.Add(New Guid(className), guidstr)
+            classGuid = NewGuid
+            If Not m_GJGuidColl.Contains(className) Then
+                m_GJGuidColl.Add(New Guid(classGuid), className)
             End If
-            If Not m_GJPropertyColl.ContainsKey(guidstr) Then
-                m_GJPropertyColl.Add(guidstr, newPropertyCollection)
+            If Not m_GJPropertyColl.ContainsKey(className) Then
+                m_GJPropertyColl.Add(className, newPropertyCollection)
             End If
 
 
-            Call GetEntity5D(guidstr, doc, newPropertyCollection, className)
+            Call GetEntity5D(className, doc, newPropertyCollection, classGuid)
 
-            ' Data still on the old ClassGuid is read by element. Because ss is set, elements
+            ' Data still on the old ClassGuid is read by element. Because bOldFound is set, elements
             ' found this way skip the check of the derived schema.
             UpdatOldEntityGuid(eleList, eletypeList, xmlnode.Attributes.GetNamedItem("ClassGuid").InnerText, m_geoList1, newPropertyCollection)
-            If ss Then
+            If bOldFound Then
                 Continue For
             End If
             eleList = Nothing
             eletypeList = Nothing
-            GetRevitElementClass.GetUpdateElementType(doc, className, guidstr, eletypeList, eleList)
-            UpdateProperty(eleList, eletypeList, doc, guidstr, NewGuid, newPropertyCollection, m_geoList)
+            GetRevitElementClass.GetUpdateElementType(doc, classGuid, className, eletypeList, eleList)
+            UpdateProperty(eleList, eletypeList, doc, className, NewGuid, newPropertyCollection, m_geoList)
         Next
 
         Dim Traans As New Transaction(doc, "LX")
@@ -745,18 +741,18 @@ Public Class RevitDBOClass
                 Traans.Start()
                 If m_view IsNot Nothing Then
 
-                    Dim m_move As IList(Of Element) = New FilteredElementCollector(doc, m_view.Id).ToElements
+                    Dim viewElems As IList(Of Element) = New FilteredElementCollector(doc, m_view.Id).ToElements
 
-                    For i As Integer = 0 To m_move.Count - 1
+                    For i As Integer = 0 To viewElems.Count - 1
                         m_number = i
-                        Dim ss = m_move(i)
-                        If ss.Parameter(-1001552) IsNot Nothing Then
+                        Dim elem = viewElems(i)
+                        If elem.Parameter(-1001552) IsNot Nothing Then
 
-                            If ss.Parameter(-1001552).IsReadOnly Then
+                            If elem.Parameter(-1001552).IsReadOnly Then
                                 Continue For
                             End If
-                            ss.Parameter(-1001552).Set(0)
-                            ss.Parameter(-1001552).SetValueString("分析")
+                            elem.Parameter(-1001552).Set(0)
+                            elem.Parameter(-1001552).SetValueString("分析")
                         End If
                     Next
                 End If
@@ -1025,25 +1021,25 @@ Public Class RevitDBOClass
 
             propDatanIfo.propertyValue = xmlele.GetAttribute("DefaultValue")
 
-            Dim str4 As String = xmlele.GetAttribute("valueType")
+            Dim valueTypeStr As String = xmlele.GetAttribute("valueType")
 
-            If str4 <> "" Then propDatanIfo.valueType = CInt(str4)
+            If valueTypeStr <> "" Then propDatanIfo.valueType = CInt(valueTypeStr)
 
-            Dim str5 As String = xmlele.GetAttribute("valueList")
-            If str5 <> "" Then propDatanIfo.valueList = str5.Split(New Char() {";"c})
-            Dim str6 As String = xmlele.GetAttribute("bExtend")
-            If str6 <> "" Then propDatanIfo.bExtend = CInt(str6)
+            Dim valueListStr As String = xmlele.GetAttribute("valueList")
+            If valueListStr <> "" Then propDatanIfo.valueList = valueListStr.Split(New Char() {";"c})
+            Dim bExtendStr As String = xmlele.GetAttribute("bExtend")
+            If bExtendStr <> "" Then propDatanIfo.bExtend = CInt(bExtendStr)
 
-            Dim str7 As String = xmlele.GetAttribute("bBelong")
-            If str7 <> "" Then propDatanIfo.bBelong = CInt(str7)
+            Dim bBelongStr As String = xmlele.GetAttribute("bBelong")
+            If bBelongStr <> "" Then propDatanIfo.bBelong = CInt(bBelongStr)
 
-            Dim str8 As String = xmlele.GetAttribute("formula")
-            If str8 <> "" Then
+            Dim formulaStr As String = xmlele.GetAttribute("formula")
+            If formulaStr <> "" Then
 
             End If
 
-            Dim str9 As String = xmlele.GetAttribute("constraint")
-            If str9 <> "" Then
+            Dim constraintStr As String = xmlele.GetAttribute("constraint")
+            If constraintStr <> "" Then
 
             End If
 
@@ -1148,7 +1144,7 @@ Public Class RevitDBOClass
 
         Dim mySchema As Schema = Schema.Lookup(myGuid)
         If mySchema Is Nothing Then Exit Sub
-        Dim Mm As Boolean = element.DeleteEntity(mySchema)
+        element.DeleteEntity(mySchema)
     End Sub
     ''' <summary>
     ''' The first schema on the element whose GUID is in GuidList wins. m_DfGuid is the "none found"
@@ -1237,8 +1233,7 @@ Public Class RevitDBOClass
 
             Dim myField As Field = mySchema.GetField("ZGProperties")
             If myField IsNot Nothing Then
-                Dim dic As IDictionary(Of String, String) = myEntity.Get(Of IDictionary(Of String, String))(myField)
-                Return dic
+                Return myEntity.Get(Of IDictionary(Of String, String))(myField)
 
             End If
 
@@ -1284,7 +1279,7 @@ Public Class RevitDBOClass
     ''' </summary>
     Public Shared Sub SetPropertyValue(element As Element, name As String, value As String, m_doc As Document)
         If element Is Nothing Then Return
-        If value Is Nothing Then value = New String(CType(Nothing, Char()))
+        If value Is Nothing Then value = ""
 
         If element Is Nothing OrElse element.GetEntitySchemaGuids().Count = 0 Then
             Return
@@ -1301,7 +1296,7 @@ Public Class RevitDBOClass
     ''' </summary>
     Public Shared Sub SetPropertyValue(element As Element, name As String, value As String, guid As Guid, m_doc As Document)
         If element Is Nothing Then Return
-        If value Is Nothing Then value = New String(CType(Nothing, Char()))
+        If value Is Nothing Then value = ""
 
         If element Is Nothing OrElse element.GetEntitySchemaGuids().Count = 0 Then
             Return
@@ -1322,7 +1317,7 @@ Public Class RevitDBOClass
             Return
         End If
         Dim GuidStr As String = ""
-        Dim BLousource = False
+        Dim bOnType = False
         Dim mySchemaField As Field = mySchema.GetField("ClassGuid")
 
         If mySchemaField IsNot Nothing Then
@@ -1333,7 +1328,7 @@ Public Class RevitDBOClass
                 If pCol.Contains(name) Then
                     Dim GJ_Pro As PropertyData = pCol.Item(name)
                     If GJ_Pro.bBelong = 1 Then
-                        BLousource = True
+                        bOnType = True
                     End If
                 End If
             End If
@@ -1343,16 +1338,16 @@ Public Class RevitDBOClass
         ' to the type's entity of the same schema, and nothing is written if the type has no such
         ' entity. Only schemas with a simple "ClassGuid" field can redirect. Map-only "LX" schemas
         ' have none, so their writes always stay on the element.
-        If BLousource Then
+        If bOnType Then
             If element.GetTypeId IsNot Nothing AndAlso element.GetTypeId.IntegerValue <> -1 Then
                 ' This GUID comparison redirects a Group's write to the type of its TextNote
                 ' members instead of the group's own type. If several members are TextNotes, the
                 ' last one found wins.
                 If GuidStr = "0c7fef5e-8d92-4276-92e3-a21741d69e4c" AndAlso TypeOf element Is Group Then
-                    Dim ListELe As IList(Of ElementId) = (CType(element, Group).GetMemberIds)
-                    For Each ritm As ElementId In ListELe
-                        If TypeOf m_doc.GetElement(ritm) Is TextNote Then
-                            element = m_doc.GetElement(m_doc.GetElement(ritm).GetTypeId)
+                    Dim memberIds As IList(Of ElementId) = (CType(element, Group).GetMemberIds)
+                    For Each memberId As ElementId In memberIds
+                        If TypeOf m_doc.GetElement(memberId) Is TextNote Then
+                            element = m_doc.GetElement(m_doc.GetElement(memberId).GetTypeId)
                         End If
                     Next
                 Else
@@ -1373,21 +1368,21 @@ Public Class RevitDBOClass
         ' A named simple field takes the value directly. Otherwise the value goes into the
         ' ZGProperties map, replacing any earlier entry. If the schema has neither, nothing is
         ' stored.
-        Dim xx As Field = mySchema.GetField(name)
+        Dim myField As Field = mySchema.GetField(name)
 
-        If xx Is Nothing Then
-            xx = mySchema.GetField("ZGProperties")
-            If xx IsNot Nothing Then
-                Dim DDD As IDictionary(Of String, String) = myEntity.Get(Of IDictionary(Of String, String))(xx)
-                If DDD.ContainsKey(name) Then DDD.Remove(name)
-                DDD.Add(name, value)
-                myEntity.Set(Of IDictionary(Of String, String))(xx, DDD)
+        If myField Is Nothing Then
+            myField = mySchema.GetField("ZGProperties")
+            If myField IsNot Nothing Then
+                Dim dic As IDictionary(Of String, String) = myEntity.Get(Of IDictionary(Of String, String))(myField)
+                If dic.ContainsKey(name) Then dic.Remove(name)
+                dic.Add(name, value)
+                myEntity.Set(Of IDictionary(Of String, String))(myField, dic)
                 element.SetEntity(myEntity)
             End If
 
             Return
         End If
-        myEntity.Set(Of String)(xx, value)
+        myEntity.Set(Of String)(myField, value)
         element.SetEntity(myEntity)
 
 
@@ -1406,7 +1401,7 @@ Public Class RevitDBOClass
             m_Trnas.Start()
 
             If element Is Nothing Then Return
-            If value Is Nothing Then value = New String(CType(Nothing, Char()))
+            If value Is Nothing Then value = ""
 
             If element Is Nothing OrElse element.GetEntitySchemaGuids().Count = 0 Then
                 Return
@@ -1487,11 +1482,11 @@ Public Class RevitDBOClass
 
         End If
 
-        Dim sdf As Field = mySchema.GetField(name)
-        If sdf Is Nothing Then
+        Dim myField As Field = mySchema.GetField(name)
+        If myField Is Nothing Then
             Return
         End If
-        myEntity.Set(Of IList(Of String))(sdf, values)
+        myEntity.Set(Of IList(Of String))(myField, values)
         element.SetEntity(myEntity)
     End Sub
 
@@ -1576,10 +1571,10 @@ Public Class RevitDBOClass
                 ElseIf myField.ContainerType = ContainerType.Map Then
                     Dim dic As IDictionary(Of String, String) = myEntity.Get(Of IDictionary(Of String, String))(myField)
                     For Each kvP As KeyValuePair(Of String, String) In dic
-                        Dim xx As New PropertyData
-                        xx.propertyName = kvP.Key
-                        xx.propertyValue = kvP.Value
-                        item.Add(xx)
+                        Dim prop As New PropertyData
+                        prop.propertyName = kvP.Key
+                        prop.propertyValue = kvP.Value
+                        item.Add(prop)
                     Next
                 End If
 
@@ -1702,11 +1697,11 @@ Public Class RevitDBOClass
 
     End Function
     '2020.1.26 编号更新
-    Private Shared Sub BiaoGaoLevelBind(ByRef existinglevels As List(Of FloorDefinition), b As Boolean)
-        Dim LevelNumberOne As Integer = 0
+    Private Shared Sub BiaoGaoLevelBind(ByRef existinglevels As List(Of FloorDefinition), bSortOnly As Boolean)
+        Dim belowNumber As Integer = 0
         Dim tempFloor As New FloorDefinition
         If existinglevels.Count > 0 Then
-            ' This bubble sort orders the levels by ascending elevation in place. With b True the
+            ' This bubble sort orders the levels by ascending elevation in place. With bSortOnly True the
             ' method stops after sorting and keeps the existing numbers.
             For i As Integer = 0 To existinglevels.Count - 1
                 For m As Integer = 0 To existinglevels.Count - i - 2
@@ -1719,24 +1714,24 @@ Public Class RevitDBOClass
                 Next
             Next
         End If
-        If b Then Return
+        If bSortOnly Then Return
         ' Levels below zero are numbered upward from minus their count, and levels at zero or
         ' above from 1. For example, elevations -6, -3, 0 and 3.5 give -2, -1, 1 and 2.
         For i As Integer = 0 To existinglevels.Count - 1
             If existinglevels(i).mElevation < 0 Then
 
-                LevelNumberOne -= 1
+                belowNumber -= 1
             End If
         Next
         If existinglevels.Count > 0 Then
-            Dim LevelNumberTwo As Integer = 1
+            Dim aboveNumber As Integer = 1
             For i As Integer = 0 To existinglevels.Count - 1
                 If existinglevels(i).mElevation >= 0 Then
-                    existinglevels(i).Number = LevelNumberTwo.ToString()
-                    LevelNumberTwo += 1
+                    existinglevels(i).Number = aboveNumber.ToString()
+                    aboveNumber += 1
                 Else
-                    existinglevels(i).Number = LevelNumberOne.ToString()
-                    LevelNumberOne += 1
+                    existinglevels(i).Number = belowNumber.ToString()
+                    belowNumber += 1
                 End If
             Next
         End If
