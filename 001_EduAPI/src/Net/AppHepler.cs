@@ -118,18 +118,18 @@ namespace EduAPI.Net
       // Only versions that have a folder under CxTools are visited, so manifests for other host
       // versions are left in place.
       List<int> softwareSupportRevitVersions = GetSoftwareSupportRevitVersions();
-      string text = "C:\\ProgramData\\Autodesk\\Revit\\Addins\\";
+      string addinsFolder = "C:\\ProgramData\\Autodesk\\Revit\\Addins\\";
       for (int i = 0; i < softwareSupportRevitVersions.Count; i++)
       {
-        string text2 = text + softwareSupportRevitVersions[i].ToString() + "\\CxTools.addin";
+        string manifestPath = addinsFolder + softwareSupportRevitVersions[i].ToString() + "\\CxTools.addin";
 
 
-        if (!File.Exists(text2))
+        if (!File.Exists(manifestPath))
         {
           continue;
         }
 
-        File.Delete(text2);
+        File.Delete(manifestPath);
       }
     }
 
@@ -227,9 +227,9 @@ namespace EduAPI.Net
         // 移出默认插件目录中的相关文件
         OnlyLoadRaldaZa(dirpath);
         // roaming插件目录
-        string Roaming = Environment.GetEnvironmentVariable("appdata");
-        string dirpath2 = Roaming + @"\Autodesk\Revit\Addins\" + revitbb.ToString();
-        OnlyLoadRaldaZa(dirpath2);
+        string roaming = Environment.GetEnvironmentVariable("appdata");
+        string roamingDirpath = roaming + @"\Autodesk\Revit\Addins\" + revitbb.ToString();
+        OnlyLoadRaldaZa(roamingDirpath);
       }
 
       string path = dirpath + "\\CxTools.addin";
@@ -241,14 +241,14 @@ namespace EduAPI.Net
     }
 
     [MethodImpl(MethodImplOptions.NoInlining)]
-    private static void Writeaddin(string dirpath, string AssemblyvaluePath)
+    private static void Writeaddin(string manifestPath, string assemblyPath)
     {
       ArrayList arrayList = new ArrayList();
       arrayList.Add("<?xml version=\"1.0\" encoding=\"utf-8\"?>");
       arrayList.Add("<RevitAddIns>");
       arrayList.Add("<AddIn Type = \"Application\" >");
       arrayList.Add("<Name>CxTools</Name>");
-      arrayList.Add("<Assembly>" + System.Security.SecurityElement.Escape(AssemblyvaluePath) + "</Assembly>");
+      arrayList.Add("<Assembly>" + System.Security.SecurityElement.Escape(assemblyPath) + "</Assembly>");
       arrayList.Add("<FullClassName>CxTools.Cance.LoadConfig.App</FullClassName>");
       arrayList.Add("<AddInId>EDD6CE0B-ADA2-415F-9229-2652C95CF131</AddInId>");
       arrayList.Add("<VendorId>TALVONIX</VendorId>");
@@ -256,7 +256,7 @@ namespace EduAPI.Net
       arrayList.Add("</AddIn>");
       arrayList.Add("</RevitAddIns>");
       // The assembly path is escaped, so a path containing '<' or '&' still yields valid XML.
-      File.WriteAllLines(dirpath, arrayList.Cast<string>().ToList());
+      File.WriteAllLines(manifestPath, arrayList.Cast<string>().ToList());
     }
 
     /// <summary>
@@ -281,28 +281,28 @@ namespace EduAPI.Net
       using (RegistryKey rootname = Registry.ClassesRoot.CreateSubKey(name))
       {
         // 创建一个一级子项DefaultIcon
-        RegistryKey commandKey1 = rootname.CreateSubKey("DefaultIcon");
+        RegistryKey iconKey = rootname.CreateSubKey("DefaultIcon");
         // 创建名值对的新项 ,这个名值对的名字默认为空
-        string exeValue = (string)commandKey1.GetValue("");
+        string exeValue = (string)iconKey.GetValue("");
         string exeValue2 = icoPath;
         // Writes happen only when a value differs, so repeated calls with the same arguments do
         // not trigger a shell refresh.
         if (exeValue == null || exeValue != exeValue2)
         {
-          commandKey1.SetValue("", exeValue2);
+          iconKey.SetValue("", exeValue2);
           needChange = true;
         }
-        commandKey1.Close();
+        iconKey.Close();
 
         // 当前文件的打开方式
-        string offic = startUpPath + Convert.ToString(167);
+        string openCommand = startUpPath + Convert.ToString(167);
         // 创建一个一级子项 修改shell-open-command方式
         RegistryKey onlyOpenCommandKey = rootname.CreateSubKey("shell\\open\\command");
         object cmd = onlyOpenCommandKey.GetValue("");
-        if (cmd == null || cmd.ToString() != offic)
+        if (cmd == null || cmd.ToString() != openCommand)
         {
           // 创建名值对的新项 ,这个名值对的名字默认为空
-          onlyOpenCommandKey.SetValue("", offic, RegistryValueKind.ExpandString);
+          onlyOpenCommandKey.SetValue("", openCommand, RegistryValueKind.ExpandString);
           needChange = true;
         }
         onlyOpenCommandKey.Close();
@@ -537,7 +537,7 @@ namespace EduAPI.Net
       string[] names = registryKey.GetSubKeyNames();
       int count = names.Count();
       System.Collections.ArrayList keynames = new System.Collections.ArrayList();
-      string path2 = "";
+      string installLocation = "";
       foreach (var keyname in names)
       {
         // Only the first subkey whose name contains "Au" and has a non-empty InstallationLocation
@@ -552,13 +552,13 @@ namespace EduAPI.Net
             continue;
           }
 
-          path2 = regvalue.ToString();
+          installLocation = regvalue.ToString();
 
           break;
         }
       }
       registryKey.Close();
-      return path2;
+      return installLocation;
     }
 
     [MethodImpl(MethodImplOptions.NoInlining)]
@@ -677,8 +677,8 @@ namespace EduAPI.Net
         if (!string.IsNullOrWhiteSpace(result))
         {
           // A run too large for an int, such as a timestamp, is skipped.
-          int nan;
-          if (int.TryParse(result, out nan) && maxNumble < nan) maxNumble = nan;
+          int number;
+          if (int.TryParse(result, out number) && maxNumble < number) maxNumble = number;
         }
       }
       return maxNumble;
