@@ -29,9 +29,9 @@ namespace EduAPI
 
 
         [MethodImpl(MethodImplOptions.NoInlining)]
-        private DateTime CreateDate(string lon)
+        private DateTime CreateDate(string timeText)
         {
-            string[] date = lon.Split(':');
+            string[] date = timeText.Split(':');
             int hour = int.Parse(date[0]);
             int minute = int.Parse(date[1]);
             int second = int.Parse(date[2]);
@@ -114,9 +114,9 @@ namespace EduAPI
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
-        private void AddSeconds(int lon)
+        private void AddSeconds(int seconds)
         {
-            this.mDate = this.mDate.AddSeconds(lon);
+            this.mDate = this.mDate.AddSeconds(seconds);
             // The remaining time is written back to ExamInfo.Timer every second, so a reload
             // resumes from where it stopped.
             this.m_DbM.ProjectDb.ExamInfo.Timer = GetString();

@@ -74,10 +74,10 @@ namespace EduAPI.Core
             StreamReader sr = new StreamReader(stm);
             XmlSerializer xmlSerializer = new XmlSerializer(type);
             // The cast throws if the type is not an XmlSerialize subclass.
-            XmlSerialize XmlSerialize = (XmlSerialize)xmlSerializer.Deserialize(sr);
+            XmlSerialize copy = (XmlSerialize)xmlSerializer.Deserialize(sr);
             // Passing null leaves the copy's looked-up property as deserialization set it.
-            XmlSerialize.SetParentValue(XmlSerialize, null);
-            return XmlSerialize;
+            copy.SetParentValue(copy, null);
+            return copy;
         }
 
         /// <summary>
@@ -166,8 +166,8 @@ namespace EduAPI.Core
                 object obj = xmlSerializer.Deserialize(sr);
                 // T must derive from XmlSerialize or this cast throws InvalidCastException.
                 // Storing the path lets a later Save() write back to the same file.
-                XmlSerialize xmlSerialie = (XmlSerialize)obj;
-                xmlSerialie.XmlPath = xmlDocPath;
+                XmlSerialize xmlSerialize = (XmlSerialize)obj;
+                xmlSerialize.XmlPath = xmlDocPath;
                 return (T)obj;
             }
         }

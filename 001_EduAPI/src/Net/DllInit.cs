@@ -36,14 +36,14 @@ namespace EduAPI.Net
     /// <param name="path"></param>
     private void AddEnvironmentPaths(string path)
     {
-      string @default = Environment.GetEnvironmentVariable("Path");
-      if (@default == null)
+      string currentPath = Environment.GetEnvironmentVariable("Path");
+      if (currentPath == null)
       {
-        @default = "";
+        currentPath = "";
       }
       // The folder is prepended to this process's Path, so native DLLs there are found before
       // those in system folders. The change is not persistent.
-      Environment.SetEnvironmentVariable("Path", path + ";" + @default);
+      Environment.SetEnvironmentVariable("Path", path + ";" + currentPath);
     }
 
     private Assembly CurrentDomain_AssemblyResolve(Object sender, ResolveEventArgs args)

@@ -55,13 +55,13 @@ namespace EduAPI.Net
             {
                 // File.Copy throws if a ".temp" file already exists beside the source. Any failure
                 // is shown in a message box and nothing is added.
-                string filaTempPath = filePath + ".temp";
-                File.Copy(filePath, filaTempPath);
-                dynamic stream = File.OpenRead(filaTempPath);
+                string tempPath = filePath + ".temp";
+                File.Copy(filePath, tempPath);
+                dynamic stream = File.OpenRead(tempPath);
                 MemoryStream memoryStream = new MemoryStream();
                 stream.CopyTo(memoryStream);
                 stream.Close();
-                File.Delete(filaTempPath);
+                File.Delete(tempPath);
                 AddStream(name, memoryStream);
             }
             catch (Exception e)
@@ -279,9 +279,9 @@ namespace EduAPI.Net
                     sr.Close();
                 }
             }
-            bool re = SaveZip(outArchive);
+            bool saved = SaveZip(outArchive);
             outArchive.Dispose();
-            return re;
+            return saved;
         }
         public void Dispose()
         {
