@@ -218,7 +218,6 @@ namespace EduAPI.Net
     [MethodImpl(MethodImplOptions.NoInlining)]
     public static void CopyAddin(int revitbb, bool onlyCxSoft = true)
     {
-      string systemPath = EduModule.SystemPath;
       // The manifest always goes to the machine-wide Addins folder for the requested version.
       string dirpath = "C:\\ProgramData\\Autodesk\\Revit\\Addins\\" + revitbb.ToString();
       string aimpath;
@@ -269,9 +268,8 @@ namespace EduAPI.Net
     {
       // The ProgID is formed from the extension itself. For example, ".abc" maps to ".abcfile".
       string name = postfix + "file";
-      string key = postfix;
       // 注册表 HKEY_CLASSES_ROOT的子项数据的设置与创建
-      RegistryKey root = Registry.ClassesRoot.CreateSubKey(key);
+      RegistryKey root = Registry.ClassesRoot.CreateSubKey(postfix);
       // 创建名值对的新项 ,这个名值对的名字默认为空
 
       root.SetValue("", name, RegistryValueKind.String);
@@ -283,13 +281,12 @@ namespace EduAPI.Net
         // 创建一个一级子项DefaultIcon
         RegistryKey iconKey = rootname.CreateSubKey("DefaultIcon");
         // 创建名值对的新项 ,这个名值对的名字默认为空
-        string exeValue = (string)iconKey.GetValue("");
-        string exeValue2 = icoPath;
+        string currentIcon = (string)iconKey.GetValue("");
         // Writes happen only when a value differs, so repeated calls with the same arguments do
         // not trigger a shell refresh.
-        if (exeValue == null || exeValue != exeValue2)
+        if (currentIcon == null || currentIcon != icoPath)
         {
-          iconKey.SetValue("", exeValue2);
+          iconKey.SetValue("", icoPath);
           needChange = true;
         }
         iconKey.Close();
@@ -392,8 +389,7 @@ namespace EduAPI.Net
           var stream = new MemoryStream();
           // The entry stream is not disposed here; it is released when the archive is disposed.
           entry.Open().CopyTo(stream);
-          EduXmlHeaderInfo fromModel = XmlSerialize.DeSerialize<EduXmlHeaderInfo>(stream);
-          return fromModel;
+          return XmlSerialize.DeSerialize<EduXmlHeaderInfo>(stream);
         }
       }
       return null;
@@ -418,8 +414,7 @@ namespace EduAPI.Net
       mi.Invoke(root, param);
       // BasicFileInfo is decoded as UTF-16 so the plain-text product name can be searched.
       string bfi = Encoding.Unicode.GetString(bfiBuffer);
-      string versionString = GetVersion(bfi);
-      return versionString;
+      return GetVersion(bfi);
     }
 
 
@@ -432,8 +427,7 @@ namespace EduAPI.Net
       param.Add(FileMode.Open);
       param.Add(FileAccess.Read);
       param.Add(FileShare.Read);
-      var objRoot = type.InvokeMember("Create", BindingFlags.Instance | BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.InvokeMethod, null, null, param.ToArray());
-      return (StorageInfo)objRoot;
+      return (StorageInfo)type.InvokeMember("Create", BindingFlags.Instance | BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.InvokeMethod, null, null, param.ToArray());
     }
     //根据 BasicFileInfo的内容获取对应的的revit版本
     [MethodImpl(MethodImplOptions.NoInlining)]
@@ -535,8 +529,6 @@ namespace EduAPI.Net
       RegistryKey registryKey = Registry.LocalMachine.OpenSubKey(path, false);
       if (registryKey == null) return "";
       string[] names = registryKey.GetSubKeyNames();
-      int count = names.Count();
-      System.Collections.ArrayList keynames = new System.Collections.ArrayList();
       string installLocation = "";
       foreach (var keyname in names)
       {
