@@ -39,8 +39,7 @@ namespace EduAPI
             // DateTime range. Only H:M:S are read, so for example "01:30:00" becomes 5400 seconds
             // left. Hours must be 0-23 and the string needs exactly three colon-separated numbers,
             // or parsing throws.
-            DateTime mdate = new DateTime(1, 1, 2, hour, minute, second);
-            return mdate;
+            return new DateTime(1, 1, 2, hour, minute, second);
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -48,8 +47,7 @@ namespace EduAPI
         {
             if (string.IsNullOrWhiteSpace(this.m_DbM.ProjectDb.ExamInfo.Timer))
                 throw new Exception("没有发现设定时间.");
-            var timerStr = this.m_DbM.ProjectDb.ExamInfo.Timer;
-            mDate = CreateDate(timerStr);
+            mDate = CreateDate(this.m_DbM.ProjectDb.ExamInfo.Timer);
             // StartTimer is set only on the first Start, so a resumed exam keeps its original
             // start time.
             if (string.IsNullOrEmpty(m_DbM.ProjectDb.ExamInfo.StartTimer))
@@ -109,8 +107,7 @@ namespace EduAPI
         [MethodImpl(MethodImplOptions.NoInlining)]
         public string GetString()
         {
-            var dfg = $"{mDate.Hour:D2}:{mDate.Minute:D2}:{mDate.Second:D2}";
-            return dfg;
+            return $"{mDate.Hour:D2}:{mDate.Minute:D2}:{mDate.Second:D2}";
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -126,23 +123,20 @@ namespace EduAPI
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static string ToDateString(DateTime date)
         {
-            string s = $"{date.Year}{Separator}{date.Month}{Separator}{date.Day}";
-            return s;
+            return $"{date.Year}{Separator}{date.Month}{Separator}{date.Day}";
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static string ToTimeString(DateTime date)
         {
-            string s = $"{date.Hour:D2}:{date.Minute:D2}:{date.Second:D2}";
-            return s;
+            return $"{date.Hour:D2}:{date.Minute:D2}:{date.Second:D2}";
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static string ToDateTimeString(DateTime date)
         {
             // Uses the current culture format, so the text depends on machine settings.
-            string s = date.ToString();
-            return s;
+            return date.ToString();
         }
     }
 }

@@ -143,8 +143,7 @@ namespace EduAPI.Core
             xmlStream.Position = 0;
             StreamReader sr = new StreamReader(xmlStream);
             XmlSerializer xmlSerializer = new XmlSerializer(typeof(T));
-            T instance = (T)xmlSerializer.Deserialize(sr);
-            return instance;
+            return (T)xmlSerializer.Deserialize(sr);
         }
 
         /// <summary>

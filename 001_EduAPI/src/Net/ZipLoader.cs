@@ -235,8 +235,7 @@ namespace EduAPI.Net
 
                 foreach (var item in mDic)
                 {
-                    Stream sr = item.Value;
-                    StreamCopyToZipArchive(sr, outArchive, item.Key);
+                    StreamCopyToZipArchive(item.Value, outArchive, item.Key);
                 }
             }
             // The stream is rewound so the caller reads the package from its start.
@@ -297,8 +296,7 @@ namespace EduAPI.Net
         {
             Stream sr = GetSteam(relativeName);
             if (sr == null) return false;
-            string outpath = srcPath;
-            using (FileStream f = new FileStream(outpath, FileMode.Create))
+            using (FileStream f = new FileStream(srcPath, FileMode.Create))
             {
                 sr.Position = 0;
                 sr.CopyTo(f);
@@ -308,8 +306,6 @@ namespace EduAPI.Net
 
         private Stream GetSteamForZip(string name)
         {
-            MemoryStream sm = null;
-            var archive = this.archive;
             var item = archive.GetEntry(name);
             if (item == null) return null;
             Stream sr = item.Open();
@@ -318,9 +314,7 @@ namespace EduAPI.Net
             sr.CopyTo(memoryStream);
             sr.Close();
 
-            sm = memoryStream;
-
-            return sm;
+            return memoryStream;
         }
         /// <summary>
         /// Every cached stream is written over or into an entry of the given archive. Entries that
@@ -331,8 +325,7 @@ namespace EduAPI.Net
             //遍历待保存的流
             foreach (KeyValuePair<string, Stream> pair in mDic)
             {
-                Stream sr = pair.Value;
-                StreamCopyToZipArchive(sr, archive, pair.Key);
+                StreamCopyToZipArchive(pair.Value, archive, pair.Key);
             }
             return true;
         }
