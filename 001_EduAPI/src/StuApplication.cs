@@ -55,8 +55,7 @@ namespace EduAPI
         public static StuApplication CreateForTemp(string projectZipPath)
         {
             var pathInfo = new PathInfo(projectZipPath);
-            var p1 = new StuApplication(pathInfo);
-            return p1;
+            return new StuApplication(pathInfo);
         }
 
         /// <summary>
@@ -67,8 +66,7 @@ namespace EduAPI
         {
             // Every configured subject app gets OnStartup, in configuration order; an exception
             // stops the rest.
-            var _apps = Config.MajorConfig.MajorApps;
-            foreach (var app in _apps)
+            foreach (var app in Config.MajorConfig.MajorApps)
             {
                 app.OnStartup(context);
             }
@@ -107,8 +105,7 @@ namespace EduAPI
             var rules = topDb.GetRuleNames();
             if (rules.Count == 0)
                 throw new Exception("没法添加评分规则.");
-            var ruleName = topDb.VerifyName;
-            var verifyType = Config.VerifyConfig.GetRuleType(ruleName);
+            var verifyType = Config.VerifyConfig.GetRuleType(topDb.VerifyName);
             if (verifyType == null)
                 throw new Exception("选择的主题无法创建，程序创建评分程序失败，请检测是否有DLL定义." +
                                     "\r\n ");
@@ -124,8 +121,7 @@ namespace EduAPI
         [MethodImpl(MethodImplOptions.NoInlining)]
         public Stream GetExtraFile(string pathName)
         {
-            var stream = this.Zip.GetSteam(@"Infos\Extra\" + pathName);
-            return stream;
+            return this.Zip.GetSteam(@"Infos\Extra\" + pathName);
         }
 
         public TimerClock TimerClock;

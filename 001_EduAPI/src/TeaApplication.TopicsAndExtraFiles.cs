@@ -60,10 +60,9 @@ namespace EduAPI
                 return false;
             if (!System.IO.File.Exists(path))
                 return false;
-            var fn = Path.GetFileName(path);
             // Only the file name is kept, so two files with the same name from different folders
             // map to the same Infos\Extra entry.
-            Zip.AddFile(@"Infos\Extra\" + fn, path);
+            Zip.AddFile(@"Infos\Extra\" + Path.GetFileName(path), path);
             Zip.Save();
             return true;
         }

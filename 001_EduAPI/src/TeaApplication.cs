@@ -56,8 +56,7 @@ namespace EduAPI
             // A temp instance is flagged IsTemp and, unlike CreateForRevit, is neither stamped
             // with the workplace version nor registered in EduModule.
             pathInfo.IsTemp = true;
-            var p1 = new TeaApplication(pathInfo);
-            return p1;
+            return new TeaApplication(pathInfo);
         }
 
         /// <summary>
