@@ -57,7 +57,7 @@ namespace EduAPI.Net
                 // is shown in a message box and nothing is added.
                 string tempPath = filePath + ".temp";
                 File.Copy(filePath, tempPath);
-                dynamic stream = File.OpenRead(tempPath);
+                FileStream stream = File.OpenRead(tempPath);
                 MemoryStream memoryStream = new MemoryStream();
                 stream.CopyTo(memoryStream);
                 stream.Close();
@@ -122,7 +122,7 @@ namespace EduAPI.Net
             Dictionary<string, Stream> dic = new Dictionary<string, Stream>();
             foreach (var item in mDic)
             {
-                dynamic dName = Path.GetDirectoryName(item.Key);
+                string dName = Path.GetDirectoryName(item.Key);
                 if (dName == foldName)
                 {
                     dic.Add(item.Key, item.Value);
@@ -130,12 +130,12 @@ namespace EduAPI.Net
             }
             foreach (var item in archive.Entries)
             {
-                dynamic dName = Path.GetDirectoryName(item.FullName);
+                string dName = Path.GetDirectoryName(item.FullName);
                 if (dName == foldName)
                 {
                     if (!dic.ContainsKey(item.FullName))
                     {
-                        dynamic sr = item.Open();
+                        Stream sr = item.Open();
                         sr.Position = 0;
                         MemoryStream memoryStream = new MemoryStream();
                         sr.CopyTo(memoryStream);
