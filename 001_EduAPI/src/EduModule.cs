@@ -38,10 +38,10 @@ namespace EduAPI
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
-        public static void InitPuEduApp(EduApplication EduApp)
+        public static void InitPuEduApp(EduApplication eduApp)
         {
             // Last writer wins; there is only one active application per process.
-            EduModule.EduApp = EduApp;
+            EduModule.EduApp = eduApp;
         }
     }
 }

@@ -39,16 +39,16 @@ namespace EduAPI
         public static StuApplication CreateForRevit(string projectZipPath)
         {
             var pathInfo = new PathInfo(projectZipPath);
-            var p1 = new StuApplication(pathInfo);
-            p1.HeaderInfo.VersionInfo.ProjectVersion = AppHepler.GetWorkPlaceVersion();
+            var app = new StuApplication(pathInfo);
+            app.HeaderInfo.VersionInfo.ProjectVersion = AppHepler.GetWorkPlaceVersion();
             // Loads the subject apps and verify rules that Startup, OpenToptip and VerifyToptip
             // rely on; a temp instance leaves Config null, so those calls fail on it.
-            p1.Config = EduConfig.Create();
-            EduModule.InitPuEduApp(p1);
+            app.Config = EduConfig.Create();
+            EduModule.InitPuEduApp(app);
             // The clock is created after registration but not started; Start must be called
             // separately and needs ExamInfo.Timer set.
-            p1.TimerClock = new TimerClock(p1);
-            return p1;
+            app.TimerClock = new TimerClock(app);
+            return app;
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -111,10 +111,10 @@ namespace EduAPI
                                     "\r\n ");
             // The rule type needs a public parameterless constructor; a type that is not a Verify
             // yields false instead of throwing.
-            var vf = Activator.CreateInstance(verifyType) as Verify;
-            if (vf == null)
+            var verify = Activator.CreateInstance(verifyType) as Verify;
+            if (verify == null)
                 return false;
-            return vf.Excute(context);
+            return verify.Excute(context);
         }
 
 

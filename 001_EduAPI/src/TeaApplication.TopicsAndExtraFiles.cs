@@ -41,11 +41,11 @@ namespace EduAPI
 
             // Otherwise a new id is taken, and the file name, the database TopicId and the header
             // entry all share it. Unlike AddExtraFile, this does not save the package.
-            var id1 = HeaderInfo.ToptipPropertyGroup.GetNextId();
-            var fileName1 = id1 + ".toptip";
-            db.XmlDb.TopicId = id1;
-            Zip.AddStream(fileName1, db.GetStream());
-            HeaderInfo.ToptipPropertyGroup.Add(id1, db.TopicName);
+            var newId = HeaderInfo.ToptipPropertyGroup.GetNextId();
+            var newFileName = newId + ".toptip";
+            db.XmlDb.TopicId = newId;
+            Zip.AddStream(newFileName, db.GetStream());
+            HeaderInfo.ToptipPropertyGroup.Add(newId, db.TopicName);
             return true;
         }
 

@@ -33,14 +33,14 @@ namespace EduAPI
             // Only an existing package file is accepted; a missing path throws before any state is
             // built, so the global app in EduModule is never replaced by a half-made instance.
             var pathInfo = new PathInfo(projectZipPath);
-            var p1 = new TeaApplication(pathInfo);
+            var app = new TeaApplication(pathInfo);
             // The project version is restamped with the running workplace version on every open,
             // while the create version stored in the header is left as it was.
-            p1.HeaderInfo.VersionInfo.ProjectVersion = AppHepler.GetWorkPlaceVersion();
+            app.HeaderInfo.VersionInfo.ProjectVersion = AppHepler.GetWorkPlaceVersion();
             // Registers this instance as the process-wide EduModule.EduApp; a later CreateForRevit
             // call, teacher or student, replaces it.
-            EduModule.InitPuEduApp(p1);
-            return p1;
+            EduModule.InitPuEduApp(app);
+            return app;
         }
 
         /// <summary>
@@ -67,7 +67,7 @@ namespace EduAPI
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static bool NewProject(string projectZipPath, int rvtVersion,
-            OptionSettingNewProject option1 = null)
+            OptionSettingNewProject option = null)
         {
             //1 创建文件夹
             var dir = Path.GetDirectoryName(Path.GetFullPath(projectZipPath));
@@ -75,11 +75,11 @@ namespace EduAPI
             // there.
             if (!Directory.Exists(dir))
                 Directory.CreateDirectory(dir);
-            var SystemPath = EduModule.SystemPath;
+            var systemPath = EduModule.SystemPath;
             var pathInfo = new PathInfo(projectZipPath);
-            var zInduction = ZipLoader.CreateOpen(projectZipPath);
-            var dbFileName = SystemPath + @"\@Header\ProjectDbDefualt.etmf";
-            var headerFn = SystemPath + @"\@Header\Header.emthd";
+            var zip = ZipLoader.CreateOpen(projectZipPath);
+            var dbFileName = systemPath + @"\@Header\ProjectDbDefualt.etmf";
+            var headerFn = systemPath + @"\@Header\Header.emthd";
             // Header and project database both start from template files under SystemPath\@Header;
             // if either template is missing, deserializing fails and no package is saved.
             var xmlHeader = XmlSerialize.DeSerialize<EduXmlHeaderInfo>(headerFn);
@@ -87,22 +87,22 @@ namespace EduAPI
             xmlHeader.VersionInfo.CreateVersion = AppHepler.GetWorkPlaceVersion();
             xmlHeader.VersionInfo.ProjectVersion = AppHepler.GetWorkPlaceVersion();
             xmlHeader.VersionInfo.CreateTime = TimerClock.ToDateTimeString(DateTime.Now);
-            zInduction.AddStream(@"Header.emthd", xmlHeader.GetStream());
+            zip.AddStream(@"Header.emthd", xmlHeader.GetStream());
             var xmlDB = XmlSerialize.DeSerialize<EduXmlProjectDatabase>(dbFileName);
             // Runs before the name checks, so values set here win and only names still empty fall
             // back to the package file name.
-            option1?.Invoke(xmlDB);
+            option?.Invoke(xmlDB);
             if (string.IsNullOrEmpty(xmlDB.ProjectName))
                 xmlDB.ProjectName = pathInfo.FileName;
             if (string.IsNullOrEmpty(xmlDB.ExamInfo.Name))
                 xmlDB.ExamInfo.Name = pathInfo.FileName;
             // The header entry is added before the option callback runs, so the callback cannot
             // change what goes into Header.emthd.
-            zInduction.AddStream("ProjectDB.etmf", xmlDB.GetStream());
-            zInduction.Save();
+            zip.AddStream("ProjectDB.etmf", xmlDB.GetStream());
+            zip.Save();
             // Dispose runs only after a successful Save; an exception earlier leaves the loader
             // undisposed.
-            zInduction.Dispose();
+            zip.Dispose();
             return true;
         }
     }
