@@ -14,17 +14,17 @@ namespace EduAPI
     {
         private DateTime mDate;
         private Timer timer;
-        private StuApplication m_DbM;
+        private StuApplication stuApp;
         /// <summary>
         /// 结束
         /// </summary>
         public event System.Action<StuApplication> TimerEnd;
 
         [MethodImpl(MethodImplOptions.NoInlining)]
-        public TimerClock(StuApplication db)
+        public TimerClock(StuApplication app)
         {
             timer = new Timer();
-            m_DbM = db;
+            stuApp = app;
         }
 
 
@@ -45,13 +45,13 @@ namespace EduAPI
         [MethodImpl(MethodImplOptions.NoInlining)]
         public void Start()
         {
-            if (string.IsNullOrWhiteSpace(this.m_DbM.ProjectDb.ExamInfo.Timer))
+            if (string.IsNullOrWhiteSpace(this.stuApp.ProjectDb.ExamInfo.Timer))
                 throw new Exception("没有发现设定时间.");
-            mDate = CreateDate(this.m_DbM.ProjectDb.ExamInfo.Timer);
+            mDate = CreateDate(this.stuApp.ProjectDb.ExamInfo.Timer);
             // StartTimer is set only on the first Start, so a resumed exam keeps its original
             // start time.
-            if (string.IsNullOrEmpty(m_DbM.ProjectDb.ExamInfo.StartTimer))
-                this.m_DbM.ProjectDb.ExamInfo.StartTimer = DateTime.Now.ToString();
+            if (string.IsNullOrEmpty(stuApp.ProjectDb.ExamInfo.StartTimer))
+                this.stuApp.ProjectDb.ExamInfo.StartTimer = DateTime.Now.ToString();
             if (!IsZero())
             {
                 // The interval and handler are set right after Start; a second Start without
@@ -63,7 +63,7 @@ namespace EduAPI
             else
             {
                 // An exam with no time left ends at once without starting the timer.
-                this.TimerEnd?.Invoke(this.m_DbM);
+                this.TimerEnd?.Invoke(this.stuApp);
             }
 
         }
@@ -79,7 +79,7 @@ namespace EduAPI
         public void CommitTest()
         {
             StopTest();
-            this.m_DbM.ProjectDb.ExamInfo.IsOver = true;
+            this.stuApp.ProjectDb.ExamInfo.IsOver = true;
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -89,7 +89,7 @@ namespace EduAPI
             {
                 // The handler is detached, but the timer itself keeps running until StopTest.
                 this.timer.Tick -= Tick;
-                this.TimerEnd?.Invoke(this.m_DbM);
+                this.TimerEnd?.Invoke(this.stuApp);
             }
             else
             {
@@ -116,7 +116,7 @@ namespace EduAPI
             this.mDate = this.mDate.AddSeconds(seconds);
             // The remaining time is written back to ExamInfo.Timer every second, so a reload
             // resumes from where it stopped.
-            this.m_DbM.ProjectDb.ExamInfo.Timer = GetString();
+            this.stuApp.ProjectDb.ExamInfo.Timer = GetString();
         }
 
         private static char Separator = '/';
