@@ -39,24 +39,23 @@ namespace EduAPI
         public static StuApplication CreateForRevit(string projectZipPath)
         {
             var pathInfo = new PathInfo(projectZipPath);
-            var p1 = new StuApplication(pathInfo);
-            p1.HeaderInfo.VersionInfo.ProjectVersion = AppHepler.GetWorkPlaceVersion();
+            var app = new StuApplication(pathInfo);
+            app.HeaderInfo.VersionInfo.ProjectVersion = AppHepler.GetWorkPlaceVersion();
             // Loads the subject apps and verify rules that Startup, OpenToptip and VerifyToptip
             // rely on; a temp instance leaves Config null, so those calls fail on it.
-            p1.Config = EduConfig.Create();
-            EduModule.InitPuEduApp(p1);
+            app.Config = EduConfig.Create();
+            EduModule.InitPuEduApp(app);
             // The clock is created after registration but not started; Start must be called
             // separately and needs ExamInfo.Timer set.
-            p1.TimerClock = new TimerClock(p1);
-            return p1;
+            app.TimerClock = new TimerClock(app);
+            return app;
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static StuApplication CreateForTemp(string projectZipPath)
         {
             var pathInfo = new PathInfo(projectZipPath);
-            var p1 = new StuApplication(pathInfo);
-            return p1;
+            return new StuApplication(pathInfo);
         }
 
         /// <summary>
@@ -67,8 +66,7 @@ namespace EduAPI
         {
             // Every configured subject app gets OnStartup, in configuration order; an exception
             // stops the rest.
-            var _apps = Config.MajorConfig.MajorApps;
-            foreach (var app in _apps)
+            foreach (var app in Config.MajorConfig.MajorApps)
             {
                 app.OnStartup(context);
             }
@@ -107,25 +105,23 @@ namespace EduAPI
             var rules = topDb.GetRuleNames();
             if (rules.Count == 0)
                 throw new Exception("没法添加评分规则.");
-            var ruleName = topDb.VerifyName;
-            var verifyType = Config.VerifyConfig.GetRuleType(ruleName);
+            var verifyType = Config.VerifyConfig.GetRuleType(topDb.VerifyName);
             if (verifyType == null)
                 throw new Exception("选择的主题无法创建，程序创建评分程序失败，请检测是否有DLL定义." +
                                     "\r\n ");
             // The rule type needs a public parameterless constructor; a type that is not a Verify
             // yields false instead of throwing.
-            var vf = Activator.CreateInstance(verifyType) as Verify;
-            if (vf == null)
+            var verify = Activator.CreateInstance(verifyType) as Verify;
+            if (verify == null)
                 return false;
-            return vf.Excute(context);
+            return verify.Excute(context);
         }
 
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         public Stream GetExtraFile(string pathName)
         {
-            var stream = this.Zip.GetSteam(@"Infos\Extra\" + pathName);
-            return stream;
+            return this.Zip.GetSteam(@"Infos\Extra\" + pathName);
         }
 
         public TimerClock TimerClock;

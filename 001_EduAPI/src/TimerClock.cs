@@ -14,24 +14,24 @@ namespace EduAPI
     {
         private DateTime mDate;
         private Timer timer;
-        private StuApplication m_DbM;
+        private StuApplication stuApp;
         /// <summary>
         /// 结束
         /// </summary>
         public event System.Action<StuApplication> TimerEnd;
 
         [MethodImpl(MethodImplOptions.NoInlining)]
-        public TimerClock(StuApplication db)
+        public TimerClock(StuApplication app)
         {
             timer = new Timer();
-            m_DbM = db;
+            stuApp = app;
         }
 
 
         [MethodImpl(MethodImplOptions.NoInlining)]
-        private DateTime CreateDate(string lon)
+        private DateTime CreateDate(string timeText)
         {
-            string[] date = lon.Split(':');
+            string[] date = timeText.Split(':');
             int hour = int.Parse(date[0]);
             int minute = int.Parse(date[1]);
             int second = int.Parse(date[2]);
@@ -39,21 +39,19 @@ namespace EduAPI
             // DateTime range. Only H:M:S are read, so for example "01:30:00" becomes 5400 seconds
             // left. Hours must be 0-23 and the string needs exactly three colon-separated numbers,
             // or parsing throws.
-            DateTime mdate = new DateTime(1, 1, 2, hour, minute, second);
-            return mdate;
+            return new DateTime(1, 1, 2, hour, minute, second);
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         public void Start()
         {
-            if (string.IsNullOrWhiteSpace(this.m_DbM.ProjectDb.ExamInfo.Timer))
+            if (string.IsNullOrWhiteSpace(this.stuApp.ProjectDb.ExamInfo.Timer))
                 throw new Exception("没有发现设定时间.");
-            var timerStr = this.m_DbM.ProjectDb.ExamInfo.Timer;
-            mDate = CreateDate(timerStr);
+            mDate = CreateDate(this.stuApp.ProjectDb.ExamInfo.Timer);
             // StartTimer is set only on the first Start, so a resumed exam keeps its original
             // start time.
-            if (string.IsNullOrEmpty(m_DbM.ProjectDb.ExamInfo.StartTimer))
-                this.m_DbM.ProjectDb.ExamInfo.StartTimer = DateTime.Now.ToString();
+            if (string.IsNullOrEmpty(stuApp.ProjectDb.ExamInfo.StartTimer))
+                this.stuApp.ProjectDb.ExamInfo.StartTimer = DateTime.Now.ToString();
             if (!IsZero())
             {
                 // The interval and handler are set right after Start; a second Start without
@@ -65,7 +63,7 @@ namespace EduAPI
             else
             {
                 // An exam with no time left ends at once without starting the timer.
-                this.TimerEnd?.Invoke(this.m_DbM);
+                this.TimerEnd?.Invoke(this.stuApp);
             }
 
         }
@@ -81,7 +79,7 @@ namespace EduAPI
         public void CommitTest()
         {
             StopTest();
-            this.m_DbM.ProjectDb.ExamInfo.IsOver = true;
+            this.stuApp.ProjectDb.ExamInfo.IsOver = true;
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
@@ -91,7 +89,7 @@ namespace EduAPI
             {
                 // The handler is detached, but the timer itself keeps running until StopTest.
                 this.timer.Tick -= Tick;
-                this.TimerEnd?.Invoke(this.m_DbM);
+                this.TimerEnd?.Invoke(this.stuApp);
             }
             else
             {
@@ -109,40 +107,36 @@ namespace EduAPI
         [MethodImpl(MethodImplOptions.NoInlining)]
         public string GetString()
         {
-            var dfg = $"{mDate.Hour:D2}:{mDate.Minute:D2}:{mDate.Second:D2}";
-            return dfg;
+            return $"{mDate.Hour:D2}:{mDate.Minute:D2}:{mDate.Second:D2}";
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
-        private void AddSeconds(int lon)
+        private void AddSeconds(int seconds)
         {
-            this.mDate = this.mDate.AddSeconds(lon);
+            this.mDate = this.mDate.AddSeconds(seconds);
             // The remaining time is written back to ExamInfo.Timer every second, so a reload
             // resumes from where it stopped.
-            this.m_DbM.ProjectDb.ExamInfo.Timer = GetString();
+            this.stuApp.ProjectDb.ExamInfo.Timer = GetString();
         }
 
         private static char Separator = '/';
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static string ToDateString(DateTime date)
         {
-            string s = $"{date.Year}{Separator}{date.Month}{Separator}{date.Day}";
-            return s;
+            return $"{date.Year}{Separator}{date.Month}{Separator}{date.Day}";
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static string ToTimeString(DateTime date)
         {
-            string s = $"{date.Hour:D2}:{date.Minute:D2}:{date.Second:D2}";
-            return s;
+            return $"{date.Hour:D2}:{date.Minute:D2}:{date.Second:D2}";
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
         public static string ToDateTimeString(DateTime date)
         {
             // Uses the current culture format, so the text depends on machine settings.
-            string s = date.ToString();
-            return s;
+            return date.ToString();
         }
     }
 }

@@ -55,13 +55,13 @@ namespace EduAPI.Net
             {
                 // File.Copy throws if a ".temp" file already exists beside the source. Any failure
                 // is shown in a message box and nothing is added.
-                string filaTempPath = filePath + ".temp";
-                File.Copy(filePath, filaTempPath);
-                dynamic stream = File.OpenRead(filaTempPath);
+                string tempPath = filePath + ".temp";
+                File.Copy(filePath, tempPath);
+                FileStream stream = File.OpenRead(tempPath);
                 MemoryStream memoryStream = new MemoryStream();
                 stream.CopyTo(memoryStream);
                 stream.Close();
-                File.Delete(filaTempPath);
+                File.Delete(tempPath);
                 AddStream(name, memoryStream);
             }
             catch (Exception e)
@@ -122,7 +122,7 @@ namespace EduAPI.Net
             Dictionary<string, Stream> dic = new Dictionary<string, Stream>();
             foreach (var item in mDic)
             {
-                dynamic dName = Path.GetDirectoryName(item.Key);
+                string dName = Path.GetDirectoryName(item.Key);
                 if (dName == foldName)
                 {
                     dic.Add(item.Key, item.Value);
@@ -130,12 +130,12 @@ namespace EduAPI.Net
             }
             foreach (var item in archive.Entries)
             {
-                dynamic dName = Path.GetDirectoryName(item.FullName);
+                string dName = Path.GetDirectoryName(item.FullName);
                 if (dName == foldName)
                 {
                     if (!dic.ContainsKey(item.FullName))
                     {
-                        dynamic sr = item.Open();
+                        Stream sr = item.Open();
                         sr.Position = 0;
                         MemoryStream memoryStream = new MemoryStream();
                         sr.CopyTo(memoryStream);
@@ -235,8 +235,7 @@ namespace EduAPI.Net
 
                 foreach (var item in mDic)
                 {
-                    Stream sr = item.Value;
-                    StreamCopyToZipArchive(sr, outArchive, item.Key);
+                    StreamCopyToZipArchive(item.Value, outArchive, item.Key);
                 }
             }
             // The stream is rewound so the caller reads the package from its start.
@@ -279,9 +278,9 @@ namespace EduAPI.Net
                     sr.Close();
                 }
             }
-            bool re = SaveZip(outArchive);
+            bool saved = SaveZip(outArchive);
             outArchive.Dispose();
-            return re;
+            return saved;
         }
         public void Dispose()
         {
@@ -297,8 +296,7 @@ namespace EduAPI.Net
         {
             Stream sr = GetSteam(relativeName);
             if (sr == null) return false;
-            string outpath = srcPath;
-            using (FileStream f = new FileStream(outpath, FileMode.Create))
+            using (FileStream f = new FileStream(srcPath, FileMode.Create))
             {
                 sr.Position = 0;
                 sr.CopyTo(f);
@@ -308,8 +306,6 @@ namespace EduAPI.Net
 
         private Stream GetSteamForZip(string name)
         {
-            MemoryStream sm = null;
-            var archive = this.archive;
             var item = archive.GetEntry(name);
             if (item == null) return null;
             Stream sr = item.Open();
@@ -318,9 +314,7 @@ namespace EduAPI.Net
             sr.CopyTo(memoryStream);
             sr.Close();
 
-            sm = memoryStream;
-
-            return sm;
+            return memoryStream;
         }
         /// <summary>
         /// Every cached stream is written over or into an entry of the given archive. Entries that
@@ -331,8 +325,7 @@ namespace EduAPI.Net
             //遍历待保存的流
             foreach (KeyValuePair<string, Stream> pair in mDic)
             {
-                Stream sr = pair.Value;
-                StreamCopyToZipArchive(sr, archive, pair.Key);
+                StreamCopyToZipArchive(pair.Value, archive, pair.Key);
             }
             return true;
         }
